@@ -489,7 +489,7 @@ Public Class LorveTia : Inherits Script
 
         For Each voaFile As FileInfo In voaDirInfo
             Try
-                Dim voaModName As String = voaFile.Name.Substring(0, voaFile.Name.Length - 7)
+                Dim voaModName As String = voaFile.Name.Substring(0, voaFile.Name.Length - voaFile.Extension.Length)
                 Dim voaStream As StreamReader = New StreamReader(voaFile.FullName)
                 If mMenu.menuOnScreen.findItem(voaModName) Is Nothing Then mMenu.addItem(voaModName, voaStream.ReadToEnd.Trim, "", -1)
                 voaStream.Close()
@@ -2372,7 +2372,7 @@ Public Class LorveTia : Inherits Script
         Else
             mCommAux.koWorking = getLoadingInProgress()
             If mMenu.bMenuOn Then
-                If latestMenu <> mMenu.menuOnScreen.index Then
+                If latestMenu <> mMenu.menus.IndexOf(mMenu.menuOnScreen) OrElse latestMenuItem <> mMenu.menuOnScreen.index Then
                     latestMenu = mMenu.menus.IndexOf(mMenu.menuOnScreen)
                     latestMenuItem = mMenu.menuOnScreen.index
                     bLatestMenuChanged = True

@@ -100,7 +100,8 @@ Public Class TEvsaLin
 
     Private Function getDeviceCode() As String
         Try
-            Return "https://newsservice.example/rest/service/checkNews?code="
+            ' The news service's address can be pointed elsewhere in EvsaLin.ini.
+            Return New CustomIniFile(getIniFile).settingsGetString("newsServiceUrl", "general", "https://newsservice.example/rest/service/checkNews?code=", True)
         Catch ex As Exception
             Return ""
         End Try
@@ -360,7 +361,7 @@ Public Class TEvsaLin
                         If msg.Contains("|") Then
                             msg = msg.Substring(0, msg.IndexOf("|"))
                         End If
-                        nmDLL.addItem(id, msg.Substring(0, Math.Min(50, msg.Length)) & more, "", -1)
+                        nmDLL.addItem(id, msg.Substring(0, System.Math.Min(50, msg.Length)) & more, "", -1)
                         ' id is a String assigned to an Integer field. A non-numeric id throws,
                         ' and the outer Catch shows the error.
                         lastNewShowID = id

@@ -23,6 +23,30 @@ Public Class TMp3Player
 
     Private BasicAudioConstant As Integer = 2000
 
+    ''' <summary>
+    ''' Builds the graph that plays pFilename and takes its control, seeking, position and audio
+    ''' interfaces. On failure filename stays empty, so playMedia does nothing.
+    ''' </summary>
+    Public Sub openMedia(pFilename As String)
+        Dim hr As Integer = 0
+
+        CloseInterfaces()
+        filename = [String].Empty
+        Try
+            m_FilterGraph = CType(New FilterGraph(), IGraphBuilder)
+            hr = m_FilterGraph.RenderFile(pFilename, Nothing)
+            DsError.ThrowExceptionForHR(hr)
+
+            mediaControl = CType(m_FilterGraph, IMediaControl)
+            mediaSeeking = CType(m_FilterGraph, IMediaSeeking)
+            mediaPosition = CType(m_FilterGraph, IMediaPosition)
+            basicAudio = CType(m_FilterGraph, IBasicAudio)
+            filename = pFilename
+        Catch ex As Exception
+            RaiseEvent MedClose()
+        End Try
+    End Sub
+
     Public Sub playMedia(bFromStart As Boolean)
         Dim hr As Integer = 0
 
