@@ -15,19 +15,31 @@ Public Module Services
             Console.Error.WriteLine("usage: Services.exe PORT NEWS_FILE")
             Return 2
         End If
-        Dim listener As New HttpListener()
-        listener.Prefixes.Add("http://127.0.0.1:" & args(0) & "/")
-        listener.Start()
+        Start(CInt(args(0)), args(1))
         Console.WriteLine("services on http://127.0.0.1:" & args(0) & "/")
-        While True
-            Dim ctx As HttpListenerContext = listener.GetContext()
-            Dim body As String = Answer(ctx.Request.Url.AbsolutePath, ctx.Request.QueryString, args(1))
-            Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(body)
-            ctx.Response.ContentType = "text/plain; charset=utf-8"
-            ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
-            ctx.Response.Close()
-        End While
+        Threading.Thread.Sleep(Threading.Timeout.Infinite)
         Return 0
+    End Function
+
+    ''' <summary>Serves on 127.0.0.1:port from a background thread until the listener is stopped.</summary>
+    Public Function Start(port As Integer, newsFile As String) As HttpListener
+        Dim listener As New HttpListener()
+        listener.Prefixes.Add("http://127.0.0.1:" & port & "/")
+        listener.Start()
+        Dim t As New Threading.Thread(Sub()
+                                          While listener.IsListening
+                                              Try
+                                                  Dim ctx As HttpListenerContext = listener.GetContext()
+                                                  Dim bytes As Byte() = Text.Encoding.UTF8.GetBytes(Answer(ctx.Request.Url.AbsolutePath, ctx.Request.QueryString, newsFile))
+                                                  ctx.Response.ContentType = "text/plain; charset=utf-8"
+                                                  ctx.Response.OutputStream.Write(bytes, 0, bytes.Length)
+                                                  ctx.Response.Close()
+                                              Catch
+                                              End Try
+                                          End While
+                                      End Sub) With {.IsBackground = True}
+        t.Start()
+        Return listener
     End Function
 
     Public Function Answer(path As String, query As Specialized.NameValueCollection, newsFile As String) As String
