@@ -12,19 +12,19 @@ Imports GtaStandIn
 Public Class StandInGame
     Implements IDisposable
     Public ReadOnly Folder As String
-    ''' <summary>Keys pressed while a script waits: each held for one frame, after a frame with none.</summary>
+    ''' <summary>Keys pressed while a script waits, each held for one frame.</summary>
     Public ReadOnly KeysWhileWaiting As New Queue(Of Keys)
     ''' <summary>Text typed into the game's text boxes, in order.</summary>
     Public ReadOnly Typed As New Queue(Of String)
     ''' <summary>Every text drawn since the game started.</summary>
     Public ReadOnly Seen As New List(Of String)
-    Private frame As Integer = 0
     Private ReadOnly oldDir As String = Environment.CurrentDirectory
 
     Sub New()
         Folder = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(Path.Combine(Folder, "scripts"))
         Environment.CurrentDirectory = Folder
+        Process.Start("ln", "-s scripts Scripts").WaitForExit()
         Runtime.HeldKeys.Clear()
         Runtime.DrawnTexts.Clear()
         Runtime.Notifications.Clear()
@@ -37,13 +37,66 @@ Public Class StandInGame
         Runtime.UserInput = Function(prompt, def) If(Typed.Count > 0, Typed.Dequeue(), def)
     End Sub
 
+    ''' <summary>Keys pressed while a script waits, each once the text given with it is on screen.</summary>
+    Public ReadOnly KeysWhenShown As New Queue(Of KeyValuePair(Of String, Keys))
+    Private services As Net.HttpListener
+
     Private Sub WaitFrame()
-        frame += 1
-        Seen.AddRange(Runtime.DrawnTexts.Select(Function(t) t.Text))
+        Dim shown As List(Of String) = Screen()
+        Seen.AddRange(shown)
+        ' A key goes down only after a frame that drew something with no key down.
+        Dim ready As Boolean = Runtime.HeldKeys.Count = 0 AndAlso shown.Count > 0
         Runtime.HeldKeys.Clear()
-        If frame Mod 2 = 0 AndAlso KeysWhileWaiting.Count > 0 Then Runtime.HeldKeys.Add(KeysWhileWaiting.Dequeue())
+        If ready AndAlso KeysWhileWaiting.Count > 0 Then
+            Runtime.HeldKeys.Add(KeysWhileWaiting.Dequeue())
+        ElseIf ready AndAlso KeysWhenShown.Count > 0 AndAlso shown.Exists(Function(s) s.Contains(KeysWhenShown.Peek().Key)) Then
+            Runtime.HeldKeys.Add(KeysWhenShown.Dequeue().Value)
+        End If
         Runtime.BeginFrame()
     End Sub
+
+    ''' <summary>
+    ''' Starts the news and activation stand-in on a free port of this machine, serving these news
+    ''' lines, and points EvsaLin.ini, NIB_Patreon.ini and the browser stand-in at it.
+    ''' </summary>
+    Public Sub StartServices(ParamArray news As String())
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        File.WriteAllLines(ScriptFile("news.txt"), news)
+        services = Global.Services.Start(port, ScriptFile("news.txt"))
+        PointServicesAt("http://127.0.0.1:" & port & "/")
+    End Sub
+    Public Sub PointServicesAt(url As String)
+        Call New CustomIniFile(".\scripts\EvsaLin.ini").WriteINI("newsServiceUrl", "general", url & "rest/service/checkNews?code=")
+        Dim patreon As New CustomIniFile(".\scripts\NIB_Patreon.ini")
+        patreon.WriteINI("activation_service_url", "general", url & "activation/")
+        patreon.WriteINI("webbrowser_exe_location", "general", New Uri(GetType(Browser).Assembly.CodeBase).LocalPath)
+    End Sub
+    ''' <summary>Creates LorveTia as the host does, and ticks it once it has readied itself.</summary>
+    Public Function StartLorveTia() As LorveTia
+        Dim l As New LorveTia()
+        Threading.Thread.Sleep(550)
+        Tick(l)
+        ' Its menus take no key in their first 200 ms.
+        Threading.Thread.Sleep(250)
+        Return l
+    End Function
+    ''' <summary>Moves down the open menu to the item with this caption and selects it.</summary>
+    Public Sub Choose(s As Script, caption As String)
+        For i As Integer = 1 To 40
+            If Highlighted().Exists(Function(t) t.StartsWith(caption)) Then
+                Press(s, Keys.Return)
+                Return
+            End If
+            Press(s, Keys.Down)
+        Next
+        Throw New Exception("no item " & caption & " in " & String.Join(", ", Screen()))
+    End Sub
+    Public Function IniValue(file As String, key As String, section As String) As String
+        Return New CustomIniFile(".\scripts\" & file).settingsGetString(key, section, Nothing, False)
+    End Function
 
     ''' <summary>One frame in which the script ticks.</summary>
     Public Sub Tick(s As Script)
@@ -76,6 +129,7 @@ Public Class StandInGame
     End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
+        If services IsNot Nothing Then services.Stop()
         Runtime.Frame = Nothing
         Runtime.UserInput = Nothing
         Runtime.HeldKeys.Clear()
