@@ -82,7 +82,6 @@ Public Class HelperTests
             Assert.True(THelper._iskeyPressed(Keys.ControlKey))
             Assert.True(THelper.isButtonJustPressed(THelper.controls.INPUT_FRONTEND_ACCEPT, False))
             THelper.toggleControl(THelper.controls.INPUT_FRONTEND_ACCEPT, False)
-            Assert.False(THelper.isButtonPressed(THelper.controls.INPUT_FRONTEND_ACCEPT))
             Assert.True(THelper.isDisabledButtonJustPressed(THelper.controls.INPUT_FRONTEND_ACCEPT, False))
             Runtime.BeginFrame()
             Assert.True(THelper.isButtonPressed(THelper.controls.INPUT_FRONTEND_ACCEPT))

@@ -83,6 +83,39 @@ Public Class StandInGame
         Threading.Thread.Sleep(250)
         Return l
     End Function
+    ''' <summary>
+    ''' Installs Oblivion into the game's scripts folder, as a player does, creates it as the host
+    ''' does (it is found by its base type, as its TMenu shares a name with LorveTia's), and ticks it
+    ''' once it has readied itself.
+    ''' </summary>
+    Public Function StartOblivion() As Script
+        Dim bin As String = Path.GetDirectoryName(New Uri(GetType(StandInGame).Assembly.CodeBase).LocalPath)
+        File.Copy(Path.Combine(bin, "Oblivion.qualanix"), ScriptFile("Oblivion.qualanix"), True)
+        For Each f As String In Directory.GetFiles(Path.Combine(bin, "Oblivion files"), "*", SearchOption.AllDirectories)
+            Dim target As String = ScriptFile(f.Substring(bin.Length + 1))
+            Directory.CreateDirectory(Path.GetDirectoryName(target))
+            File.Copy(f, target, True)
+        Next
+        Dim t As Type = Reflection.Assembly.LoadFrom(Path.Combine(bin, "Oblivion.dll")).GetTypes().First(Function(x) x.IsSubclassOf(GetType(Script)))
+        Dim o As Script = CType(Activator.CreateInstance(t), Script)
+        Threading.Thread.Sleep(550)
+        Tick(o)
+        Threading.Thread.Sleep(250)
+        Return o
+    End Function
+    ''' <summary>Ticks the scripts, in turn, for this long.</summary>
+    Public Sub Run(ms As Integer, ParamArray scripts As Script())
+        Dim until As Date = Now.AddMilliseconds(ms)
+        While Now < until
+            Seen.AddRange(Screen())
+            Runtime.BeginFrame()
+            For Each s As Script In scripts
+                s.DoTick()
+            Next
+            Threading.Thread.Sleep(10)
+        End While
+    End Sub
+
     ''' <summary>Moves down the open menu to the item with this caption and selects it.</summary>
     Public Sub Choose(s As Script, caption As String)
         For i As Integer = 1 To 40

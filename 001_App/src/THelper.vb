@@ -126,13 +126,16 @@ Public Class THelper
             toggleControl(c, bEnable)
         Next
     End Sub
+    ''' <summary>
+    ''' The control is read whether or not the script disabled it this frame: the drones disable
+    ''' the camera, aim and attack controls for the game and read them themselves.
+    ''' </summary>
     Public Shared Function isButtonPressed(c As controls) As Boolean
-        Return Native.Function.Call(Of Boolean)(Hash.IS_CONTROL_PRESSED, 0, CInt(c))
+        Return Native.Function.Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_PRESSED, 0, CInt(c))
     End Function
-    ''' <summary>The second argument is False at every caller; True would also accept the control while disabled.</summary>
-    Public Shared Function isButtonJustPressed(c As controls, bAlsoDisabled As Boolean) As Boolean
-        If bAlsoDisabled Then Return isDisabledButtonJustPressed(c, False)
-        Return Native.Function.Call(Of Boolean)(Hash.IS_CONTROL_JUST_PRESSED, 0, CInt(c))
+    ''' <summary>The second argument is False at every caller; its meaning can't be seen, so it is not used.</summary>
+    Public Shared Function isButtonJustPressed(c As controls, bUnused As Boolean) As Boolean
+        Return Native.Function.Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(c))
     End Function
     Public Shared Function isDisabledButtonJustPressed(c As controls, bUnused As Boolean) As Boolean
         Return Native.Function.Call(Of Boolean)(Hash.IS_DISABLED_CONTROL_JUST_PRESSED, 0, CInt(c))

@@ -20,6 +20,7 @@ Namespace GtaStandIn
         Public Shared SubtitleUntil As DateTime = DateTime.MinValue
         Public Shared ScreenFadedOut As Boolean = False
         Public Shared DayTime As New TimeSpan(12, 0, 0)
+        Private Shared lastFrame As DateTime = DateTime.Now
 
         Private Shared ReadOnly controlsNow As New HashSet(Of Integer)
         Private Shared ReadOnly controlsBefore As New HashSet(Of Integer)
@@ -36,6 +37,8 @@ Namespace GtaStandIn
 
         ''' <summary>Starts a frame: what was drawn is cleared and the controls take the held keys.</summary>
         Public Shared Sub BeginFrame()
+            GTA.World.Move(DateTime.Now.Subtract(lastFrame).TotalSeconds)
+            lastFrame = DateTime.Now
             DrawnTexts.Clear()
             disabled.Clear()
             controlsBefore.Clear()

@@ -157,6 +157,7 @@ Namespace GTA
         Public Property HasGravity As Boolean = True
         Public Property Alpha As Integer = 255
         Public Property AttachedTo As Entity
+        Public Property AttachOffset As Vector3
         Public Property MissionEntity As Boolean = True
 
         Protected Sub New(model As Model, position As Vector3)
@@ -208,6 +209,7 @@ Namespace GTA
         End Sub
         Public Sub AttachTo(e As Entity, boneIndex As Integer, position As Vector3, rotation As Vector3)
             AttachedTo = e
+            AttachOffset = position
             Me.Position = e.GetOffsetInWorldCoords(position)
             Me.Rotation = e.Rotation + rotation
             Runtime.Log("attached " & Describe() & " to " & e.Describe() & " bone " & boneIndex & " offset " & position.ToString() & " rotation " & rotation.ToString())
@@ -419,6 +421,17 @@ Namespace GTA
                 Runtime.DayTime = New TimeSpan(value.Hours, value.Minutes, value.Seconds)
             End Set
         End Property
+        ''' <summary>A frame's motion: entities move by their velocity; attached ones follow their parent.</summary>
+        Friend Shared Sub Move(seconds As Double)
+            If seconds > 0.25 Then seconds = 0.25
+            For Each e As Entity In Pool.Values
+                If e.AttachedTo IsNot Nothing Then
+                    e.Position = e.AttachedTo.GetOffsetInWorldCoords(e.AttachOffset)
+                ElseIf Not e.FreezePosition AndAlso e.Velocity <> Vector3.Zero Then
+                    e.Position = e.Position + e.Velocity * CSng(seconds)
+                End If
+            Next
+        End Sub
         Public Shared Function GetAllEntities() As Entity()
             Return Pool.Values.ToArray()
         End Function

@@ -33,6 +33,7 @@ Public Module Host
     Private lastScreen As String = ""
     Private candidate As String = ""
     Private endAt As DateTime = DateTime.MaxValue
+    Private lastShown As DateTime = DateTime.MinValue
     Private Const FramePeriod As Integer = 10
 
     Public Function Main(args As String()) As Integer
@@ -241,15 +242,19 @@ Public Module Host
         Dim screen As New Text.StringBuilder()
         ' Black text is drawn on a light bar: the title and the selected item.
         For Each t As DrawnText In Runtime.DrawnTexts.OrderBy(Function(d) Math.Round(d.Y, 3)).ThenBy(Function(d) d.X)
-            If t.Text.Trim() = "" Then Continue For
+            If t.Text.Trim() = "" OrElse t.Text.StartsWith("<image ") Then Continue For
             screen.AppendLine("  " & If(CInt(t.Color.R) + t.Color.G + t.Color.B = 0, "[" & t.Text & "]", t.Text))
         Next
+        Dim images As String() = Runtime.DrawnTexts.Where(Function(d) d.Text.StartsWith("<image ")).Select(Function(d) d.Text.Substring(7).TrimEnd(">"c)).Distinct().OrderBy(Function(n) n).ToArray()
+        If images.Length > 0 Then screen.AppendLine("  images: " & String.Join(", ", images))
         Dim subtitle As String = Runtime.CurrentSubtitle()
         If subtitle <> "" Then screen.AppendLine("  subtitle: " & subtitle)
         Dim s As String = screen.ToString()
-        ' A screen is shown once it has stayed the same for two frames.
-        If s = candidate AndAlso s <> lastScreen Then
+        ' A screen is shown once it has stayed the same for two frames, or, while it changes every
+        ' frame (a moving HUD), at most every half second.
+        If s <> lastScreen AndAlso (s = candidate OrElse DateTime.Now.Subtract(lastShown).TotalMilliseconds > 500) Then
             lastScreen = s
+            lastShown = DateTime.Now
             Say(String.Format("--- screen at {0:0.00}s ---", DateTime.Now.Subtract(started).TotalSeconds))
             Console.Write(If(s = "", "  (nothing drawn)" & Environment.NewLine, s))
         End If

@@ -1,0 +1,154 @@
+Imports System.IO
+Imports System.Windows.Forms
+Imports GTA
+Imports GTA.Math
+Imports GtaStandIn
+Imports Xunit
+
+Public Class OblivionTests
+    ''' <summary>Starts Oblivion and asks for its menu as LorveTia's launcher does.</summary>
+    Private Shared Function OpenDronesMenu(g As StandInGame) As Script
+        Dim o As Script = g.StartOblivion()
+        Call New CustomIniFile(".\scripts\FenvoVia.ini").WriteINI("menu", "display", "Oblivion")
+        Threading.Thread.Sleep(1100)
+        g.Tick(o)
+        Return o
+    End Function
+    Private Shared Function Drones() As Vehicle()
+        Return World.GetAllVehicles().Where(Function(v) v.Model.Hash = New Model("buzzard2").Hash AndAlso v.AttachedTo Is Nothing).ToArray()
+    End Function
+
+    <Fact>
+    Public Sub LorveTiasLauncherOpensTheDronesMenuAndCtrlNClosesIt()
+        Using g As New StandInGame()
+            g.StartServices()
+            File.WriteAllLines(g.ScriptFile("FenvoVia.ini"), {"[general]", "EvsaLinIniCheck=0"})
+            Dim o As Script = g.StartOblivion()
+            Dim l As LorveTia = g.StartLorveTia()
+            g.Press(l, Keys.N, ctrl:=True)
+            Threading.Thread.Sleep(500)
+            g.Choose(l, "Oblivion drones")
+            Threading.Thread.Sleep(1100)
+            g.Tick(o)
+            Assert.Contains("Oblivion drones v1.0.3", g.Highlighted())
+            Assert.Contains("Spawn killer drone", g.Screen())
+            Assert.Equal("", g.IniValue("FenvoVia.ini", "menu", "display"))
+            g.Press(o, Keys.N, ctrl:=True)
+            Assert.Empty(g.Screen())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub SpawnsAllyEnemyAndKillerDrones()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Spawn ally drone")
+            Assert.StartsWith("Ally Drone", Runtime.Subtitle)
+            g.Choose(o, "Spawn enemy drone")
+            Assert.StartsWith("Enemy Drone", Runtime.Subtitle)
+            g.Choose(o, "Spawn killer drone")
+            Assert.StartsWith("Killer Drone", Runtime.Subtitle)
+            Assert.Equal(3, Drones().Length)
+            Assert.Equal(3, World.GetAllEntities().OfType(Of Ped).Count(Function(p) p.CurrentVehicle IsNot Nothing))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ControlsANewDroneFliesItAndLeavesIt()
+        Using g As New StandInGame()
+            Dim player As Ped = Game.Player.Character
+            player.Position = New Vector3(5, 5, 0)
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Control a new drone")
+            g.Run(300, o)
+            Dim drone As Vehicle = Drones().Single()
+            Assert.True(player.IsAttachedTo(drone))
+            Assert.False(player.IsVisible)
+            Assert.Contains("25m", g.Screen())
+            Dim start As Vector3 = drone.Position
+
+            Runtime.HeldKeys.Add(Keys.W)
+            g.Run(1000, o)
+            Runtime.HeldKeys.Clear()
+            Assert.True(drone.Position.DistanceTo(start) > 10)
+            Assert.Equal(20, drone.Alpha)
+            g.Press(o, Keys.V)
+            Assert.Equal(255, drone.Alpha)
+
+            g.Press(o, Keys.E)
+            g.Run(100, o)
+            Assert.False(player.IsAttachedTo(drone))
+            Assert.True(player.IsVisible)
+            Assert.Equal(New Vector3(5, 5, 0), player.Position)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HoldingEOnAnAimedAllyDroneTakesItsControl()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Spawn ally drone")
+            g.Press(o, Keys.N, ctrl:=True)
+            Dim drone As Vehicle = Drones().Single()
+            Dim aimed As Vector3 = GameplayCamera.Position + GameplayCamera.Direction * 10
+            For i As Integer = 1 To 20
+                drone.Position = aimed
+                g.Run(10, o)
+            Next
+            Assert.Contains("Hold E for remote control", g.Seen)
+            Runtime.HeldKeys.Add(Keys.E)
+            For i As Integer = 1 To 150
+                drone.Position = aimed
+                drone.Velocity = Vector3.Zero
+                g.Run(10, o)
+                If Game.Player.Character.IsAttachedTo(drone) Then Exit For
+            Next
+            Runtime.HeldKeys.Clear()
+            Assert.True(Game.Player.Character.IsAttachedTo(drone))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheInvasionKeepsThreeKillerDronesUntilItIsCanceled()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Drone invasion: False")
+            Assert.Equal("Drone invasion started...", Runtime.Subtitle)
+            Assert.Equal(3, Drones().Length)
+            Assert.Contains("Drone invasion: True", g.Highlighted())
+            g.Press(o, Keys.Return)
+            Assert.Equal("Drone invasion canceled...", Runtime.Subtitle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RemoveAllDeletesEveryDrone()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Spawn ally drone")
+            g.Choose(o, "Spawn enemy drone")
+            g.Choose(o, "Remove all drones")
+            Assert.Equal("Drones removed...", Runtime.Subtitle)
+            Assert.Empty(Drones())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OptionsAreWrittenAndReadBackAtTheNextStart()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Options")
+            g.Choose(o, "Enabled: True")
+            g.Typed.Enqueue("2.5")
+            g.Choose(o, "Drone separation range coef: 1")
+            Assert.Equal("0", g.IniValue("Oblivion.ini", "bEnabled", "general"))
+            Assert.Equal("2.5", g.IniValue("Oblivion.ini", "droneSeparationRangeCoef", "general"))
+
+            Dim again As Script = OpenDronesMenu(g)
+            g.Choose(again, "Options")
+            Assert.Contains("Enabled: False", g.Screen())
+            Assert.Contains("Drone separation range coef: 2.5", g.Screen())
+            g.Choose(again, "Enabled: False")
+        End Using
+    End Sub
+End Class
