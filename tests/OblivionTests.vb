@@ -84,6 +84,45 @@ Public Class OblivionTests
     End Sub
 
     <Fact>
+    Public Sub AMarkedPedIsShotAndDisintegrated()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Control a new drone")
+            g.Run(300, o)
+            Dim target As Ped = World.CreatePed(New Model("a_m_y_business_01"), THelper.getPlayerCamPos() + THelper.getPlayerCamDir() * 20)
+            ' The drones look for peds around once a second.
+            g.Run(1500, o)
+            g.Press(o, Keys.RButton)
+            g.Run(100, o)
+            g.Press(o, Keys.LButton)
+            g.Run(800, o)
+            Assert.False(target.IsAlive)
+            Assert.False(target.IsVisible)
+            ' Oblivion keeps its drones in shared lists: leaving the drone ends this test's flight.
+            g.Press(o, Keys.E)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AnEnemyDroneComesForThePlayerAndShoots()
+        Using g As New StandInGame()
+            Dim player As Ped = Game.Player.Character
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Spawn enemy drone")
+            g.Press(o, Keys.N, ctrl:=True)
+            Dim drone As Vehicle = Drones().Single()
+            Dim start As Double = drone.Position.DistanceTo(player.Position)
+            For i As Integer = 1 To 30
+                g.Run(500, o)
+                If player.Health < player.MaxHealth Then Exit For
+            Next
+            Assert.True(drone.Position.DistanceTo(player.Position) < start)
+            Assert.True(player.Health < player.MaxHealth)
+            Assert.Equal(drone.Handle, CType(player.LastDamager, Ped).CurrentVehicle.Handle)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub HoldingEOnAnAimedAllyDroneTakesItsControl()
         Using g As New StandInGame()
             Dim o As Script = OpenDronesMenu(g)
@@ -105,6 +144,8 @@ Public Class OblivionTests
             Next
             Runtime.HeldKeys.Clear()
             Assert.True(Game.Player.Character.IsAttachedTo(drone))
+            g.Run(300, o)
+            g.Press(o, Keys.E)
         End Using
     End Sub
 

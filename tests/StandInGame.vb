@@ -30,8 +30,9 @@ Public Class StandInGame
         Runtime.Notifications.Clear()
         Runtime.Events.Clear()
         Runtime.Subtitle = ""
+        ' A new world: the player too is a new ped.
         For Each e As Entity In World.GetAllEntities()
-            If e.Handle <> Game.Player.Character.Handle Then e.Delete()
+            e.Delete()
         Next
         Runtime.Frame = AddressOf WaitFrame
         Runtime.UserInput = Function(prompt, def) If(Typed.Count > 0, Typed.Dequeue(), def)

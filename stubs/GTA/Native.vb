@@ -254,6 +254,20 @@ Namespace GTA.Native
                     Dim p As Ped = World.CreatePed(New Model(I(args, 2)), v.Position)
                     If p IsNot Nothing Then p.theVehicle = v
                     Return p
+                Case Hash.SHOOT_SINGLE_BULLET_BETWEEN_COORDS
+                    ' The bullet hits the first entity between the two points, other than its owner.
+                    Dim owner As Entity = TryCast(args(9).Value, Entity)
+                    Dim r As RaycastResult = World.Raycast(New Vector3(CSng(args(0).Value), CSng(args(1).Value), CSng(args(2).Value)), New Vector3(CSng(args(3).Value), CSng(args(4).Value), CSng(args(5).Value)), IntersectOptions.Everything, owner)
+                    If r.DitHitEntity AndAlso Not r.HitEntity.IsInvincible AndAlso r.HitEntity.IsAlive Then
+                        r.HitEntity.Health = System.Math.Max(0, r.HitEntity.Health - I(args, 6))
+                        r.HitEntity.LastDamager = owner
+                        Runtime.Log("bullet hit " & r.HitEntity.Describe() & ", health " & r.HitEntity.Health)
+                    End If
+                Case Hash.HAS_ENTITY_BEEN_DAMAGED_BY_ENTITY
+                    Dim victim As Entity = TryCast(args(0).Value, Entity)
+                    Return victim IsNot Nothing AndAlso victim.LastDamager IsNot Nothing AndAlso victim.LastDamager.Equals(args(1).Value)
+                Case Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY
+                    DirectCast(args(0).Value, Entity).LastDamager = Nothing
                 Case Hash.GET_SOUND_ID, Hash.START_PARTICLE_FX_LOOPED_ON_ENTITY
                     nextId += 1
                     Return nextId

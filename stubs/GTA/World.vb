@@ -158,6 +158,7 @@ Namespace GTA
         Public Property Alpha As Integer = 255
         Public Property AttachedTo As Entity
         Public Property AttachOffset As Vector3
+        Public Property LastDamager As Entity
         Public Property MissionEntity As Boolean = True
 
         Protected Sub New(model As Model, position As Vector3)
@@ -411,6 +412,7 @@ Namespace GTA
     Public NotInheritable Class World
         Public Const GroundHeight As Single = 0
         Friend Shared ReadOnly Pool As New Dictionary(Of Integer, Entity)
+        Private Shared playerDeadSince As DateTime = DateTime.MaxValue
         Public Shared Property RenderingCamera As Camera
 
         Public Shared Property CurrentDayTime As TimeSpan
@@ -424,6 +426,16 @@ Namespace GTA
         ''' <summary>A frame's motion: entities move by their velocity; attached ones follow their parent.</summary>
         Friend Shared Sub Move(seconds As Double)
             If seconds > 0.25 Then seconds = 0.25
+            ' A dead player is brought back to life three seconds later, as the game does.
+            Dim player As Ped = Game.Player.Character
+            If player.IsAlive Then
+                playerDeadSince = DateTime.MaxValue
+            ElseIf playerDeadSince = DateTime.MaxValue Then
+                playerDeadSince = DateTime.Now
+            ElseIf DateTime.Now.Subtract(playerDeadSince).TotalSeconds > 3 Then
+                player.Health = player.MaxHealth
+                Runtime.Log("player respawned")
+            End If
             For Each e As Entity In Pool.Values
                 If e.AttachedTo IsNot Nothing Then
                     e.Position = e.AttachedTo.GetOffsetInWorldCoords(e.AttachOffset)
