@@ -19,6 +19,7 @@ Public Class StandInGame
     ''' <summary>Every text drawn since the game started.</summary>
     Public ReadOnly Seen As New List(Of String)
     Private ReadOnly oldDir As String = Environment.CurrentDirectory
+    Private lastConfirm As Date = Date.MinValue
 
     Sub New()
         Folder = Path.Combine(Path.GetTempPath(), "standin-" & Guid.NewGuid().ToString("N"))
@@ -35,7 +36,10 @@ Public Class StandInGame
             e.Delete()
         Next
         Runtime.Frame = AddressOf WaitFrame
-        Runtime.UserInput = Function(prompt, def) If(Typed.Count > 0, Typed.Dequeue(), def)
+        Runtime.UserInput = Function(prompt, def)
+                                lastConfirm = Now
+                                Return If(Typed.Count > 0, Typed.Dequeue(), def)
+                            End Function
     End Sub
 
     ''' <summary>Keys pressed while a script waits, each once the text given with it is on screen.</summary>
@@ -141,6 +145,10 @@ Public Class StandInGame
     End Sub
     ''' <summary>Presses the key (with Ctrl held when asked) for one tick, then lets it go for another.</summary>
     Public Sub Press(s As Script, k As Keys, Optional ctrl As Boolean = False)
+        ' After Enter or a text box, a player takes a moment: the menus ignore keys for 200 ms
+        ' after a text box opens.
+        Dim pause As Double = 250 - Now.Subtract(lastConfirm).TotalMilliseconds
+        If pause > 0 Then Threading.Thread.Sleep(CInt(pause))
         If ctrl Then Runtime.HeldKeys.Add(Keys.ControlKey)
         Runtime.HeldKeys.Add(k)
         Runtime.BeginFrame()
@@ -149,6 +157,7 @@ Public Class StandInGame
         Runtime.HeldKeys.Clear()
         s.DoKey(False, New KeyEventArgs(k))
         Tick(s)
+        If k = Keys.Return Then lastConfirm = Now
     End Sub
     ''' <summary>The texts drawn by the last frame.</summary>
     Public Function Screen() As List(Of String)

@@ -588,12 +588,12 @@ Public Class LorveTia : Inherits Script
                 THelper.saveUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                 THelper.saveUserWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
                 Script.Wait(100)
-                Native.Function.Call(Hash.CHANGE_PLAYER_PED, Game.Player, voaModelHash)
+                Native.Function.Call(Hash.SET_PLAYER_MODEL, Game.Player, voaModelHash)
                 ' The wait yields to the game so the swap has taken effect before the ped is read
                 ' and dressed.
                 Script.Wait(500)
-                THelper.restoreUserClothes(voaPed, voaPed.Model.Hash)
-                THelper.restorePedWeapons(voaPed, voaPed.Model.Hash)
+                THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
+                THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
                 If voaSameHandle Then p = Game.Player.Character
                 Native.Function.Call(Hash.SET_PED_DEFAULT_COMPONENT_VARIATION, Game.Player.Character)
                 If mClothesMTMenu.bMenuOn Then mClothesMTMenu.menuOnScreen.findItem("changePlModel").value = voaVal
@@ -794,12 +794,12 @@ Public Class LorveTia : Inherits Script
                             vehColorTool_target.ApplyForce(Vector3.WorldUp * 1.5F)
                         End If
                     ElseIf mVehColorToolMenu.selectedItem.name = "veCTool_sColor" Then
-                        changeVehColor(cVtae_pColor, 1)
+                        changeVehColor(cVtae_sColor, 1)
                     End If
                 ElseIf voaAns = TMenu.menuResult.valuesDec Then
-                    changeVehColor(cVtae_pColor, -1)
+                    changeSelectedVehColor(-1)
                 ElseIf voaAns = TMenu.menuResult.valuesInc Then
-                    changeVehColor(cVtae_pColor, 1)
+                    changeSelectedVehColor(1)
                 End If
             End If
 
@@ -971,8 +971,8 @@ Public Class LorveTia : Inherits Script
                     mAttachHelper.closeMenu()
                     mMenu.showMenu()
                 ElseIf mAttachHelper.selectedItem.name = "close" Then
+                    ' The menu's own close has already shown its top menu, Dev. tools.
                     mAttachHelper.closeMenu()
-                    mMenu.showMenu()
                 End If
             End If
 
@@ -987,7 +987,7 @@ Public Class LorveTia : Inherits Script
         ElseIf mPedPropsMTMenu.bMenuOn Then
             If mPedPropsMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
                 If mPedPropsMTMenu.selectedItem.name = "prop_remove" Then
-                    If bCheckPropValid OrElse Native.Function.Call(Of Boolean)(CType(3104849037912428105UL, Hash), p, sClothesPropsValue, 0, 0) Then
+                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(CType(3104849037912428105UL, Hash), p, sClothesPropsValue, 0, 0) Then
                         Native.Function.Call(Hash.CLEAR_PED_PROP, p, sClothesPropsValue)
                         UI.ShowSubtitle("Prop removed")
                     End If
@@ -1474,7 +1474,7 @@ Public Class LorveTia : Inherits Script
             ElseIf mSpawnMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
                 If mSpawnMTMenu.selectedItem.name = "toggleRoof" Then
                     If THelper.Exists(Game.Player.Character.CurrentVehicle) Then
-                        If Game.Player.Character.CurrentVehicle.RoofState <= VehicleRoofState.Opened Then
+                        If Game.Player.Character.CurrentVehicle.RoofState < VehicleRoofState.Opened Then
                             Game.Player.Character.CurrentVehicle.RoofState = VehicleRoofState.Opening
                         Else
                             Game.Player.Character.CurrentVehicle.RoofState = VehicleRoofState.Closing
@@ -1512,14 +1512,14 @@ Public Class LorveTia : Inherits Script
 #Region "Attach helper"
 
     ''' <summary>
-    ''' Reads lines that start with "Offset " from Attach_info.txt. Example: "Offset 0.1, 0, 0.25
+    ''' Reads lines that start with "Offset " from Lorvetia-Attach_info.txt. Example: "Offset 0.1, 0, 0.25
     ''' Rotation offset: 0, 90, 0" becomes the caption "Off: 0.1, 0, 0.25  Rot: 0, 90, 0" and the
     ''' obj "0.1, 0, 0.25, 0, 90, 0".
     ''' </summary>
     Private Sub handleLoadEntityAttachInfo()
         Dim voaStream As StreamReader = Nothing
         Try
-            voaStream = New StreamReader(".\scripts\Attach_info.txt")
+            voaStream = New StreamReader(".\scripts\Lorvetia-Attach_info.txt")
             mLoadEntityAttachInfoMenu.Clear()
             Dim voaCount As Integer = 0
             While Not voaStream.EndOfStream
@@ -1556,10 +1556,9 @@ Public Class LorveTia : Inherits Script
         ' only shows an error subtitle.
         If voaValues.Length = 6 Then
             For voaIndex As Short = 0 To voaValues.Count() - 1
-                ' Stored values use "." decimals. Each one is switched to "," before Double.Parse,
-                ' which reads with the current culture. A part that still fails to parse throws
-                ' out of this method.
-                voaValues(voaIndex) = voaValues(voaIndex).Replace(".", ",")
+                ' Stored values use "." decimals, so they are read with the invariant culture. A
+                ' part that fails to parse throws out of this method.
+                voaValues(voaIndex) = Double.Parse(voaValues(voaIndex).Trim(), Globalization.CultureInfo.InvariantCulture).ToString()
             Next
             ' Each part is rounded to 3 decimals before it becomes a Single.
             Dim voaOffset As New Vector3(CSng(System.Math.Round(Double.Parse(voaValues(0).Trim()), 3)), CSng(System.Math.Round(Double.Parse(voaValues(1).Trim()), 3)), CSng(System.Math.Round(Double.Parse(voaValues(2).Trim()), 3)))
@@ -2491,6 +2490,19 @@ Public Class LorveTia : Inherits Script
             vehColorTool_target.TrimColor = pColor
         End If
         mVehColorToolMenu.selectedItem.value = CStr(CInt(pColor))
+    End Sub
+
+    ''' <summary>
+    ''' Steps the colour of the selected item, each item from its own value.
+    ''' </summary>
+    Private Sub changeSelectedVehColor(ByVal pInc As Short)
+        Select Case mVehColorToolMenu.selectedItem.name
+            Case "veCTool_sColor" : changeVehColor(cVtae_sColor, pInc)
+            Case "veCTool_PearlescentColor" : changeVehColor(cVetae_PEColor, pInc)
+            Case "veCTool_RimColor" : changeVehColor(cVetae_RimColor, pInc)
+            Case "veCTool_TrimColor" : changeVehColor(cVetae_TrimColor, pInc)
+            Case Else : changeVehColor(cVtae_pColor, pInc)
+        End Select
     End Sub
 
     Private Sub clearCustomPrimaryColor()

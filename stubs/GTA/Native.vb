@@ -8,7 +8,9 @@ Imports GtaStandIn
 Namespace GTA.Native
     Public Enum Hash As ULong
         ACTIVATE_FRONTEND_MENU = &HEF01D36B9C9D0C7BUL
-        CHANGE_PLAYER_PED = &H48189FAC643DEEEUL
+        SET_PLAYER_MODEL = &HA1CADD00108836UL
+        _IS_PED_PROP_VALID = &H2B16A3BFF1FBCE49UL
+        SET_PED_INTO_VEHICLE = &HF75B0D629E1C063DUL
         CLEAR_ALL_PED_PROPS = &HCD8A7537A9B52F06UL
         CLEAR_PED_PROP = &H943E5B8E078E76EUL
         CREATE_OBJECT_NO_OFFSET = &H9A294B2138ABB884UL
@@ -217,10 +219,20 @@ Namespace GTA.Native
                 Case Hash.CLEAR_ALL_PED_PROPS
                     Ped(args, 0).Props.Clear()
                     Runtime.Log("all props of " & Ped(args, 0).Describe() & " removed")
-                Case Hash.CHANGE_PLAYER_PED
-                    Dim p As Ped = Ped(args, 1)
-                    DirectCast(args(0).Value, Player).Character = p
-                    Runtime.Log("player is now " & p.Describe())
+                Case Hash.SET_PLAYER_MODEL
+                    ' The player becomes a new ped of that model, where the old one stood.
+                    Dim player As Player = DirectCast(args(0).Value, Player)
+                    Dim old As Ped = player.Character
+                    Dim p As Ped = World.CreatePed(New Model(I(args, 1)), old.Position)
+                    If p IsNot Nothing Then
+                        p.Heading = old.Heading
+                        player.Character = p
+                        old.Delete()
+                        Runtime.Log("player is now " & p.Describe())
+                    End If
+                Case Hash._IS_PED_PROP_VALID
+                    ' Each prop slot has props 0..9 with textures 0..3.
+                    Return I(args, 2) >= 0 AndAlso I(args, 2) < 10 AndAlso I(args, 3) >= 0 AndAlso I(args, 3) < 4
                 Case Hash.CREATE_OBJECT_NO_OFFSET
                     Return World.CreateProp(New Model(I(args, 0)), New Vector3(CSng(args(1).Value), CSng(args(2).Value), CSng(args(3).Value)), False, False)
                 Case Hash.SET_VEHICLE_HAS_STRONG_AXLES
@@ -232,8 +244,14 @@ Namespace GTA.Native
                     Next
                 Case Hash.IS_SCREEN_FADED_OUT
                     Return Runtime.ScreenFadedOut
-                Case Hash.GET_TIME_SINCE_LAST_ARREST, Hash.GET_TIME_SINCE_LAST_DEATH
+                Case Hash.GET_TIME_SINCE_LAST_ARREST
                     Return -1
+                Case Hash.GET_TIME_SINCE_LAST_DEATH
+                    If World.LastDeath = DateTime.MinValue Then Return -1
+                    Return CInt(DateTime.Now.Subtract(World.LastDeath).TotalMilliseconds)
+                Case Hash.SET_PED_INTO_VEHICLE
+                    Ped(args, 0).theVehicle = DirectCast(args(1).Value, Vehicle)
+                    Runtime.Log(Ped(args, 0).Describe() & " got into " & Ped(args, 0).theVehicle.Describe())
                 Case Hash._START_SCREEN_EFFECT
                     Runtime.ScreenEffects.Add(CStr(args(0).Value))
                     Runtime.Log("screen effect " & CStr(args(0).Value) & " started")

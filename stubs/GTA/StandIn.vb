@@ -47,6 +47,9 @@ Namespace GtaStandIn
             For Each k As Keys In HeldKeys
                 If KeyControls.ContainsKey(k) Then controlsNow.UnionWith(KeyControls(k))
             Next
+            ' The game's own use of the enter control: F gets the player into the nearest vehicle
+            ' within 10 m, or out of the one they are in.
+            If ControlJustPressed(23, True) Then GTA.World.EnterOrLeaveVehicle()
         End Sub
         Public Shared Function KeyHeld(k As Keys) As Boolean
             If k = Keys.ControlKey OrElse k = Keys.LControlKey Then Return HeldKeys.Contains(Keys.ControlKey) OrElse HeldKeys.Contains(Keys.LControlKey)

@@ -315,7 +315,17 @@ Namespace GTA
         Public Property EngineTorqueMultiplier As Single = 1
         Public Property EngineHealth As Single = 1000
         Public Property PetrolTankHealth As Single = 1000
-        Public Property RoofState As VehicleRoofState = VehicleRoofState.Closed
+        Private theRoofState As VehicleRoofState = VehicleRoofState.Closed
+        ''' <summary>An opening roof is open, and a closing one closed, by the next look.</summary>
+        Public Property RoofState As VehicleRoofState
+            Get
+                Return theRoofState
+            End Get
+            Set(value As VehicleRoofState)
+                theRoofState = If(value = VehicleRoofState.Opening, VehicleRoofState.Opened, If(value = VehicleRoofState.Closing, VehicleRoofState.Closed, value))
+                Runtime.Log("roof of " & Describe() & " " & theRoofState.ToString().ToLower())
+            End Set
+        End Property
         Public Property IsUpsideDown As Boolean
         Public Property StrongAxles As Boolean
         Private ReadOnly openDoors As New HashSet(Of VehicleDoor)
@@ -413,6 +423,7 @@ Namespace GTA
         Public Const GroundHeight As Single = 0
         Friend Shared ReadOnly Pool As New Dictionary(Of Integer, Entity)
         Private Shared playerDeadSince As DateTime = DateTime.MaxValue
+        Friend Shared LastDeath As DateTime = DateTime.MinValue
         Public Shared Property RenderingCamera As Camera
 
         Public Shared Property CurrentDayTime As TimeSpan
@@ -431,7 +442,11 @@ Namespace GTA
             If player.IsAlive Then
                 playerDeadSince = DateTime.MaxValue
             ElseIf playerDeadSince = DateTime.MaxValue Then
+                ' The screen fades out on death; here nothing fades it back in but a script.
                 playerDeadSince = DateTime.Now
+                LastDeath = DateTime.Now
+                Runtime.ScreenFadedOut = True
+                Runtime.Log("player died, screen faded out")
             ElseIf DateTime.Now.Subtract(playerDeadSince).TotalSeconds > 3 Then
                 player.Health = player.MaxHealth
                 Runtime.Log("player respawned")
@@ -439,10 +454,24 @@ Namespace GTA
             For Each e As Entity In Pool.Values
                 If e.AttachedTo IsNot Nothing Then
                     e.Position = e.AttachedTo.GetOffsetInWorldCoords(e.AttachOffset)
+                ElseIf TypeOf e Is Ped AndAlso DirectCast(e, Ped).CurrentVehicle IsNot Nothing Then
+                    e.Position = DirectCast(e, Ped).CurrentVehicle.Position
                 ElseIf Not e.FreezePosition AndAlso e.Velocity <> Vector3.Zero Then
                     e.Position = e.Position + e.Velocity * CSng(seconds)
                 End If
             Next
+        End Sub
+        Friend Shared Sub EnterOrLeaveVehicle()
+            Dim player As Ped = Game.Player.Character
+            If player.CurrentVehicle IsNot Nothing Then
+                Runtime.Log(player.Describe() & " left " & player.CurrentVehicle.Describe())
+                player.theVehicle = Nothing
+                Return
+            End If
+            Dim near As Vehicle = GetNearbyVehicles(player.Position, 10).OrderBy(Function(v) v.Position.DistanceTo(player.Position)).FirstOrDefault()
+            If near Is Nothing Then Return
+            player.theVehicle = near
+            Runtime.Log(player.Describe() & " got into " & near.Describe())
         End Sub
         Public Shared Function GetAllEntities() As Entity()
             Return Pool.Values.ToArray()

@@ -82,8 +82,10 @@ Public Module Host
                     Try
                         scripts.Add(New Running With {.Script = CType(Activator.CreateInstance(t), GTA.Script), .Name = t.Name})
                         Say("[host] started " & t.Name)
+                        WriteLog("INFO", "Started script " & t.Name & ".")
                     Catch ex As Exception
                         Say("[host] " & t.Name & " failed to start: " & ex.GetBaseException().Message)
+                        WriteLog("ERROR", "Failed to instantiate script " & t.Name & ":" & Environment.NewLine & ex.GetBaseException().ToString())
                     End Try
                 End If
             Next
@@ -107,6 +109,11 @@ Public Module Host
             Say("[host] end of input")
             Environment.Exit(0)
         End If
+    End Sub
+
+    ''' <summary>The host's log, ScriptHookVDotNet.log in the game folder, as the real host keeps it.</summary>
+    Private Sub WriteLog(level As String, text As String)
+        File.AppendAllText("ScriptHookVDotNet.log", "[" & DateTime.Now.ToString("HH:mm:ss") & "] [" & level & "] " & text & Environment.NewLine)
     End Sub
 
     Private Sub Say(s As String)
@@ -135,6 +142,7 @@ Public Module Host
             Catch ex As Exception
                 ' As the real host does, a script that throws is stopped.
                 Say("[host] " & r.Name & " stopped: " & ex.GetBaseException().ToString())
+                WriteLog("ERROR", "Caught unhandled exception in script " & r.Name & ":" & Environment.NewLine & ex.GetBaseException().ToString())
                 scripts.Remove(r)
             End Try
             r.Busy = False
