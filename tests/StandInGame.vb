@@ -31,10 +31,24 @@ Public Class StandInGame
         Runtime.Notifications.Clear()
         Runtime.Events.Clear()
         Runtime.Subtitle = ""
-        ' A new world: the player too is a new ped.
+        ' A new world around the player, who stands at the origin unharmed. (The player's ped
+        ' stays: LorveTia holds it in a shared field from its first start.)
+        Dim player As Ped = Game.Player.Character
         For Each e As Entity In World.GetAllEntities()
-            e.Delete()
+            If e.Handle <> player.Handle Then e.Delete()
         Next
+        player.Detach()
+        player.Position = Math.Vector3.Zero
+        player.Rotation = Math.Vector3.Zero
+        player.Velocity = Math.Vector3.Zero
+        player.Health = player.MaxHealth
+        player.IsVisible = True
+        player.IsInvincible = False
+        player.FreezePosition = False
+        player.LastDamager = Nothing
+        player.Components.Clear()
+        player.Props.Clear()
+        Runtime.ScreenFadedOut = False
         Runtime.Frame = AddressOf WaitFrame
         Runtime.UserInput = Function(prompt, def)
                                 lastConfirm = Now
@@ -42,13 +56,14 @@ Public Class StandInGame
                             End Function
     End Sub
 
-    ''' <summary>Keys pressed while a script waits, each once the text given with it is on screen.</summary>
+    ''' <summary>Keys pressed while a script waits, each once the text given with it is on screen or in the subtitle.</summary>
     Public ReadOnly KeysWhenShown As New Queue(Of KeyValuePair(Of String, Keys))
     Private services As Net.HttpListener
 
     Private Sub WaitFrame()
         Dim shown As List(Of String) = Screen()
         Seen.AddRange(shown)
+        If Runtime.CurrentSubtitle() <> "" Then shown.Add(Runtime.CurrentSubtitle())
         ' A key goes down only after a frame that drew something with no key down.
         Dim ready As Boolean = Runtime.HeldKeys.Count = 0 AndAlso shown.Count > 0
         Runtime.HeldKeys.Clear()
@@ -123,11 +138,13 @@ Public Class StandInGame
 
     ''' <summary>Moves down the open menu to the item with this caption and selects it.</summary>
     Public Sub Choose(s As Script, caption As String)
+        MoveTo(s, caption)
+        Press(s, Keys.Return)
+    End Sub
+    ''' <summary>Moves down the open menu to the item with this caption.</summary>
+    Public Sub MoveTo(s As Script, caption As String)
         For i As Integer = 1 To 40
-            If Highlighted().Exists(Function(t) t.StartsWith(caption)) Then
-                Press(s, Keys.Return)
-                Return
-            End If
+            If Highlighted().Exists(Function(t) t.StartsWith(caption)) Then Return
             Press(s, Keys.Down)
         Next
         Throw New Exception("no item " & caption & " in " & String.Join(", ", Screen()))

@@ -217,6 +217,227 @@ Public Class ToolTests
     End Sub
 
     <Fact>
+    Public Sub TheClothesHelperChangesValidatesAndSavesClothes()
+        Using g As New StandInGame()
+            Dim player As Ped = Game.Player.Character
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Clothes combination helper")
+            g.Press(l, Keys.Down)
+            g.Press(l, Keys.Right)
+            Assert.Equal({1, 0}, player.Components(0))
+            Assert.Contains("Variation: 1", g.Highlighted())
+            For i As Integer = 1 To 9
+                g.Press(l, Keys.Add)
+            Next
+            Assert.Equal("Combination invalid (c: 0, v: 10, t:0)", Runtime.Subtitle)
+            Assert.Equal(9, player.Components(0)(0))
+            g.Choose(l, "Validate component variation: True")
+            Assert.Equal("0", g.IniValue("FenvoVia.ini", "bCheckComponentValid", "general"))
+            g.Choose(l, "Random clothes comb.")
+            Assert.Equal(12, player.Components.Count)
+            g.Choose(l, "Default clothes comb.")
+            Assert.Empty(player.Components)
+            g.Choose(l, "Save variation info")
+            Assert.Contains("Ped model hash: " & player.Model.Hash, File.ReadAllLines(g.ScriptFile("LorveTia_clothesprops_info.txt")))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ThePropsHelperSetsAndRemovesProps()
+        Using g As New StandInGame()
+            Dim player As Ped = Game.Player.Character
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Ped Props helper")
+            g.Press(l, Keys.Down)
+            g.Press(l, Keys.Right)
+            Assert.Contains("Variation: " & player.Props(0)(0), g.Highlighted())
+            g.Press(l, Keys.Down)
+            g.Press(l, Keys.Right)
+            Assert.Equal(1, player.Props(0)(1))
+            g.Choose(l, "Remove Prop by ID")
+            Assert.Equal("Prop removed", Runtime.Subtitle)
+            Assert.False(player.Props.ContainsKey(0))
+            Native.Function.Call(Hash.SET_PED_PROP_INDEX, player, 1, 2, 0, True)
+            g.Choose(l, "Remove all Props")
+            Assert.Empty(player.Props)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheToolsWorkOnTheTargetPedUntilXIsPressed()
+        Using g As New StandInGame()
+            Dim other As Ped = World.CreatePed(New Model("a_m_y_business_01"), Game.Player.Character.Position + New Vector3(0, 1.2F, 0))
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Clothes combination helper")
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("", Keys.X))
+            g.Choose(l, "Set target ped")
+            Assert.Equal("Target ped set. Press X to finish...", Runtime.Subtitle)
+            g.Choose(l, "Variation")
+            g.Press(l, Keys.Right)
+            Assert.Equal({1, 0}, other.Components(0))
+            Assert.Empty(Game.Player.Character.Components)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ChangesThePlayerModelAndGivesBackItsProps()
+        Using g As New StandInGame()
+            Native.Function.Call(Hash.SET_PED_PROP_INDEX, Game.Player.Character, 0, 3, 1, True)
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Ped Props helper")
+            g.Typed.Enqueue("player_one")
+            g.Choose(l, "Change player model to:")
+            Assert.Equal(New Model("player_one").Hash, Game.Player.Character.Model.Hash)
+            Assert.Empty(Game.Player.Character.Props)
+            Assert.Equal("player_one", g.IniValue("FenvoVia.ini", "mname", "change_pl_model"))
+            g.Typed.Enqueue("player_zero")
+            g.Press(l, Keys.Return)
+            Assert.Equal(New Model("player_zero").Hash, Game.Player.Character.Model.Hash)
+            Assert.Equal({3, 1}, Game.Player.Character.Props(0))
+            g.Typed.Enqueue("nosuchped")
+            g.Press(l, Keys.Return)
+            Assert.Equal(New Model("player_zero").Hash, Game.Player.Character.Model.Hash)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ShowsTheControlsPressedAndSavesThePlayerPosition()
+        Using g As New StandInGame()
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Get button pressed: False")
+            Runtime.HeldKeys.Add(Keys.Space)
+            g.Run(50, l)
+            Runtime.HeldKeys.Clear()
+            Assert.Contains("INPUT_JUMP (22)", Runtime.Subtitle)
+
+            Game.Player.Character.Position = New Vector3(1.5F, 2, 0)
+            g.Choose(l, "Get player pos. and heading: False")
+            g.Run(50, l)
+            Assert.Contains("Press Ctrl + C to save in log file", g.Screen())
+            g.Typed.Enqueue("home")
+            Runtime.HeldKeys.Add(Keys.ControlKey)
+            Runtime.HeldKeys.Add(Keys.C)
+            g.Run(50, l)
+            Runtime.HeldKeys.Clear()
+            Dim saved As String = File.ReadAllText(g.ScriptFile("LorveTia_coordsaved.txt"))
+            Assert.Contains("Player pos. and heading saved: home", saved)
+            Assert.Contains("New Vector3(1.5, 2, 0)", saved)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub TheAttachHelperAttachesStepsSavesAndLoadsOffsets()
+        Using g As New StandInGame()
+            Dim barrel As Prop = World.CreateProp(New Model("prop_barrel_01a"), Ahead(6), False, False)
+            Dim car As Vehicle = World.CreateVehicle(New Model("adder"), Ahead(30) + New Vector3(20, 0, 0))
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Attach helper")
+            g.Run(100, l)
+            Assert.True(Game.Player.Character.FreezePosition)
+            g.Choose(l, "Set as ent to attach")
+            barrel.Position = Ahead(6) + New Vector3(20, 0, 0)
+            car.Position = Ahead(8)
+            g.Run(100, l)
+            g.Choose(l, "Set as ent to attach in")
+            Assert.True(barrel.IsAttachedTo(car))
+
+            g.MoveTo(l, "Change offset")
+            Runtime.HeldKeys.Add(Keys.X)
+            g.Run(30, l)
+            Runtime.HeldKeys.Clear()
+            Runtime.HeldKeys.Add(Keys.Add)
+            g.Run(100, l)
+            Runtime.HeldKeys.Clear()
+            Dim offsetX As Single = barrel.AttachOffset.X
+            Assert.True(offsetX > 0.02)
+            Runtime.HeldKeys.Add(Keys.ControlKey)
+            g.Press(l, Keys.C)
+            Runtime.HeldKeys.Clear()
+            Dim saved As String = File.ReadAllLines(g.ScriptFile("Lorvetia-Attach_info.txt")).Last()
+            Assert.EndsWith("Offset " & offsetX.ToString(Globalization.CultureInfo.InvariantCulture) & ", 0, 0   Rotation offset: 0, 0, 0", saved)
+
+            g.Choose(l, "Detach")
+            Assert.False(barrel.IsAttachedTo(car))
+            g.Choose(l, "Load attach info")
+            g.Choose(l, "Off: ")
+            Assert.True(barrel.IsAttachedTo(car))
+            Assert.Equal(System.Math.Round(offsetX, 3), System.Math.Round(barrel.AttachOffset.X, 3))
+
+            g.Choose(l, "Cancel")
+            g.Run(50, l)
+            Assert.Contains("Developer tools by PelriRia", g.Highlighted())
+            Assert.DoesNotContain("LorveTia Menu v2.0.8 by PelriRia", g.Highlighted())
+            Assert.False(Game.Player.Character.FreezePosition)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub RunsTheDayTimeFlow()
+        Using g As New StandInGame()
+            World.CurrentDayTime = New TimeSpan(12, 0, 0)
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Day time flow tool")
+            g.Typed.Enqueue("60")
+            g.Choose(l, "Change amount in seconds")
+            Assert.Equal("60", g.IniValue("FenvoVia.ini", "timeCoef", "timeFlowControl"))
+            g.Choose(l, "Enabled")
+            g.Run(300, l)
+            Assert.True(World.CurrentDayTime > New TimeSpan(12, 10, 0))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub StartsStopsAndSavesScreenEffects()
+        Using g As New StandInGame()
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Screen FX tool")
+            g.Typed.Enqueue("deathfail")
+            g.Choose(l, "Filter")
+            g.Choose(l, "DeathFailOut")
+            Assert.Contains("DeathFailOut", Runtime.ScreenEffects)
+            Runtime.HeldKeys.Add(Keys.ControlKey)
+            g.Press(l, Keys.C)
+            Runtime.HeldKeys.Clear()
+            Assert.Contains("FX name: DeathFailOut", File.ReadAllText(g.ScriptFile("Screen FX info.txt")))
+            g.Choose(l, "Stop all screen FX")
+            Assert.Empty(Runtime.ScreenEffects)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub ReportsANewErrorInTheHostLog()
+        Using g As New StandInGame()
+            Dim l As LorveTia = OpenMenu(g)
+            g.Press(l, Keys.N, ctrl:=True)
+            g.Run(100, l)
+            Threading.Thread.Sleep(1100)
+            File.WriteAllText(Path.Combine(g.Folder, "ScriptHookVDotNet.log"), "[12:00:00] [ERROR] Caught unhandled exception in script Demo:" & vbCrLf & "System.Exception: boom" & vbCrLf)
+            g.Run(3000, l)
+            Assert.Contains(g.Seen, Function(s) s.Contains("New error on SHDotNet log file"))
+            g.Press(l, Keys.I)
+            Assert.Contains("LorveTia menu detected a new ERROR on ScriptHookVDotNet log file:", g.Screen())
+            Runtime.HeldKeys.Add(Keys.Back)
+            g.Run(50, l)
+            Runtime.HeldKeys.Clear()
+            g.Run(50, l)
+            Assert.DoesNotContain("LorveTia menu detected a new ERROR on ScriptHookVDotNet log file:", g.Screen())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FadesTheScreenInAfterDeath()
+        Using g As New StandInGame()
+            Dim l As LorveTia = OpenMenu(g)
+            Game.Player.Character.Kill()
+            g.Run(500, l)
+            Assert.True(Runtime.ScreenFadedOut)
+            g.Run(6000, l)
+            Assert.True(Game.Player.Character.IsAlive)
+            Assert.False(Runtime.ScreenFadedOut)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub SavesTheWeaponHashWithANote()
         Using g As New StandInGame()
             Dim l As LorveTia = OpenDevTools(g)

@@ -543,7 +543,7 @@ Public Class THelper
         savedWeapons(modelHash) = p.Weapons.Current.Hash
     End Sub
     Public Shared Sub restorePedWeapons(p As Ped, modelHash As Integer)
-        If savedWeapons.ContainsKey(modelHash) Then Native.Function.Call(Hash.GIVE_WEAPON_TO_PED, p, CInt(savedWeapons(modelHash)), 9999, False, True)
+        If savedWeapons.ContainsKey(modelHash) Then Native.Function.Call(Hash.GIVE_WEAPON_TO_PED, p, BitConverter.ToInt32(BitConverter.GetBytes(CUInt(savedWeapons(modelHash))), 0), 9999, False, True)
     End Sub
 #End Region
 

@@ -550,10 +550,12 @@ Namespace GTA
                 Dim dir As Vector3 = seg * (1 / len)
                 For Each e As Entity In Pool.Values
                     If e Is ignoreEntity OrElse Not e.IsVisible Then Continue For
+                    Dim size As Single = System.Math.Max(1.0F, e.Model.GetDimensions().Length() / 2)
+                    ' A ray that starts inside an entity does not hit it.
+                    If e.Position.DistanceTo(source) < size Then Continue For
                     Dim d As Vector3 = e.Position - source
                     Dim t As Single = d.X * dir.X + d.Y * dir.Y + d.Z * dir.Z
                     If t < 0 OrElse t > len Then Continue For
-                    Dim size As Single = System.Math.Max(1.0F, e.Model.GetDimensions().Length() / 2)
                     If (source + dir * t).DistanceTo(e.Position) <= size + radius AndAlso t < best Then
                         best = t : bestEnt = e
                     End If
