@@ -96,10 +96,10 @@ Public Class LorveTiaTests
             Assert.Contains("Menu tips", g.Seen)
             Assert.Contains("Drones scan and shoot.", g.Seen)
             For i As Integer = 1 To 50
-                If File.Exists(Path.Combine(g.Folder, "browser.log")) Then Exit For
+                If File.Exists(Path.Combine(g.Folder, "opened.log")) Then Exit For
                 Threading.Thread.Sleep(100)
             Next
-            Assert.Equal("http://127.0.0.1/page/oblivion", File.ReadAllText(Path.Combine(g.Folder, "browser.log")).Trim())
+            Assert.Equal("http://127.0.0.1/page/oblivion", File.ReadAllText(Path.Combine(g.Folder, "opened.log")).Trim())
             Assert.Equal(2, File.ReadAllLines(g.ScriptFile("LorveTia_news.txt")).Length)
             Assert.Equal("2", g.IniValue("EvsaLin.ini", "lastNewID", "general"))
         End Using

@@ -421,6 +421,15 @@ Public Class ToolTests
             Runtime.HeldKeys.Clear()
             g.Run(50, l)
             Assert.DoesNotContain("LorveTia menu detected a new ERROR on ScriptHookVDotNet log file:", g.Screen())
+
+            File.Copy(New Uri(GetType(Browser).Assembly.CodeBase).LocalPath, Path.Combine(g.Folder, "notepad.exe"))
+            Runtime.HeldKeys.Add(Keys.ControlKey)
+            Runtime.HeldKeys.Add(Keys.L)
+            g.Run(50, l)
+            Runtime.HeldKeys.Clear()
+            Assert.Equal("Command to open Notepad sent...", Runtime.Subtitle)
+            Threading.Thread.Sleep(2000)
+            Assert.EndsWith("ScriptHookVDotNet.log", File.ReadAllText(Path.Combine(g.Folder, "opened.log")).Trim())
         End Using
     End Sub
 
