@@ -112,10 +112,7 @@ Public Class OblivionTests
             g.Press(o, Keys.N, ctrl:=True)
             Dim drone As Vehicle = Drones().Single()
             Dim start As Double = drone.Position.DistanceTo(player.Position)
-            For i As Integer = 1 To 30
-                g.Run(500, o)
-                If player.Health < player.MaxHealth Then Exit For
-            Next
+            g.RunUntil(Function() player.Health < player.MaxHealth, o)
             Assert.True(drone.Position.DistanceTo(player.Position) < start)
             Assert.True(player.Health < player.MaxHealth)
             Assert.Equal(drone.Handle, CType(player.LastDamager, Ped).CurrentVehicle.Handle)

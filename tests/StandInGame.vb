@@ -136,6 +136,14 @@ Public Class StandInGame
         End While
     End Sub
 
+    ''' <summary>Ticks the scripts until the condition holds, for 20 s at most.</summary>
+    Public Sub RunUntil(condition As Func(Of Boolean), ParamArray scripts As Script())
+        Dim until As Date = Now.AddSeconds(20)
+        While Not condition() AndAlso Now < until
+            Run(50, scripts)
+        End While
+    End Sub
+
     ''' <summary>Moves down the open menu to the item with this caption and selects it.</summary>
     Public Sub Choose(s As Script, caption As String)
         MoveTo(s, caption)

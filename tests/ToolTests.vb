@@ -195,7 +195,7 @@ Public Class ToolTests
             g.Choose(l, "Set all vehicles engine torque multi.")
             g.Choose(l, "Set all vehicles have strong axles")
             Assert.Equal("All vehicles have strong axles: True", Runtime.Subtitle)
-            g.Run(2500, l)
+            g.RunUntil(Function() cars.All(Function(c) c.StrongAxles), l)
             Assert.All(cars, Sub(c) Assert.Equal({4.0F, 5.0F}, {c.EnginePowerMultiplier, c.EngineTorqueMultiplier}))
             Assert.All(cars, Sub(c) Assert.True(c.StrongAxles))
         End Using
@@ -372,6 +372,22 @@ Public Class ToolTests
     End Sub
 
     <Fact>
+    Public Sub TheAttachHelperSpawnsAPropAndPicksABone()
+        Using g As New StandInGame()
+            Dim l As LorveTia = OpenDevTools(g)
+            g.Choose(l, "Attach helper")
+            g.Run(100, l)
+            g.Typed.Enqueue("prop_bench_01a")
+            g.Choose(l, "Spawn prop")
+            Assert.Equal("Prop created...", Runtime.Subtitle)
+            Assert.Single(World.GetAllEntities().OfType(Of Prop), Function(p) p.Model.Hash = New Model("prop_bench_01a").Hash)
+            g.Choose(l, "Set bone on dest. entity")
+            g.Choose(l, "head")
+            Assert.Contains("Set bone on dest. entity: head", g.Highlighted())
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub RunsTheDayTimeFlow()
         Using g As New StandInGame()
             World.CurrentDayTime = New TimeSpan(12, 0, 0)
@@ -399,6 +415,11 @@ Public Class ToolTests
             g.Press(l, Keys.C)
             Runtime.HeldKeys.Clear()
             Assert.Contains("FX name: DeathFailOut", File.ReadAllText(g.ScriptFile("Screen FX info.txt")))
+            g.Choose(l, "Stop actual screen FX")
+            Assert.Empty(Runtime.ScreenEffects)
+            g.Choose(l, "Loop")
+            Assert.Equal("1", g.IniValue("FenvoVia.ini", "screenFXLoop", "general"))
+            g.Choose(l, "DeathFailOut")
             g.Choose(l, "Stop all screen FX")
             Assert.Empty(Runtime.ScreenEffects)
         End Using
@@ -412,7 +433,7 @@ Public Class ToolTests
             g.Run(100, l)
             Threading.Thread.Sleep(1100)
             File.WriteAllText(Path.Combine(g.Folder, "ScriptHookVDotNet.log"), "[12:00:00] [ERROR] Caught unhandled exception in script Demo:" & vbCrLf & "System.Exception: boom" & vbCrLf)
-            g.Run(3000, l)
+            g.RunUntil(Function() g.Seen.Exists(Function(s) s.Contains("New error on SHDotNet log file")), l)
             Assert.Contains(g.Seen, Function(s) s.Contains("New error on SHDotNet log file"))
             g.Press(l, Keys.I)
             Assert.Contains("LorveTia menu detected a new ERROR on ScriptHookVDotNet log file:", g.Screen())
@@ -440,7 +461,7 @@ Public Class ToolTests
             Game.Player.Character.Kill()
             g.Run(500, l)
             Assert.True(Runtime.ScreenFadedOut)
-            g.Run(6000, l)
+            g.RunUntil(Function() Not Runtime.ScreenFadedOut, l)
             Assert.True(Game.Player.Character.IsAlive)
             Assert.False(Runtime.ScreenFadedOut)
         End Using

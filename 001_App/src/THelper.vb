@@ -311,7 +311,7 @@ Public Class THelper
     Public Shared Function getEntityBoneCoord(e As Entity, boneName As String) As Vector3
         Dim i As Integer = Native.Function.Call(Of Integer)(Hash.GET_ENTITY_BONE_INDEX_BY_NAME, e, boneName)
         If i = -1 Then Return e.Position
-        Return e.GetOffsetInWorldCoords(Vector3.Zero)
+        Return Native.Function.Call(Of Vector3)(Hash.GET_WORLD_POSITION_OF_ENTITY_BONE, e, i)
     End Function
     Public Shared Function getPedBonePos(e As Entity, boneId As Integer, offset As Vector3) As Vector3
         If isPed(e) Then Return CType(e, Ped).GetBoneCoord(CType(boneId, Bone)) + offset

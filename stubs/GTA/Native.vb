@@ -64,6 +64,7 @@ Namespace GTA.Native
         SET_ENTITY_COLLISION = &H1A9205C1B9EE827FUL
         CREATE_PED_INSIDE_VEHICLE = &H7DD959874C1FD534UL
         GET_ENTITY_BONE_INDEX_BY_NAME = &HFB71170B7E76ACBAUL
+        GET_WORLD_POSITION_OF_ENTITY_BONE = &H44A8FCB8ED227738UL
         DRAW_LINE = &H6B7256074AE34680UL
         SET_TIMECYCLE_MODIFIER = &H2C933ABF17A1DF41UL
         SET_TIMECYCLE_MODIFIER_STRENGTH = &H82E7FFCD5B2326B3UL
@@ -267,6 +268,9 @@ Namespace GTA.Native
                     Return True
                 Case Hash.GET_ENTITY_BONE_INDEX_BY_NAME
                     Return 0
+                Case Hash.GET_WORLD_POSITION_OF_ENTITY_BONE
+                    ' The stand-in's entities have no skeleton: every bone is at the entity's place.
+                    Return DirectCast(args(0).Value, Entity).Position
                 Case Hash.CREATE_PED_INSIDE_VEHICLE
                     Dim v As Vehicle = DirectCast(args(0).Value, Vehicle)
                     Dim p As Ped = World.CreatePed(New Model(I(args, 2)), v.Position)
