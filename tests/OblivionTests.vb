@@ -12,6 +12,8 @@ Public Class OblivionTests
         Call New CustomIniFile(".\scripts\FenvoVia.ini").WriteINI("menu", "display", "Oblivion")
         Threading.Thread.Sleep(1100)
         g.Tick(o)
+        ' Oblivion keeps its drones in shared lists: those of the tests before go first.
+        g.Choose(o, "Remove all drones")
         Return o
     End Function
     Private Shared Function Drones() As Vehicle()
@@ -98,8 +100,6 @@ Public Class OblivionTests
             g.Run(800, o)
             Assert.False(target.IsAlive)
             Assert.False(target.IsVisible)
-            ' Oblivion keeps its drones in shared lists: leaving the drone ends this test's flight.
-            g.Press(o, Keys.E)
         End Using
     End Sub
 
@@ -116,6 +116,20 @@ Public Class OblivionTests
             Assert.True(drone.Position.DistanceTo(player.Position) < start)
             Assert.True(player.Health < player.MaxHealth)
             Assert.Equal(drone.Handle, CType(player.LastDamager, Ped).CurrentVehicle.Handle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub AKillerDroneHuntsThePedsAround()
+        Using g As New StandInGame()
+            Dim ped As Ped = World.CreatePed(New Model("a_m_y_business_01"), New Vector3(10, 10, 0))
+            Dim o As Script = OpenDronesMenu(g)
+            g.Choose(o, "Spawn killer drone")
+            g.Press(o, Keys.N, ctrl:=True)
+            ' A killer drone looks for peds within 100 m of itself.
+            ped.Position = Drones().Single().Position + New Vector3(5, 0, -20)
+            g.RunUntil(Function() ped.Health < ped.MaxHealth, o)
+            Assert.Equal(Drones().Single().Handle, CType(ped.LastDamager, Ped).CurrentVehicle.Handle)
         End Using
     End Sub
 
@@ -141,8 +155,6 @@ Public Class OblivionTests
             Next
             Runtime.HeldKeys.Clear()
             Assert.True(Game.Player.Character.IsAttachedTo(drone))
-            g.Run(300, o)
-            g.Press(o, Keys.E)
         End Using
     End Sub
 
