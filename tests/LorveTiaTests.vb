@@ -91,7 +91,9 @@ Public Class LorveTiaTests
             g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Get news on LorveTia menu startup", Keys.Down))
             g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Oblivion drones is out", Keys.Return))
             g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Enter: Open page", Keys.Return))
-            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Get news on LorveTia menu startup", Keys.Back))
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Get news on LorveTia menu startup", Keys.Down))
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Get news on LorveTia menu startup: True", Keys.Return))
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Get news on LorveTia menu startup: False", Keys.Back))
             g.Choose(l, "NIB mods News")
             Assert.Contains("Menu tips", g.Seen)
             Assert.Contains("Drones scan and shoot.", g.Seen)
@@ -102,6 +104,7 @@ Public Class LorveTiaTests
             Assert.Equal("http://127.0.0.1/page/oblivion", File.ReadAllText(Path.Combine(g.Folder, "opened.log")).Trim())
             Assert.Equal(2, File.ReadAllLines(g.ScriptFile("LorveTia_news.txt")).Length)
             Assert.Equal("2", g.IniValue("EvsaLin.ini", "lastNewID", "general"))
+            Assert.Equal("0", g.IniValue("EvsaLin.ini", "bEnabled", "general"))
         End Using
     End Sub
 
@@ -145,6 +148,16 @@ Public Class LorveTiaTests
             g.Press(l, Keys.N, ctrl:=True)
             Threading.Thread.Sleep(500)
             g.Choose(l, "LorveTia activation")
+            Threading.Thread.Sleep(500)
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Case you aren't logged", Keys.Return))
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Waiting for login", Keys.Return))
+            g.Choose(l, "Patreon login")
+            Assert.Contains("Waiting for login, press Insert to reload scripts (or load a saved game)", g.Seen)
+            For i As Integer = 1 To 50
+                If File.Exists(Path.Combine(g.Folder, "opened.log")) Then Exit For
+                Threading.Thread.Sleep(100)
+            Next
+            Assert.Contains("/activation/login?id=LorveTiaMenu&code=", File.ReadAllText(Path.Combine(g.Folder, "opened.log")))
             Threading.Thread.Sleep(500)
             g.KeysWhileWaiting.Enqueue(Keys.Return)
             g.Choose(l, "Free day access")

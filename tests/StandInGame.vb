@@ -60,7 +60,11 @@ Public Class StandInGame
     Public ReadOnly KeysWhenShown As New Queue(Of KeyValuePair(Of String, Keys))
     Private services As Net.HttpListener
 
+    Private ReadOnly created As Date = Now
+
     Private Sub WaitFrame()
+        ' A script still waiting for a key after a minute and a half would wait forever.
+        If Now.Subtract(created).TotalSeconds > 90 Then Throw New TimeoutException("a script waits for a key the test does not press")
         Dim shown As List(Of String) = Screen()
         Seen.AddRange(shown)
         If Runtime.CurrentSubtitle() <> "" Then shown.Add(Runtime.CurrentSubtitle())
