@@ -148,6 +148,19 @@ Public Class StandInGame
         End While
     End Sub
 
+    ''' <summary>
+    ''' Starts LorveTia with the services stand-in serving these news, past its news question, and
+    ''' opens its main menu.
+    ''' </summary>
+    Public Function OpenLorveTiaMenu(ParamArray news As String()) As LorveTia
+        StartServices(news)
+        File.AppendAllLines(ScriptFile("FenvoVia.ini"), {"[general]", "EvsaLinIniCheck=0"})
+        Dim l As LorveTia = StartLorveTia()
+        Press(l, Keys.N, ctrl:=True)
+        Threading.Thread.Sleep(500)
+        Return l
+    End Function
+
     ''' <summary>Moves down the open menu to the item with this caption and selects it.</summary>
     Public Sub Choose(s As Script, caption As String)
         MoveTo(s, caption)

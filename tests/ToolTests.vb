@@ -8,17 +8,8 @@ Imports Xunit
 
 ''' <summary>The tools of LorveTia's "Spawn models" and "Dev. tools" menus, used as a player does.</summary>
 Public Class ToolTests
-    ''' <summary>Starts LorveTia and opens its main menu.</summary>
-    Private Shared Function OpenMenu(g As StandInGame) As LorveTia
-        g.StartServices()
-        File.AppendAllLines(g.ScriptFile("FenvoVia.ini"), {"[general]", "EvsaLinIniCheck=0"})
-        Dim l As LorveTia = g.StartLorveTia()
-        g.Press(l, Keys.N, ctrl:=True)
-        Threading.Thread.Sleep(500)
-        Return l
-    End Function
     Private Shared Function OpenDevTools(g As StandInGame) As LorveTia
-        Dim l As LorveTia = OpenMenu(g)
+        Dim l As LorveTia = g.OpenLorveTiaMenu()
         g.Choose(l, "Dev. tools")
         Return l
     End Function
@@ -35,7 +26,7 @@ Public Class ToolTests
     <Fact>
     Public Sub SpawnsANewModelAndSavesItsName()
         Using g As New StandInGame()
-            Dim l As LorveTia = OpenMenu(g)
+            Dim l As LorveTia = g.OpenLorveTiaMenu()
             g.Choose(l, "Spawn models")
             g.Typed.Enqueue("adder")
             g.Typed.Enqueue("My car")
@@ -54,7 +45,7 @@ Public Class ToolTests
     Public Sub RespawnsFindsAndDeletesSavedModels()
         Using g As New StandInGame()
             File.WriteAllLines(g.ScriptFile("lorvetia.spawn.txt"), {"adder|Adder", "zentorno|Fast car"})
-            Dim l As LorveTia = OpenMenu(g)
+            Dim l As LorveTia = g.OpenLorveTiaMenu()
             g.Choose(l, "Spawn models")
             g.Press(l, Keys.F)
             Assert.Contains("Fast car", g.Highlighted())
@@ -70,7 +61,7 @@ Public Class ToolTests
     Public Sub TogglesAConvertibleRoof()
         Using g As New StandInGame()
             Dim car As Vehicle = CarWithPlayerIn()
-            Dim l As LorveTia = OpenMenu(g)
+            Dim l As LorveTia = g.OpenLorveTiaMenu()
             g.Choose(l, "Spawn models")
             g.Choose(l, "Toggle convertible roof")
             Assert.Equal(VehicleRoofState.Opened, car.RoofState)
@@ -428,7 +419,7 @@ Public Class ToolTests
     <Fact>
     Public Sub ReportsANewErrorInTheHostLog()
         Using g As New StandInGame()
-            Dim l As LorveTia = OpenMenu(g)
+            Dim l As LorveTia = g.OpenLorveTiaMenu()
             g.Press(l, Keys.N, ctrl:=True)
             g.Run(100, l)
             Threading.Thread.Sleep(1100)
@@ -457,7 +448,7 @@ Public Class ToolTests
     <Fact>
     Public Sub FadesTheScreenInAfterDeath()
         Using g As New StandInGame()
-            Dim l As LorveTia = OpenMenu(g)
+            Dim l As LorveTia = g.OpenLorveTiaMenu()
             Game.Player.Character.Kill()
             g.Run(500, l)
             Assert.True(Runtime.ScreenFadedOut)
