@@ -127,7 +127,6 @@ Namespace GTA
     Public Class Camera
         Public Property Position As Vector3
         Public Property Rotation As Vector3
-        Public Property FieldOfView As Single
         Public Property Direction As Vector3
             Get
                 Dim z As Double = Rotation.Z * System.Math.PI / 180, x As Double = Rotation.X * System.Math.PI / 180

@@ -1,6 +1,6 @@
 ' Stand-in for the game scripting API's GTA.Native namespace (v2 layout): Function.Call answers by
 ' hash the natives whose result a job depends on (screen text and rectangles, ped clothes and props,
-' controls, models, screen effects and such) and records the rest in GtaStandIn.Runtime.Calls.
+' controls, models, screen effects and such) and records the rest in Function.Calls.
 Imports System.Drawing
 Imports GTA.Math
 Imports GtaStandIn

@@ -159,7 +159,6 @@ Namespace GTA
         Public Property AttachedTo As Entity
         Public Property AttachOffset As Vector3
         Public Property LastDamager As Entity
-        Public Property MissionEntity As Boolean = True
 
         Protected Sub New(model As Model, position As Vector3)
             Me.Handle = nextHandle
@@ -200,7 +199,7 @@ Namespace GTA
             If World.Pool.Remove(Handle) Then Runtime.Log("deleted " & Describe())
         End Sub
         Public Sub MarkAsNoLongerNeeded()
-            MissionEntity = False
+            Runtime.Log("released " & Describe() & " to the game")
         End Sub
         Public Function IsAttachedTo(e As Entity) As Boolean
             Return e IsNot Nothing AndAlso AttachedTo Is e
@@ -476,11 +475,6 @@ Namespace GTA
         Public Shared Function GetAllEntities() As Entity()
             Return Pool.Values.ToArray()
         End Function
-        Public Shared Function GetEntityByHandle(handle As Integer) As Entity
-            Dim e As Entity = Nothing
-            Pool.TryGetValue(handle, e)
-            Return e
-        End Function
         Private Shared Function Add(Of T As Entity)(e As T) As T
             Pool(e.Handle) = e
             Runtime.Log("created " & e.Describe() & " at " & e.Position.ToString())
@@ -500,7 +494,7 @@ Namespace GTA
             Return Add(New Prop(model, position))
         End Function
         Public Shared Function CreateCamera(position As Vector3, rotation As Vector3, fov As Single) As Camera
-            Return New Camera With {.Position = position, .Rotation = rotation, .FieldOfView = fov}
+            Return New Camera With {.Position = position, .Rotation = rotation}
         End Function
         Private Shared Function Nearby(Of T As Entity)(position As Vector3, radius As Single) As T()
             Return Pool.Values.OfType(Of T).Where(Function(e) e.Position.DistanceTo(position) <= radius).ToArray()
