@@ -121,12 +121,15 @@ Public Module Host
         Console.Out.Flush()
     End Sub
 
-    ''' <summary>One frame: show what the last frame drew, take input, deliver keys and tick the scripts that are due.</summary>
+    ''' <summary>
+    ''' One frame: show what the last frame drew, take input, deliver keys and tick the scripts that
+    ''' are due. As in the game, a key's controls are first pressed in the frame of its KeyDown.
+    ''' </summary>
     Private Sub Frame()
         CheckEnd()
         ShowChanges()
-        Runtime.BeginFrame()
         TakeInput()
+        Runtime.BeginFrame()
         For Each r As Running In scripts.ToArray()
             If r.Busy Then Continue For
             r.Busy = True
