@@ -86,7 +86,7 @@ Public Class OblivionTests
     End Sub
 
     <Fact>
-    Public Sub AMarkedPedIsShotAndDisintegrated()
+    Public Sub AnAimedPedIsScannedWithKey1AndOnceMarkedShotAndDisintegrated()
         Using g As New StandInGame()
             Dim o As Script = OpenDronesMenu(g)
             g.Choose(o, "Control a new drone")
@@ -94,12 +94,24 @@ Public Class OblivionTests
             Dim target As Ped = World.CreatePed(New Model("a_m_y_business_01"), THelper.getPlayerCamPos() + THelper.getPlayerCamDir() * 20)
             ' The drones look for peds around once a second.
             g.Run(1500, o)
+            ' The scan draws its laser lines toward the ped while key 1 is held.
+            Dim scanLine As String = "0x" & CULng(GTA.Native.Hash.DRAW_LINE).ToString("X16")
+            GTA.Native.Function.Calls.Clear()
+            g.Run(300, o)
+            Assert.DoesNotContain(GTA.Native.Function.Calls, Function(c) c.StartsWith(scanLine))
+            Runtime.HeldKeys.Add(Keys.D1)
+            g.Run(300, o)
+            Runtime.HeldKeys.Clear()
+            Assert.Contains(GTA.Native.Function.Calls, Function(c) c.StartsWith(scanLine))
+
             g.Press(o, Keys.RButton)
             g.Run(100, o)
             g.Press(o, Keys.LButton)
             g.Run(800, o)
             Assert.False(target.IsAlive)
             Assert.False(target.IsVisible)
+            ' Drones are shared by every Oblivion: the next test's must not find this one controlled.
+            g.Press(o, Keys.E)
         End Using
     End Sub
 
@@ -120,16 +132,47 @@ Public Class OblivionTests
     End Sub
 
     <Fact>
-    Public Sub AKillerDroneHuntsThePedsAround()
+    Public Sub AKillerDroneFliesToThePedsAroundAndShootsThem()
         Using g As New StandInGame()
-            Dim ped As Ped = World.CreatePed(New Model("a_m_y_business_01"), New Vector3(10, 10, 0))
+            Dim peds As Ped() = {World.CreatePed(New Model("a_m_y_business_01"), New Vector3(0, 5, 0)), World.CreatePed(New Model("a_m_y_business_01"), New Vector3(0, 5, 0))}
             Dim o As Script = OpenDronesMenu(g)
             g.Choose(o, "Spawn killer drone")
             g.Press(o, Keys.N, ctrl:=True)
-            ' A killer drone looks for peds within 100 m of itself.
-            ped.Position = Drones().Single().Position + New Vector3(5, 0, -20)
-            g.RunUntil(Function() ped.Health < ped.MaxHealth, o)
-            Assert.Equal(Drones().Single().Handle, CType(ped.LastDamager, Ped).CurrentVehicle.Handle)
+            Dim drone As Vehicle = Drones().Single()
+            Dim start As Double = drone.Position.DistanceTo(peds(0).Position)
+            g.RunUntil(Function() peds.Any(Function(p) p.Health < p.MaxHealth), o)
+            Assert.True(drone.Position.DistanceTo(peds(0).Position) < start - 20)
+            Assert.Equal(drone.Handle, CType(peds.First(Function(p) p.Health < p.MaxHealth).LastDamager, Ped).CurrentVehicle.Handle)
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub FIntoAnEnemyDroneLeavesThePlayerOnFootAndIntoAnAllyDroneTakesIt()
+        Using g As New StandInGame()
+            Dim o As Script = OpenDronesMenu(g)
+            Dim player As Ped = Game.Player.Character
+            g.Choose(o, "Spawn enemy drone")
+            Dim enemy As Vehicle = Drones().Single()
+            g.Choose(o, "Spawn ally drone")
+            g.Press(o, Keys.N, ctrl:=True)
+            Dim ally As Vehicle = Drones().Single(Function(d) d.Handle <> enemy.Handle)
+            ally.Position = New Vector3(100, 100, 0)
+            enemy.Position = New Vector3(0, 3, 0)
+            enemy.Velocity = Vector3.Zero
+            g.Press(o, Keys.F)
+            Assert.False(player.IsInVehicle())
+            Assert.Equal(Vector3.Zero, player.Position)
+
+            enemy.Position = New Vector3(-100, -100, 0)
+            ally.Position = New Vector3(0, 3, 0)
+            ally.Velocity = Vector3.Zero
+            g.Press(o, Keys.F)
+            g.Run(300, o)
+            Assert.False(player.IsInVehicle())
+            Assert.True(player.IsAttachedTo(ally))
+            g.Press(o, Keys.E)
+            g.Run(100, o)
+            Assert.False(player.IsAttachedTo(ally))
         End Using
     End Sub
 

@@ -1,7 +1,8 @@
 ' Stand-in for the DirectShowLib library: the filter graph and the interfaces TMp3Player calls.
 ' There is no sound device here, so the graph "plays" on the clock: RenderFile takes the file's
 ' duration from its WAV header, and position, run/pause/stop, rate, volume and balance are kept as
-' set. A missing or unreadable file gives a failing HRESULT.
+' set. A missing or unreadable file gives a failing HRESULT. For the speaker, the first run of a
+' rendered file writes "sound: FILE" to standard output (the host's output); a rewind and run does not.
 Imports System.IO
 
 Namespace DirectShowLib
@@ -48,6 +49,8 @@ Namespace DirectShowLib
         Public Const VFW_E_UNKNOWN_FILE_TYPE As Integer = &H80040240
 
         Private duration As Double = 0
+        Private fileName As String = ""
+        Private heard As Boolean = False
         Private basePosition As Double = 0
         Private runningSince As DateTime = DateTime.MinValue
         Private rate As Double = 1
@@ -77,6 +80,8 @@ Namespace DirectShowLib
                         ElseIf id = "data" Then
                             If bytesPerSecond <= 0 Then Return VFW_E_UNKNOWN_FILE_TYPE
                             duration = size / bytesPerSecond
+                            fileName = file.Split("\"c, "/"c).Last()
+                            heard = False
                             Return 0
                         Else
                             r.ReadBytes(size)
@@ -96,6 +101,8 @@ Namespace DirectShowLib
         End Function
         Public Function Run() As Integer Implements IMediaControl.Run
             If Not IsRunning Then runningSince = DateTime.Now
+            If Not heard Then Console.WriteLine("sound: " & fileName)
+            heard = True
             Return 0
         End Function
         Public Function Pause() As Integer Implements IMediaControl.Pause

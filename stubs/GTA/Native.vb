@@ -226,6 +226,7 @@ Namespace GTA.Native
                     Dim old As Ped = player.Character
                     Dim p As Ped = World.CreatePed(New Model(I(args, 1)), old.Position)
                     If p IsNot Nothing Then
+                        p.Position = old.Position
                         p.Heading = old.Heading
                         player.Character = p
                         old.Delete()
@@ -290,6 +291,12 @@ Namespace GTA.Native
                     Return victim IsNot Nothing AndAlso victim.LastDamager IsNot Nothing AndAlso victim.LastDamager.Equals(args(1).Value)
                 Case Hash.CLEAR_ENTITY_LAST_DAMAGE_ENTITY
                     DirectCast(args(0).Value, Entity).LastDamager = Nothing
+                Case &H23703CD154E83B88UL
+                    ' The heli mission task: the pilot (0) flies the vehicle (1) to the point (4, 5, 6) at the speed (8).
+                    Dim task As Tasks = Ped(args, 0).Task
+                    task.FlightVehicle = DirectCast(args(1).Value, Vehicle)
+                    task.FlightTarget = New Vector3(CSng(args(4).Value), CSng(args(5).Value), CSng(args(6).Value))
+                    task.FlightSpeed = CSng(args(8).Value)
                 Case Hash.GET_SOUND_ID, Hash.START_PARTICLE_FX_LOOPED_ON_ENTITY
                     nextId += 1
                     Return nextId

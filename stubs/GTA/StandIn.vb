@@ -33,7 +33,7 @@ Namespace GtaStandIn
             {Keys.W, {32, 71, 87, 232}}, {Keys.S, {33, 72, 88, 233}}, {Keys.A, {34, 63, 89, 234}}, {Keys.D, {35, 64, 90, 235}},
             {Keys.ShiftKey, {21, 61}}, {Keys.ControlKey, {36, 62}}, {Keys.Space, {22, 76}}, {Keys.E, {38, 46, 51, 86}},
             {Keys.V, {0, 80}}, {Keys.F, {23, 75}}, {Keys.R, {45, 80}}, {Keys.Q, {44}}, {Keys.Tab, {37}},
-            {Keys.LButton, {24, 69, 92}}, {Keys.RButton, {25, 68, 91}}, {Keys.G, {47, 58}}, {Keys.H, {74}}, {Keys.C, {26}}}
+            {Keys.LButton, {24, 69, 92}}, {Keys.RButton, {25, 68, 91}}, {Keys.G, {47, 58}}, {Keys.H, {74}}, {Keys.C, {26}}, {Keys.D1, {157}}}
 
         ''' <summary>Starts a frame: what was drawn is cleared and the controls take the held keys.</summary>
         Public Shared Sub BeginFrame()

@@ -255,7 +255,7 @@ Namespace GTA
 
     Public NotInheritable Class Ped
         Inherits Entity
-        Public Property Task As New Tasks()
+        Public ReadOnly Property Task As Tasks
         Public Property Weapons As New WeaponCollection()
         Public Property AlwaysKeepTask As Boolean
         Public Property BlockPermanentEvents As Boolean
@@ -268,6 +268,7 @@ Namespace GTA
         Friend Sub New(model As Model, position As Vector3)
             MyBase.New(model, position)
             Health = 200 : MaxHealth = 200
+            Task = New Tasks(Me)
         End Sub
         Public ReadOnly Property CurrentVehicle As Vehicle
             Get
@@ -379,10 +380,25 @@ Namespace GTA
         End Sub
     End Class
 
+    ''' <summary>A ped's tasks. The one carried out here is a flight: World.Move flies the vehicle to the point.</summary>
     Public Class Tasks
-        Public Sub ClearAll()
+        Private ReadOnly ped As Ped
+        Friend FlightVehicle As Vehicle
+        Friend FlightTarget As Vector3
+        Friend FlightSpeed As Single
+
+        Friend Sub New(ped As Ped)
+            Me.ped = ped
         End Sub
+        Public Sub ClearAll()
+            FlightVehicle = Nothing
+        End Sub
+        ''' <summary>As in the game, this also takes the ped out of its vehicle at once.</summary>
         Public Sub ClearAllImmediately()
+            ClearAll()
+            If ped.CurrentVehicle Is Nothing Then Return
+            Runtime.Log(ped.Describe() & " taken out of " & ped.CurrentVehicle.Describe())
+            ped.theVehicle = Nothing
         End Sub
         Public Sub Wait(duration As Integer)
         End Sub
@@ -450,6 +466,13 @@ Namespace GTA
                 player.Health = player.MaxHealth
                 Runtime.Log("player respawned")
             End If
+            ' A pilot with a flight task flies its vehicle straight to the point at the task's speed.
+            For Each p As Ped In Pool.Values.OfType(Of Ped)()
+                Dim v As Vehicle = p.Task.FlightVehicle
+                If v Is Nothing OrElse Not v.Exists() OrElse p.IsDead Then Continue For
+                Dim toTarget As Vector3 = p.Task.FlightTarget - v.Position
+                v.Velocity = If(toTarget.Length() < 1, Vector3.Zero, Vector3.Normalize(toTarget) * p.Task.FlightSpeed)
+            Next
             For Each e As Entity In Pool.Values
                 If e.AttachedTo IsNot Nothing Then
                     e.Position = e.AttachedTo.GetOffsetInWorldCoords(e.AttachOffset)
@@ -482,6 +505,10 @@ Namespace GTA
         End Function
         Public Shared Function CreatePed(model As Model, position As Vector3) As Ped
             If Not model.IsPed Then Return Nothing
+            ' Two peds can't stand in one spot: a new one is put a step beside those standing there.
+            While Pool.Values.OfType(Of Ped).Any(Function(p) p.CurrentVehicle Is Nothing AndAlso p.Position.DistanceTo(position) < 0.5)
+                position.X += 1
+            End While
             Return Add(New Ped(model, position))
         End Function
         Public Shared Function CreateVehicle(model As Model, position As Vector3) As Vehicle
