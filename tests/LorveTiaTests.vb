@@ -96,6 +96,7 @@ Public Class LorveTiaTests
             Assert.Equal("http://127.0.0.1/page/oblivion", File.ReadAllText(Path.Combine(g.Folder, "opened.log")).Trim())
             Assert.Equal(2, File.ReadAllLines(g.ScriptFile("LorveTia_news.txt")).Length)
             Assert.Equal("2", g.IniValue("EvsaLin.ini", "lastNewID", "general"))
+            Assert.Equal("2", g.IniValue("EvsaLin.ini", "lastNewShowID", "general"))
             Assert.Equal("0", g.IniValue("EvsaLin.ini", "bEnabled", "general"))
         End Using
     End Sub
@@ -116,13 +117,29 @@ Public Class LorveTiaTests
     End Sub
 
     <Fact>
-    Public Sub WithTheNewsServiceDownTheCaptionStaysAsItIs()
+    Public Sub WithTheNewsServiceDownOrFailingTheCaptionStaysAndTheCachedNewsAreListed()
         Using g As New StandInGame()
+            File.WriteAllLines(g.ScriptFile("LorveTia_news.txt"), {"9;Old news"})
             g.PointServicesAt("http://127.0.0.1:9/")
             WriteIni(g, "[general]", "EvsaLinIniCheck=0")
             Dim l As LorveTia = g.StartLorveTia()
             g.Press(l, Keys.N, ctrl:=True)
             Assert.Contains("NIB mods News", g.Highlighted())
+            Threading.Thread.Sleep(500)
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Old news", Keys.Back))
+            g.Choose(l, "NIB mods News")
+            Assert.Contains("Old news", g.Seen)
+            Assert.Equal({"9;Old news"}, File.ReadAllLines(g.ScriptFile("LorveTia_news.txt")))
+
+            ' A service that answers with an error.
+            g.StartServices(News)
+            Call New CustomIniFile(".\scripts\EvsaLin.ini").WriteINI("newsServiceUrl", "general", g.IniValue("EvsaLin.ini", "newsServiceUrl", "general").Replace("checkNews", "unknown"))
+            g.Seen.Clear()
+            g.KeysWhenShown.Enqueue(New KeyValuePair(Of String, Keys)("Old news", Keys.Back))
+            g.Press(l, Keys.N, ctrl:=True)
+            Threading.Thread.Sleep(500)
+            g.Choose(l, "NIB mods News")
+            Assert.Contains("Old news", g.Seen)
         End Using
     End Sub
 

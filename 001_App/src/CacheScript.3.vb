@@ -95,9 +95,9 @@ Partial Public Class CacheScript
                     ' PlayerName holds the whole text of the last parsed file, so an unchanged
                     ' file is not parsed again.
                     If Not (PlayerName <> "" AndAlso PlayerName = text) Then
-                        ' Only the last marker in the file is parsed.
+                        ' Only the last marker in the file is parsed; -1 means there is none.
                         Dim errorStart As Integer = text.LastIndexOf(Texts.ErrorMarker, StringComparison.CurrentCultureIgnoreCase)
-                        If (errorStart > 0) Then
+                        If (errorStart >= 0) Then
                             Dim currentLine As String = ""
                             Dim currentChar As String = ""
                             WarningMessages.Clear()
@@ -106,9 +106,8 @@ Partial Public Class CacheScript
                             LogMessages.Clear()
                             LogMessages.Add(Texts.ErrorHeader)
                             LogMessages.Add("")
-                            ' The loop reads from the last marker onward, but it stops before the
-                            ' final character.
-                            Do While (errorStart < text.Length - 1)
+                            ' The loop reads from the last marker to the end of the text.
+                            Do While (errorStart < text.Length)
                                 currentChar = CStr(text(errorStart))
                                 ' A line ends when it reaches 90 characters or meets any other
                                 ' character, such as a line break or a symbol. That character is
@@ -124,6 +123,8 @@ Partial Public Class CacheScript
 
                                 errorStart += 1
                             Loop
+                            ' The last line may end with the file, with no character after it.
+                            If currentLine.Trim() <> "" Then LogMessages.Add(currentLine)
 
                             ' More than the header and blank line means at least one error line
                             ' was kept. Only then is the file remembered and the sound played.
@@ -177,7 +178,7 @@ Partial Public Class CacheScript
 
         If (raycast.DitHitEntity) Then
             hitOffset = raycast.HitEntity.GetOffsetFromWorldCoords(raycast.HitCoords)
-            THelper.draw3dText(output, raycast.HitCoords, Nothing, Nothing, True, True, 0.3, 0)
+            THelper.draw3dText(hitOffset.ToString(), raycast.HitCoords, Nothing, Nothing, True, True, 0.3, 0)
         End If
 
         If (THelper._iskeyPressed(Keys.C) AndAlso THelper._iskeyPressed(Keys.ControlKey)) Then

@@ -150,7 +150,7 @@ Public Class LorveTia : Inherits Script
     Dim sScreenFXFilter As String = ""
     Dim sScreenFXActual As String = ""
     Dim sScreenFXSelected As String = ""
-    Dim hkScreenFXTime As Short = 1000
+    Dim hkScreenFXTime As Integer = 1000
     Dim bScreenFXLoop As Boolean = False
     ''' <summary>
     ''' These two fields carry the delayed FX restart between UpdateHoldTimeScreenFX and
@@ -391,7 +391,7 @@ Public Class LorveTia : Inherits Script
             'ScreenFX tool
             sScreenFXFilter = tc.settingsGetString("screenFXFilter", "general", sScreenFXFilter, True).Trim.ToLower
             ' The stored value must fit in a Short, or CShort throws here.
-            hkScreenFXTime = CShort(tc.settingsGetInt32("screenFXTime", "general", hkScreenFXTime, True))
+            hkScreenFXTime = tc.settingsGetInt32("screenFXTime", "general", hkScreenFXTime, True)
             bScreenFXLoop = (tc.settingsGetString("screenFXLoop", "general", "0", True) = "1")
 
             mScreenFXMenu = New TMenu("Screen FX tool")
@@ -1309,8 +1309,7 @@ Public Class LorveTia : Inherits Script
                     tc.WriteINI("screenFXFilter", "general", sScreenFXFilter)
                     loadScreenFXMenu()
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd screenFXTime" Then
-                    ' The input must fit in a Short (-32768 to 32767). CShort throws otherwise.
-                    hkScreenFXTime = CShort(mScreenFXMenu.getUserInp_Integer(hkScreenFXTime, "Set the new value for screenFXTime...", CStr(hkScreenFXTime), 20))
+                    hkScreenFXTime = mScreenFXMenu.getUserInp_Integer(hkScreenFXTime, "Set the new value for screenFXTime...", CStr(hkScreenFXTime), 20)
 
                     UI.ShowSubtitle("Reseting the screen FX with new params", 5000)
                     mScreenFXMenu.selectedItem.value = CStr(hkScreenFXTime)
@@ -1536,6 +1535,7 @@ Public Class LorveTia : Inherits Script
                 End If
             End While
             mLoadEntityAttachInfoMenu.addItem("close", "Close", "", -1)
+            voaStream.Close()
             ' The menus switch only after the whole file is read. A missing file leaves the attach
             ' helper open and unchanged.
             mAttachHelper.closeMenu()
@@ -2235,9 +2235,8 @@ Public Class LorveTia : Inherits Script
                     If sShHDNLogContent = "" OrElse sShHDNLogContent <> voaLogContent Then
 
                         Dim voaPosError As Integer = voaLogContent.LastIndexOf("[error]", StringComparison.CurrentCultureIgnoreCase)
-                        ' A "[error]" at position 0 gives 0, which is not above 0, so it is not
-                        ' reported.
-                        If voaPosError > 0 Then
+                        ' -1 means no "[error]"; one at the very start of the file is at 0.
+                        If voaPosError >= 0 Then
                             Dim voaSingleLogLine As String = ""
                             Dim voaSingleLogChar As String = ""
 
@@ -2253,7 +2252,7 @@ Public Class LorveTia : Inherits Script
                             ' lines. Spaces, letters, digits and punctuation are kept. Any other
                             ' character, such as a line break, tab or symbol, ends the current
                             ' line and is dropped.
-                            While voaPosError < voaLogContent.Length - 1
+                            While voaPosError < voaLogContent.Length
 
                                 voaSingleLogChar = voaLogContent(voaPosError)
                                 ' A line is also closed at 90 characters, and the character that
@@ -2269,6 +2268,8 @@ Public Class LorveTia : Inherits Script
                                 End If
                                 voaPosError = voaPosError + 1
                             End While
+                            ' The last line may end with the file, with no character after it.
+                            If voaSingleLogLine.Trim() <> "" Then tInformationBoxInfo.Add(voaSingleLogLine)
                             ' More than 2 means at least one text line was extracted after the
                             ' heading and the blank line. Otherwise both boxes are cleared and no
                             ' sound plays.
@@ -2325,7 +2326,7 @@ Public Class LorveTia : Inherits Script
 
             If volResult.DitHitEntity Then
                 targetEntPosOffset = volResult.HitEntity.GetOffsetFromWorldCoords(volResult.HitCoords)
-                THelper.draw3dText(targetDispInfo, volResult.HitCoords, Nothing, Nothing, True, True, 0.3, 0)
+                THelper.draw3dText(targetEntPosOffset.ToString(), volResult.HitCoords, Nothing, Nothing, True, True, 0.3, 0)
             End If
 
             If THelper._iskeyPressed(Keys.C) AndAlso THelper._iskeyPressed(Keys.ControlKey) Then

@@ -141,7 +141,7 @@ Public Class TEvsaLin
             Script.Wait(5)
         End While
         UI.ShowSubtitle("loading...", 100)
-        If ClientResult.StartsWith("Error") Then Return Nothing
+        If ClientResult.StartsWith("Error") OrElse ClientResult.StartsWith("timeout") Then Return Nothing
         Dim l As New List(Of String)
         ' Records are separated by "{". A record with exactly two ";" fields updates lastNewID, so
         ' the last such record in the response decides the saved value.
@@ -341,13 +341,14 @@ Public Class TEvsaLin
             If bLogin Then
                 loadLastShowIDConfig()
                 newNews = getNewsList()
-                For Each s As String In newNews
+                ' Nothing when the service failed: the cached news are listed, and nothing is saved.
+                For Each s As String In If(newNews, New List(Of String))
                     If Not lNews.Contains(s) Then lNews.Add(s)
                 Next
                 saveOldNews(newNews)
 
                 ' Walks backwards so the most recently appended items appear at the top.
-                ' lastNewShowID ends up as the id of lNews(0), the last one visited.
+                ' lastNewShowID is the id of the newest item, the first one visited.
                 For x As Integer = lNews.Count - 1 To 0 Step -1
                     Dim sln As String = lNews(x)
                     Dim line() As String = sln.Split(";")
@@ -362,14 +363,15 @@ Public Class TEvsaLin
                             msg = msg.Substring(0, msg.IndexOf("|"))
                         End If
                         nmDLL.addItem(id, msg.Substring(0, System.Math.Min(50, msg.Length)) & more, "", -1)
-                        ' id is a String assigned to an Integer field. A non-numeric id throws,
-                        ' and the outer Catch shows the error.
-                        lastNewShowID = id
+                        ' id is a String assigned to an Integer field. A non-numeric newest id
+                        ' throws, and the outer Catch shows the error.
+                        If x = lNews.Count - 1 Then lastNewShowID = id
                     End If
                 Next
                 nmDLL.addItem("bEnabled", "Get news on LorveTia menu startup: ", bEnabled, -1).textColor = Color.FromArgb(255, 154, 232, 255)
                 saveLastShowIDConfig()
-                If nmDLL.menuOnScreen.itens.Count = 0 Then
+                ' The toggle item alone means there are no news.
+                If nmDLL.menuOnScreen.itens.Count = 1 Then
                     THelper.showMessage("No news to show now :)", "LorveTia News", False, "Ok", True)
                     Exit Sub
                 End If
@@ -426,11 +428,13 @@ Public Class TEvsaLin
 
     Dim bWebClientWorking As Boolean = False
     Dim ClientResult As String = ""
+    Dim wcWaitedFor As WebClient = Nothing
     Private Sub wClientDownloadString(p As String, h As WebHeaderCollection)
         ' Preset to "timeout". The completion handler only overwrites it on success, so a failed,
         ' cancelled or late download leaves "timeout" in ClientResult.
         ClientResult = "timeout"
         Dim wc As New WebClient()
+        wcWaitedFor = wc
         AddHandler wc.DownloadStringCompleted, AddressOf wc_DownloadStringCompleted
         wc.Headers = h
         wc.DownloadStringAsync(New Uri(p))
@@ -438,7 +442,7 @@ Public Class TEvsaLin
     End Sub
 
     Private Sub wc_DownloadStringCompleted(sender As Object, e As DownloadStringCompletedEventArgs)
-        If Not (e.Cancelled OrElse e.Error IsNot Nothing) Then
+        If sender Is wcWaitedFor AndAlso Not (e.Cancelled OrElse e.Error IsNot Nothing) Then
             Dim s As String = e.Result
             bWebClientWorking = True
             ClientResult = s
@@ -455,6 +459,7 @@ Public Class TEvsaLin
             Script.Wait(5)
         End While
         bWebClientWorking = False
+        wcWaitedFor = Nothing
         UI.ShowSubtitle("LorveTia News working...", 10)
         Return ClientResult
     End Function

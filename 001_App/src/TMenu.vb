@@ -112,10 +112,11 @@ Public Class TMenu
             End If
 
             ' The search branch does not return. The same key still reaches the navigation checks
-            ' below, so Back both trims the search text and closes the menu.
+            ' below, so Back both trims the search text and closes the menu. Only the letter and
+            ' top-row digit keys type: the codes from NumPad0 up also read as letters.
             If bSearchOnKeypress Then
                 Dim ch As Char = ChrW(e)
-                If Char.IsLetter(ch) OrElse Char.IsNumber(ch) Then
+                If e < Keys.NumPad0 AndAlso (Char.IsLetter(ch) OrElse Char.IsNumber(ch)) Then
                     searchText += ch
                     Dim found As Boolean = False
                     searchText = searchText.ToLower
@@ -159,6 +160,8 @@ Public Class TMenu
                 Return menuResult.navigate
             ElseIf e = Keys.Return OrElse e = Keys.NumPad5 Then
                 ' After "close" is handled, the item's answerMode is still returned to the caller.
+                ' An empty page has no item to select.
+                If selectedItem() Is Nothing Then Return menuResult.none
                 If selectedItem().name = "close" Then
                     closeMenu()
                     If Not topMenu Is Nothing Then
@@ -323,7 +326,8 @@ Public Class TMenu
     End Sub
     Public Sub showMenu()
         Native.Function.Call(CType(&H88CBB5CEB96B7BD2UL, Hash), Game.Player.Character, 0, 0)
-        menuOnScreen.index = lastIndex
+        ' A saved index past the end of a list rebuilt shorter starts at 0, as in selectedItem.
+        menuOnScreen.index = If(lastIndex < menuOnScreen.itens.Count, lastIndex, 0)
         ' With several pages, index 0 and the last index hold the ">>>" and "<<<" items, so the
         ' resumed selection is moved off them. With 6 items, 0 becomes 1 and 5 becomes 4. Min and
         ' Max keep the result inside a one- or two-item page.
@@ -485,12 +489,14 @@ Public Class TMenu
         End Sub
     End Class
     Public Sub Clear()
-        ' Leaves a single empty page that is both shown and filled, and drops all fixed items.
+        ' Leaves a single empty page that is both shown and filled, and drops all fixed items and
+        ' the page label.
         menuOnScreen = New TMenuOnScreen(sMenuTitle)
         lastMenuOnScreenCreated = menuOnScreen
         menus.Clear()
         menus.Add(menuOnScreen)
         fixedMenuItens.Clear()
+        pageText = ""
     End Sub
     Private Sub drawControllerHint()
         Dim x As Double = 0.84
@@ -794,10 +800,10 @@ Public Class TMenu
     End Sub
     Public Function addItem(sName As String, sCaption As String, Optional sValue As String = "", Optional index As Integer = -1) As TMenuItem
         ' A new page starts when this page, plus the item being added, plus every fixed item,
-        ' reaches maxItensOnScreen exactly. For example, with 35 and 2 fixed items, a page holding
-        ' 32 items rolls over before the 33rd is added. The fixed items are copied onto the new
-        ' page first, so they lead each later page.
-        If lastMenuOnScreenCreated.itens.Count + 1 + fixedMenuItens.Count = maxItensOnScreen Then
+        ' reaches maxItensOnScreen, or passes it when a fixed item came after the items. For
+        ' example, with 35 and 2 fixed items, a page holding 32 items rolls over before the 33rd is
+        ' added. The fixed items are copied onto the new page first, so they lead each later page.
+        If lastMenuOnScreenCreated.itens.Count + 1 + fixedMenuItens.Count >= maxItensOnScreen Then
             lastMenuOnScreenCreated = New TMenuOnScreen(sMenuTitle)
             menus.Add(lastMenuOnScreenCreated)
             If menus.Count > 1 Then

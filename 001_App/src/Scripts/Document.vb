@@ -107,8 +107,8 @@ Namespace Scripts
             If prompt <> "" Then
                 DirectoryHelper.ShowText(prompt)
             End If
-            ' The title is passed both as the window title and as the default text.
-            Dim input As String = Game.GetUserInput(CType(title, WindowTitle), title, maxLength)
+            ' The title is passed as the default text.
+            Dim input As String = Game.GetUserInput(title, maxLength)
             Dim parsed As Integer
             ' Input that is empty, non-numeric or outside the Int32 range returns the caller's
             ' value unchanged. For example, "12" gives 12 and "abc" gives value.

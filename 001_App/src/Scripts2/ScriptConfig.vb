@@ -126,7 +126,7 @@ Namespace Scripts2
                         ' Each file costs a 250 pause before loading, so 20 files take at least 5
                         ' seconds.
                         Pause.Invoke(250, Pause.Sleep)
-                        If Not FileNames.Contains(pFolder & PathText.Invoke(file, PathText.FileName)) Then
+                        If Not FileNames.Contains(PathText.Invoke(file, PathText.FileName)) Then
                             LoadFile(file)
                         End If
                     Catch ex As Exception
@@ -500,11 +500,12 @@ Namespace Scripts2
                         Next
                     Else
                         ' Reuse assumes part.Model was set by an earlier Spawn without
-                        ' pReuseProps. Each existing prop is detached and dropped, and a new one
+                        ' pReuseProps. Each existing prop is detached and deleted, and a new one
                         ' is created from that model.
                         For Each part In Parts
                             If PedQuery.Invoke(CType(part.Entity, GTA.Entity), PedQuery.Exists) Then
                                 PlayerSetter.Invoke(part.Entity, PlayerSetter.Detach)
+                                PlayerSetter.Invoke(part.Entity, PlayerSetter.Delete)
                                 part.Entity = Nothing
                             End If
                             part.Entity = PropFactory.Invoke(part.Model, PositionFactory.Invoke(15.0, 15.0, True, PositionFactory.NearPlayer), False, False, PropFactory.CreateProp)
@@ -775,7 +776,8 @@ Namespace Scripts2
                     Throw New Exception(Localizer.Text(109612, Localizer.TextTableKey))
                 End If
                 settings = New ScriptNamespace.ScriptHandle(CStr(Category), "")
-                Logger.Invoke(settings, Localizer.Text(18792, Localizer.TextTableKey), Localizer.Text(142, Localizer.TextTableKey), CStr(Name), Logger.WriteString)
+                ' An empty Name is the marker LoadFile read, and is written back as that marker.
+                Logger.Invoke(settings, Localizer.Text(18792, Localizer.TextTableKey), Localizer.Text(142, Localizer.TextTableKey), If(CStr(Name) = "", Localizer.Text(19230, Localizer.TextTableKey), CStr(Name)), Logger.WriteString)
                 ' SourcePath is written under the same key LoadFile reads as the second
                 ' constructor argument.
                 Logger.Invoke(settings, Localizer.Text(18780, Localizer.TextTableKey), Localizer.Text(142, Localizer.TextTableKey), CStr(SourcePath), Logger.WriteString)

@@ -177,17 +177,16 @@ Partial Public Class ScriptHost
                 ' game clock.
                 _isCancelled = True
                 _checkpointTime = GameClock.GetTime(GameClock.Target)
-                _members.Add(New CrowdAgent(Me, actor))
-                ' This looks up the agent again instead of using the new instance. It takes the
-                ' first matching agent in _members, which may be one added earlier.
+                ' A ped keeps one agent: an agent added earlier for it takes the flag.
+                If FindMember(actor) Is Nothing Then _members.Add(New CrowdAgent(Me, actor))
                 FindMember(actor).IncludeCivilians = True
             End If
             Return FindMember(actor)
         End Function
 
         Public Function RemoveMember(actor As Ped) As CrowdAgent
-            ' Only HostileModels is checked here, so a ped that already has an agent from
-            ' AddMember gets a second agent.
+            ' Only HostileModels is checked here. A ped that already has an agent from AddMember
+            ' keeps that one agent, which takes the flag too.
             If Not HostileModels.Contains(ControlOps.GetId(actor, ControlOps.Target)) Then
                 HostileModels.Add(ControlOps.GetId(actor, ControlOps.Target))
                 _removedIds.Add(ControlOps.GetId(actor, ControlOps.Target))
@@ -196,7 +195,7 @@ Partial Public Class ScriptHost
                 End If
                 _isCancelled = True
                 _checkpointTime = GameClock.GetTime(GameClock.Target)
-                _members.Add(New CrowdAgent(Me, actor))
+                If FindMember(actor) Is Nothing Then _members.Add(New CrowdAgent(Me, actor))
                 FindMember(actor).IncludeAllies = True
             End If
             Return FindMember(actor)
@@ -211,8 +210,8 @@ Partial Public Class ScriptHost
                 End If
                 _isCancelled = True
                 _checkpointTime = GameClock.GetTime(GameClock.Target)
-                ' Unlike AddMember and RemoveMember, no Include flag is set on the new agent.
-                _members.Add(New CrowdAgent(Me, actor))
+                ' Unlike AddMember and RemoveMember, no Include flag is set on the agent.
+                If FindMember(actor) Is Nothing Then _members.Add(New CrowdAgent(Me, actor))
             End If
             Return FindMember(actor)
         End Function

@@ -77,8 +77,9 @@ Namespace App.Data
                 ' no menu entry.
                 If newIObj._isVisible Then
                     ' The entry key joins the ID, the localized text 19048 and the section. The
-                    ' entry's label is the lowercased name.
-                    newIObj._binding = ElementSearcher.AddElement(_owner, id & Localizer.GetText(19048, Localizer.TextTableKey) & sect, LCase(name), CStr(defaultValue), -1, True, Nothing, False)
+                    ' entry's label is the lowercased name. CStr cannot convert a vector, so a
+                    ' vector's own text is shown.
+                    newIObj._binding = ElementSearcher.AddElement(_owner, id & Localizer.GetText(19048, Localizer.TextTableKey) & sect, LCase(name), If(TypeOf defaultValue Is Vector3, defaultValue.ToString(), CStr(defaultValue)), -1, True, Nothing, False)
                     CType(newIObj._binding, Document.DescriptionElement).IsHovered = True
                     CType(newIObj._binding, Document.DescriptionElement).Icon = newIObj
                 End If

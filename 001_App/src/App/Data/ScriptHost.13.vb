@@ -77,13 +77,13 @@ Namespace App.Data
                         Target = PedVehicle.GetVehicle(DirectCast(Target, Ped), PedVehicle.Current)
                     End If
 
-                    ' Example: with RadiusScale 2 a target 350 units from the player keeps scale 2
-                    ' and a 400 limit, but at 250 units the scale drops to 1.0 and the limit
-                    ' becomes 200, so it counts as out of range.
+                    ' Example: with RadiusScale 2 a target 250 units from the player keeps scale 2
+                    ' and a 400 limit, but at 350 units the scale drops to 1.0 and the limit
+                    ' becomes 200, so it counts as out of range. A dead target always gets 1.0.
                     Dim targetScale As Double = RadiusScale
                     Dim anchorScale As Double = AngleWeight
                     If PedQuery.Check(DirectCast(Target, Entity), PedQuery.Exists) AndAlso
-                       (EntityDistance.Measure(Target, EntityDistance.FromPlayer) < 300 OrElse
+                       (EntityDistance.Measure(Target, EntityDistance.FromPlayer) > 300 OrElse
                         Not PedQuery.Check(DirectCast(Target, Entity), PedQuery.IsAlive)) Then
                         targetScale = 1.0
                         anchorScale = 1.0

@@ -12,7 +12,8 @@ Namespace App.Data
                     End If
                     Dim candidates As New List(Of CrowdAgent)
                     For Each agent In DirectCast(Me._owner, CrowdState)._members
-                        If (Me.IncludeCivilians AndAlso agent.IncludeAllies) OrElse (Me.IncludeAllies AndAlso agent.IncludeCivilians) Then
+                        ' An agent with both flags would match itself here.
+                        If agent IsNot Me AndAlso ((Me.IncludeCivilians AndAlso agent.IncludeAllies) OrElse (Me.IncludeAllies AndAlso agent.IncludeCivilians)) Then
                             candidates.Add(agent)
                         End If
                     Next

@@ -101,14 +101,14 @@ Partial Public Class ScriptHost
         Return result
     End Function
 
-    Public Sub SetVolume(value As Double)
+    Public Sub SetBalance(value As Double)
         Try
             DirectCast(Source, IBasicAudio).put_Balance(CInt(value * CDouble(_ticksPerSecond)))
         Catch ex As Exception
         End Try
     End Sub
 
-    Public Sub SetBalance(value As Double)
+    Public Sub SetVolume(value As Double)
         Try
             ' Skips the write when the value is within 0.0001 of what GetVolume reports.
             Dim changed As Boolean = Math.Abs(GetVolume() - value) > 0.0001

@@ -123,9 +123,9 @@ Namespace App.Data
                         For index As Integer = CountPeds(_nearbyPeds) - 1 To 0 Step -1
                             Dim dropPed As Boolean
                             ' Peds that are not human, or are over 50 from the leader, are
-                            ' removed. Of those, ones nearer than 5 are kept aside in closePeds. A
-                            ' ped over 50 away cannot also be under 5 away, so only non-human peds
-                            ' reach closePeds.
+                            ' removed. Of those, human ones nearer than 5 would be kept aside in
+                            ' closePeds; a human dropped here is over 50 away, so none is, and the
+                            ' human-only filter holds.
                             If Not ModelChecks.Invoke(_nearbyPeds(index), ModelChecks.IsHuman) Then
                                 dropPed = True
                             Else
@@ -134,7 +134,7 @@ Namespace App.Data
                             End If
                             If dropPed Then
                                 position = PositionUtil.Invoke(_nearbyPeds(index), PositionUtil.Position)
-                                If DistanceMath.Invoke(position, PositionUtil.Invoke(Leader, PositionUtil.Position), DistanceMath.DistanceTo) < 5.0F Then
+                                If ModelChecks.Invoke(_nearbyPeds(index), ModelChecks.IsHuman) AndAlso DistanceMath.Invoke(position, PositionUtil.Invoke(Leader, PositionUtil.Position), DistanceMath.DistanceTo) < 5.0F Then
                                     closePeds.Add(_nearbyPeds(index))
                                 End If
                                 RemovePedAt(_nearbyPeds, index)
