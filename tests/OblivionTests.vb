@@ -211,6 +211,10 @@ Public Class OblivionTests
             Assert.Contains("Drone invasion: True", g.Highlighted())
             g.Press(o, Keys.Return)
             Assert.Equal("Drone invasion canceled...", Runtime.Subtitle)
+            ' Each drone goes down: it explodes and its pilot dies.
+            g.RunUntil(Function() Runtime.Events.Where(Function(e) e.StartsWith("exploded vehicle")).Count() = 3, o)
+            Assert.Equal(3, Runtime.Events.Where(Function(e) e.StartsWith("exploded vehicle")).Count())
+            Assert.All(Drones(), Sub(d) Assert.False(d.IsAlive))
         End Using
     End Sub
 

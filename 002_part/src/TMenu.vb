@@ -114,9 +114,10 @@ Public Class TMenu
         If bMenuOn = True Then
             If bSearchOnKeypress Then
                 ' ChrW maps the key code straight to a character. Letter keys give uppercase A-Z
-                ' and top-row digit keys give 0-9, and the text is lowered before matching.
+                ' and top-row digit keys give 0-9, and the text is lowered before matching. The
+                ' codes from NumPad0 up also read as letters, so they do not type.
                 Dim c As Char = ChrW(e)
-                If Char.IsLetter(c) = True OrElse Char.IsNumber(c) Then
+                If e < Keys.NumPad0 AndAlso (Char.IsLetter(c) = True OrElse Char.IsNumber(c)) Then
                     stringUserInput &= c
                     Dim found As Boolean = False
                     stringUserInput = stringUserInput.ToLower()
@@ -161,6 +162,8 @@ Public Class TMenu
                     Return menuResult.navigate
                 Else
                     If e = Keys.Enter OrElse e = Keys.NumPad5 Then
+                        ' An empty page has no item to select.
+                        If selectedItem() Is Nothing Then Return menuResult.none
                         If selectedItem().name = "close" Then
                             closeMenu()
                             If (Not topMenu Is Nothing) Then topMenu.showMenu()
@@ -338,7 +341,8 @@ Public Class TMenu
     End Sub
     Public Sub showMenu()
         Native.Function.Call(CType(&H88CBB5CEB96B7BD2UL, Hash), Game.Player.Character, 0, 0)
-        menuOnScreen.index = iLastIndex
+        ' A saved index past the end of a list rebuilt shorter starts at 0, as in selectedItem.
+        menuOnScreen.index = If(iLastIndex < menuOnScreen.itens.Count, iLastIndex, 0)
         If menus.Count > 1 Then
             ' On a multi-page menu, row 0 and the last row hold the page-flip items, so a restored
             ' index on either is moved one row inward. Min and Max keep it valid on pages with one
@@ -380,12 +384,13 @@ Public Class TMenu
 
     Public Sub Clear()
         ' This leaves one empty page titled sMenuTitle, both shown and filled next, and also drops
-        ' the fixed items.
+        ' the fixed items and the page label.
         menuOnScreen = New TMenuOnScreen(sMenuTitle) 'clear old
         lastMenuOnScreenCreated = menuOnScreen
         menus.Clear()
         menus.Add(menuOnScreen)
         fixedMenuItens.Clear()
+        sMenuIndex = ""
     End Sub
 
     Private Sub drawHelp()
@@ -682,10 +687,10 @@ Public Class TMenu
 
     Public Function addItem(ByVal sName As String, ByVal sCaption As String, Optional ByVal sValue As String = "", Optional ByVal index As Integer = -1) As TMenuItem
         ' A new page starts when the current page, plus this item, plus the fixed items reaches
-        ' exactly maxItensOnScreen. Example: with 35 and 2 fixed items, a page holding 32 items is
-        ' closed, and this item goes to a fresh page that first receives copies of the fixed
-        ' items.
-        If (lastMenuOnScreenCreated.itens.Count + 1 + fixedMenuItens.Count) = maxItensOnScreen Then 'place the fixed itens in the end of the menu or in each subsequent menus
+        ' maxItensOnScreen, or passes it when a fixed item came after the items. Example: with 35
+        ' and 2 fixed items, a page holding 32 items is closed, and this item goes to a fresh page
+        ' that first receives copies of the fixed items.
+        If (lastMenuOnScreenCreated.itens.Count + 1 + fixedMenuItens.Count) >= maxItensOnScreen Then 'place the fixed itens in the end of the menu or in each subsequent menus
             lastMenuOnScreenCreated = New TMenuOnScreen(sMenuTitle)
             menus.Add(lastMenuOnScreenCreated)
             If menus.Count > 1 Then

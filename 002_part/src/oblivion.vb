@@ -202,8 +202,9 @@ Partial Public Class Oblivion
                     Next
                     GTA.UI.ShowSubtitle("Drone invasion started...")
                 Else
+                    '   each drone still in the world goes down as if shot: it falls, explodes and is removed
                     For Each invasionDrone As TDrone In droneInvasionDrones
-                        invasionDrone.droneHealth = 0
+                        If THelper.Exists(invasionDrone.drone) Then invasionDrone.changeHealth(-invasionDrone.droneHealth)
                     Next
                     droneInvasionDrones.Clear()
                     GTA.UI.ShowSubtitle("Drone invasion canceled...")
@@ -1231,7 +1232,7 @@ Partial Public Class Oblivion
         Private formationOffset2 As Vector3 = Vector3.RelativeRight * 8.0F
         Private formationOffset0 As Vector3 = Vector3.Zero
         Private turnSpeed As Double = 1
-        Private Shared bullets As List(Of TBullet) = New List(Of TBullet)
+        Private bullets As List(Of TBullet) = New List(Of TBullet)
 
         Public Sub New(ByVal pDrone As Vehicle)
             Dim extraVeh As Vehicle
@@ -1529,7 +1530,7 @@ Partial Public Class Oblivion
             yawChange = THelper.headingDiff(lastHeading, drone.Heading) * 10
             lastHeading = drone.Heading
             speedCoef = System.Math.Min(1.0F, drone.Velocity.Length() / 30.0F)
-            rollTarget = 0
+            rollTarget = rollAngle
             If rollTarget > 45 Then
                 rollTarget = 45
             ElseIf rollTarget < -45 Then
@@ -1760,7 +1761,7 @@ Partial Public Class Oblivion
             Next
         End Sub
 
-        Private Sub changeHealth(ByVal pAmount As Double)
+        Friend Sub changeHealth(ByVal pAmount As Double)
             Dim newHealth As Double = droneHealth + pAmount
             Dim fxType As Byte
             Dim emptyVector As Vector3
@@ -1821,8 +1822,9 @@ Partial Public Class Oblivion
                     Catch
                     End Try
                 Next
-                drone.PetrolTankHealth = 1000
-                drone.EngineHealth = 1000
+                '   the damage state set above stays: tank below 20, engine below 50
+                If droneHealth >= 20 Then drone.PetrolTankHealth = 1000
+                If droneHealth >= 50 Then drone.EngineHealth = 1000
                 drone.Health = 1000
                 drone.IsInvincible = True
             End If
@@ -1909,7 +1911,7 @@ Partial Public Class Oblivion
                         targetHeading = THelper.directionToHeading(Vector3.Normalize(rayResult.HitEntity.Velocity))
                         droneHeading = THelper.directionToHeading(Vector3.Normalize(drone.Velocity))
                         headingA = targetHeading
-                        headingB = targetHeading
+                        headingB = droneHeading
                         damage = drone.Velocity.Length() / 200.0F * System.Math.Max(0, (360 - System.Math.Abs(headingA - headingB)) / 360)
                     Else
                         If drone.Velocity.Length() > 10.0F Then
@@ -2007,7 +2009,7 @@ Partial Public Class Oblivion
                 vipExists = THelper.Exists(ent_vip)
                 If targetIsDrone AndAlso Not THelper.Exists(ent_tempTarget) Then targetIsDrone = False
 
-                For Each aEnt As Entity In nearbyPeds
+                For Each aEnt As Entity In sortedPeds
                     Try
                         If THelper.Exists(aEnt) AndAlso aEnt.Handle <> drone.Handle AndAlso Not THelper.entityIs(aEnt, ent_vip) AndAlso Not THelper.entityIs(aEnt, pilot) AndAlso aEnt.IsAlive AndAlso THelper.hasEntClearLOSToEnt(pilot, aEnt, 17) Then
                             If aEnt.Position.DistanceTo(drone.Position) > 75 OrElse (THelper.Exists(ent_vip) AndAlso drone.Position.DistanceTo(ent_vip.Position) > 100) OrElse (THelper.Exists(ent_vip) AndAlso aEnt.Position.DistanceTo(ent_vip.Position) > 100) Then
@@ -2385,14 +2387,15 @@ Partial Public Class Oblivion
                     shotTimer = Now
                     If Not bDisableShootSound Then THelper.play3DSound(MainDirectory & "Sounds\singleShot.wav", drone, False, 0.45, 150, False)
                     playShotSound("Pimp_Gunshot_Mic", "CAR_STEAL_2_SOUNDSET")
-                    If gunSide = 1 OrElse shootingTargets Then
+                    Dim firstGunSide As Boolean = gunSide = 1
+                    If firstGunSide OrElse shootingTargets Then
                         gunSide = 2
                         If Not drone.IsDoorBroken(VehicleDoor.BackLeftDoor) Then
                             fireWeapon1d(drone.Position + shootDir * CSng(shootDist))
                             fireWeapon1b(drone.Position + shootDir * CSng(shootDist))
                         End If
                     End If
-                    If gunSide = 2 OrElse shootingTargets Then
+                    If Not firstGunSide OrElse shootingTargets Then
                         gunSide = 1
                         If Not drone.IsDoorBroken(VehicleDoor.BackRightDoor) Then
                             fireWeapon1a(drone.Position + shootDir * CSng(shootDist))
@@ -2746,14 +2749,14 @@ Partial Public Class Oblivion
                     fxList.Add(THelper.ptfx_startOnEntity(ownerDrone.drone, "veh_exhaust_spacecraft", "core", ownerDrone.drone.GetOffsetFromWorldCoords(pos), Vector3.Zero, 0.2, 10))
                 End If
                 creationTime = Now
-                bullets.Add(Me)
+                ownerDrone.bullets.Add(Me)
             End Sub
 
             Public Sub tick()
                 Dim distCoef As Double = pos.DistanceTo(THelper.getPlayerCamPos()) / 150.0F
                 If distCoef > 1 OrElse Now.Subtract(creationTime).TotalMilliseconds > 500 Then
                     stopFX()
-                    bullets.Remove(Me)
+                    ownerDrone.bullets.Remove(Me)
                 Else
                     pos += dir * 7.0F
                     For c As Short = 0 To CShort(fxList.Count - 1)
