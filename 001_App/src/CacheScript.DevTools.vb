@@ -197,7 +197,7 @@ Partial Public Class CacheScript
 
                         If IsLocked Then
                             ' Calls the native with this vehicle and the IsReady flag.
-                            Native.Function.Call(CType(10588190813215531055UL, Hash), vehi, IsReady)
+                            Native.Function.Call(Hash.SET_VEHICLE_HAS_STRONG_AXLES, vehi, IsReady)
                         End If
                     End If
                 Catch

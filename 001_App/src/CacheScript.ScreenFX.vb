@@ -42,9 +42,9 @@ Partial Public Class CacheScript
         If Not QuinaryObject.GetSelectedItem().name.StartsWith(Texts.HeaderPrefix) Then Footer = QuinaryObject.GetSelectedItem().name
         If Not Footer = "" Then
             If Not Description = "" Then
-                Native.Function.Call(CType(472459433978216675L, Hash), Description)
+                Native.Function.Call(Hash._STOP_SCREEN_EFFECT, Description)
             End If
-            Native.Function.Call(CType(2451857716230485796L, Hash), Footer, Priority, IsOverlay)
+            Native.Function.Call(Hash._START_SCREEN_EFFECT, Footer, Priority, IsOverlay)
             ShowSubtitle(Texts.AppliedMessage + Footer, 5000)
             ' Remembers the applied name, so the next apply passes it first and the menu rebuild
             ' can reselect it.

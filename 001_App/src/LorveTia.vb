@@ -987,7 +987,7 @@ Public Class LorveTia : Inherits Script
         ElseIf mPedPropsMTMenu.bMenuOn Then
             If mPedPropsMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
                 If mPedPropsMTMenu.selectedItem.name = "prop_remove" Then
-                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(CType(3104849037912428105UL, Hash), p, sClothesPropsValue, 0, 0) Then
+                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, sClothesPropsValue, 0, 0) Then
                         Native.Function.Call(Hash.CLEAR_PED_PROP, p, sClothesPropsValue)
                         UI.ShowSubtitle("Prop removed")
                     End If
@@ -1062,12 +1062,12 @@ Public Class LorveTia : Inherits Script
                 ' are applied to the ped.
                 If mPedPropsMTMenu.selectedItem.name <> "prop_component" Then
                     Dim voaProp As TUserClothesVarTex_C = Props_comp_var_data(sClothesPropsValue)
-                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(CType(3104849037912428105UL, Hash), p, voaProp.component, voaProp.getVar.ID, voaProp.getVar.texIndex) Then
+                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, voaProp.component, voaProp.getVar.ID, voaProp.getVar.texIndex) Then
                         UI.ShowSubtitle("", 5000)
                         Native.Function.Call(Hash.SET_PED_PROP_INDEX, p, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex, True)
                         ' After applying, the same check runs again. A failure leaves the prop on
                         ' and reports "invalid but set".
-                        If Not Native.Function.Call(Of Boolean)(CType(3104849037912428105UL, Hash), p, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex) Then
+                        If Not Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex) Then
                             UI.ShowSubtitle("Prop invalid but set (c: " & Props_comp_var_data(sClothesPropsValue).component & ", v: " & Props_comp_var_data(sClothesPropsValue).getVar.ID & ", t:" & Props_comp_var_data(sClothesPropsValue).getVar.texIndex & ")", 5000)
                         End If
                     Else

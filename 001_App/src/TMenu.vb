@@ -344,7 +344,7 @@ Public Class TMenu
         If col = Nothing Then
             col = Color.Black
         End If
-        Native.Function.Call(CType(&H3A618A217E5154F0UL, Hash), xPerc, yPerc, wPerc, hPerc, col.R, col.G, col.B, col.A)
+        Native.Function.Call(Hash.DRAW_RECT, xPerc, yPerc, wPerc, hPerc, col.R, col.G, col.B, col.A)
     End Sub
     ''' <summary>
     ''' Returns a line count, not the lines. The wrapping here must match drawText so callers can
@@ -449,9 +449,9 @@ Public Class TMenu
         Dim lineNumber As Double = 0
         For Each line As String In allLines
             ' Text settings are reapplied before every line, not once per call.
-            Native.Function.Call(CType(&H66E0276CC5F6B9DAUL, Hash), font)
+            Native.Function.Call(Hash.SET_TEXT_FONT, font)
             Native.Function.Call(CType(&H7C837F9A01C34C9UL, Hash), 0.0, sizeCoef)
-            Native.Function.Call(CType(&HBE6B23FFA53FB442UL, Hash), col.R, col.G, col.B, col.A)
+            Native.Function.Call(Hash.SET_TEXT_COLOUR, col.R, col.G, col.B, col.A)
             Native.Function.Call(CType(&HC02F4DBFB51D988BUL, Hash), centered)
             If dropShadow Then
                 Native.Function.Call(CType(&H465C84BC39F1C351UL, Hash), 1, 1, 1, 1, 1)
@@ -459,9 +459,9 @@ Public Class TMenu
                 Native.Function.Call(CType(&H465C84BC39F1C351UL, Hash), 0, 0, 0, 0, 0)
             End If
             Native.Function.Call(CType(&H441603240D202FA6UL, Hash), 0, 0, 0, 0, 0)
-            Native.Function.Call(CType(&H25FBB336DF1804CBUL, Hash), "STRING")
-            Native.Function.Call(CType(&H6C188BE134E074AAUL, Hash), line)
-            Native.Function.Call(CType(&HCD015E5BB0D96A57UL, Hash), xPerc, yPerc + lineNumber)
+            Native.Function.Call(Hash._SET_TEXT_ENTRY, "STRING")
+            Native.Function.Call(Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, line)
+            Native.Function.Call(Hash._DRAW_TEXT, xPerc, yPerc + lineNumber)
             ' Line spacing follows text size. At 0.3 each line sits 0.021 below the previous one.
             lineNumber += sizeCoef * 0.07
         Next

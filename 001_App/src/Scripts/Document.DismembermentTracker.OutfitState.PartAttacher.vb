@@ -80,14 +80,14 @@ Namespace Scripts
                                 RagdollHelper.Start(PrimaryPed, -1, -1, CType(-666, ConfigHost.AnimationTasks.TRagdollType), True, True, False)
                                 ' The same four calls run twice, each on the secondary ped before
                                 ' the primary, with the value setter between the two passes.
-                                [Function].Call(CType(8823625181532992711UL, Hash), SecondaryPed)
-                                [Function].Call(CType(8823625181532992711UL, Hash), PrimaryPed)
+                                [Function].Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, SecondaryPed)
+                                [Function].Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, PrimaryPed)
                                 [Function].Call(CType(7818360706947881051UL, Hash), SecondaryPed, "")
                                 [Function].Call(CType(7818360706947881051UL, Hash), PrimaryPed, "")
                                 EntityValues.SetPrimaryValue(SecondaryPed, -1)
                                 EntityValues.SetPrimaryValue(PrimaryPed, -1)
-                                [Function].Call(CType(8823625181532992711UL, Hash), SecondaryPed)
-                                [Function].Call(CType(8823625181532992711UL, Hash), PrimaryPed)
+                                [Function].Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, SecondaryPed)
+                                [Function].Call(Hash.STOP_CURRENT_PLAYING_AMBIENT_SPEECH, PrimaryPed)
                                 [Function].Call(CType(7818360706947881051UL, Hash), SecondaryPed, "")
                                 [Function].Call(CType(7818360706947881051UL, Hash), PrimaryPed, "")
                                 ' Both peds are scheduled with the same 10000 value.
@@ -142,7 +142,7 @@ Namespace Scripts
                             VehicleFlags.SetFlag(TargetPed, False)
                             EntityValues.SetSecondaryValue(TargetPed, 0)
                             [Function].Call(Of Ped)(CType(16812735942556757402UL, Hash), SourcePed, TargetPed)
-                            [Function].Call(CType(12223926206249021672UL, Hash), TargetPed, True)
+                            [Function].Call(Hash.DISABLE_PED_PAIN_AUDIO, TargetPed, True)
                             Dim PropModel As New Model(780047980)
                             PropModel.Request()
                             PropEntity = World.CreateProp(PropModel, SpawnHelper.FindPosition(15.0, 15.0, True), False, False)

@@ -17,7 +17,7 @@ Namespace Scripts
                         Return False
                     End If
 
-                    NativeCaller.gru(CType(14810779206492172038UL, Hash), New InputArgument() {EntityRef.gvz(character, EntityRef.gvy)}, NativeCaller.grt)
+                    NativeCaller.gru(Hash.CLEAR_ALL_PED_PROPS, New InputArgument() {EntityRef.gvz(character, EntityRef.gvy)}, NativeCaller.grt)
                     acx.jiy(Me, ControlOps.gqs(character, ControlOps.gqa), 31086, 56604, acx.jis)
 
                     ' The record is created only after both calls above have returned, so an

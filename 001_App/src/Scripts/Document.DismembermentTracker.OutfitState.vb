@@ -82,8 +82,8 @@ Partial Public Class Document
                                 isTarget = ModelChecks.gih(foundPed, ModelChecks.ghx) OrElse ControlOps.gqs(foundPed, ControlOps.gqd) >= 0
                                 If isTarget Then
                                     mu.hfm(foundPed, 2000, 2000, CType(-666, ConfigHost.AnimationTasks.TRagdollType), True, True, False, mu.hfl)
-                                    NativeCaller.gru(CType(12223926206249021672UL, Hash), New InputArgument() {EntityRef.gvz(foundPed, EntityRef.gvy), IntArgs.grs(1, IntArgs.grr)}, NativeCaller.grt)
-                                    NativeCaller.gru(CType(11341426432931849171UL, Hash), New InputArgument() {EntityRef.gvz(foundPed, EntityRef.gvy), IntArgs.grs(1, IntArgs.grr)}, NativeCaller.grt)
+                                    NativeCaller.gru(Hash.DISABLE_PED_PAIN_AUDIO, New InputArgument() {EntityRef.gvz(foundPed, EntityRef.gvy), IntArgs.grs(1, IntArgs.grr)}, NativeCaller.grt)
+                                    NativeCaller.gru(Hash.STOP_PED_SPEAKING, New InputArgument() {EntityRef.gvz(foundPed, EntityRef.gvy), IntArgs.grs(1, IntArgs.grr)}, NativeCaller.grt)
                                     NativeCaller.gru(CType(13312289524232936207UL, Hash), New InputArgument() {EntityRef.gvz(foundPed, EntityRef.gvy)}, NativeCaller.grt)
                                     BlipControl.hed(foundPed, BlipControl.hdo)
                                 End If
@@ -215,7 +215,7 @@ Partial Public Class Document
                 ' Exits before the native call and acx.jiy, so a rejected ped gets neither.
                 If PedTargeting.hrn(Me, ped, PedTargeting.hrk) Then Return False
 
-                NativeCaller.gru(CType(14810779206492172038UL, Hash), New InputArgument() {EntityRef.gvz(ped, EntityRef.gvy)}, NativeCaller.grt)
+                NativeCaller.gru(Hash.CLEAR_ALL_PED_PROPS, New InputArgument() {EntityRef.gvz(ped, EntityRef.gvy)}, NativeCaller.grt)
                 acx.jiy(Me, ControlOps.gqs(ped, ControlOps.gqa), 31086, 56604, acx.jis)
 
                 Dim record As New PartSequencer(ped, Me)

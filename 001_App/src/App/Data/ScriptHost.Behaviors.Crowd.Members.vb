@@ -22,7 +22,7 @@ Namespace App.Data
 
                     End If
 
-                    NativeCaller.gru(CType(14810779206492172038UL, Hash), New InputArgument() {EntityRef.gvz(target, EntityRef.gvy)}, NativeCaller.grt)
+                    NativeCaller.gru(Hash.CLEAR_ALL_PED_PROPS, New InputArgument() {EntityRef.gvz(target, EntityRef.gvy)}, NativeCaller.grt)
                     acx.jiy(Me, ControlOps.gqs(target, ControlOps.gqa), 31086, 56604, acx.jit)
 
                     Dim entry As New PedEntry(target, Me)
@@ -43,7 +43,7 @@ Namespace App.Data
 
                     End If
 
-                    NativeCaller.gru(CType(14810779206492172038UL, Hash), New InputArgument() {EntityRef.gvz(target, EntityRef.gvy)}, NativeCaller.grt)
+                    NativeCaller.gru(Hash.CLEAR_ALL_PED_PROPS, New InputArgument() {EntityRef.gvz(target, EntityRef.gvy)}, NativeCaller.grt)
                     acx.jiy(Me, ControlOps.gqs(target, ControlOps.gqa), 31086, 56604, acx.jit)
 
                     Dim entry As New PedEntry(target, Me)
