@@ -359,7 +359,7 @@ Public Class TMenu
     Public Shared Sub drawRect(ByVal xPerc As Double, ByVal yPerc As Double, ByVal wPerc As Double, ByVal hPerc As Double, ByVal col As Drawing.Color)
         ' A Nothing colour arrives as the default Color and is drawn black.
         If col = Nothing Then col = Color.Black
-        Native.Function.Call(CType(&H3A618A217E5154F0UL, Hash), xPerc, yPerc, wPerc, hPerc, CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
+        Native.Function.Call(Hash.DRAW_RECT, xPerc, yPerc, wPerc, hPerc, CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
     End Sub
 
     ''' <summary>
@@ -367,9 +367,9 @@ Public Class TMenu
     ''' </summary>
     Public Shared Sub drawText(ByVal sText As String, ByVal xPerc As Double, ByVal yPerc As Double, Optional ByVal col As Drawing.Color = Nothing, Optional ByVal centered As Boolean = False, Optional ByVal dropShadow As Boolean = True, Optional ByVal sizeCoef As Double = 0.3, Optional ByVal font As Short = 0)
         If col = Nothing Then col = Color.White
-        Native.Function.Call(CType(&H66E0276CC5F6B9DAUL, Hash), CInt(font))
+        Native.Function.Call(Hash.SET_TEXT_FONT, CInt(font))
         Native.Function.Call(CType(&H7C837F9A01C34C9UL, Hash), 0.0, CDbl(sizeCoef))
-        Native.Function.Call(CType(&HBE6B23FFA53FB442UL, Hash), CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
+        Native.Function.Call(Hash.SET_TEXT_COLOUR, CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
         Native.Function.Call(CType(&HC02F4DBFB51D988BUL, Hash), CBool(centered))
         If dropShadow Then
             Native.Function.Call(CType(&H465C84BC39F1C351UL, Hash), 1, 1, 1, 1, 1)
@@ -377,9 +377,9 @@ Public Class TMenu
             Native.Function.Call(CType(&H465C84BC39F1C351UL, Hash), 0, 0, 0, 0, 0)
         End If
         Native.Function.Call(CType(&H441603240D202FA6UL, Hash), 0, 0, 0, 0, 0)
-        Native.Function.Call(CType(&H25FBB336DF1804CBUL, Hash), "STRING")
-        Native.Function.Call(CType(&H6C188BE134E074AAUL, Hash), sText)
-        Native.Function.Call(CType(&HCD015E5BB0D96A57UL, Hash), xPerc, yPerc)
+        Native.Function.Call(Hash._SET_TEXT_ENTRY, "STRING")
+        Native.Function.Call(Hash.ADD_TEXT_COMPONENT_SUBSTRING_PLAYER_NAME, sText)
+        Native.Function.Call(Hash._DRAW_TEXT, xPerc, yPerc)
     End Sub
 
     Public Sub Clear()

@@ -441,7 +441,7 @@ Partial Public Class Oblivion
                 If controlCamActive Then
                     controlCamActive = False
                     THelper.clearTimeCycle()
-                    [Function].Call(CType(472459433978216675UL, Hash), "HeistCelebPass")
+                    [Function].Call(Hash._STOP_SCREEN_EFFECT, "HeistCelebPass")
                 End If
             Else
                 THelper.camInitialDir = THelper.RotationToDirection(currentRCDrone.drone.Rotation)
@@ -732,7 +732,7 @@ Partial Public Class Oblivion
             If THelper.isButtonJustPressed(THelper.controls.INPUT_NEXT_CAMERA, False) Then
                 camMode += 1
                 THelper.clearTimeCycle()
-                [Function].Call(CType(472459433978216675UL, Hash), "HeistCelebPass")
+                [Function].Call(Hash._STOP_SCREEN_EFFECT, "HeistCelebPass")
                 If camMode > 3 Then camMode = 1
                 If camMode <> 1 Then
                     THelper.camForcedDir = Vector3.Zero
@@ -2326,7 +2326,7 @@ Partial Public Class Oblivion
 
         Private Sub disintegrate(ByVal pPed As Ped)
             Dim pedPos As Vector3 = pPed.Position
-            [Function].Call(CType(15932040156801233669UL, Hash), pedPos.X, pedPos.Y, pedPos.Z, 5.0)
+            [Function].Call(Hash.REMOVE_PARTICLE_FX_IN_RANGE, pedPos.X, pedPos.Y, pedPos.Z, 5.0)
             THelper.ptfx_triggerOnEntity(pPed, "ent_brk_sparking_wires_sp", "core", Vector3.RelativeTop * 0.5F, Vector3.Zero, 1, 1)
             THelper.ptfx_triggerOnEntity(pPed, "ent_brk_sparking_wires_sp", "core", Vector3.Zero, Vector3.Zero, 2, 1)
             THelper.ptfx_setAlpha(-1, 10)
