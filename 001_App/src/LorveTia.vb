@@ -91,9 +91,9 @@ Public Class LorveTia : Inherits Script
 
 #Region "Information box info vars"
     Dim bCheckForSHDNMonitor As Boolean = True
-    Dim sShHDNLogContent As String = ""
-    Dim sShHDNLogFilename As String = ""
-    Dim dtSnDLogFile As Date
+    Dim sSHDNLogContent As String = ""
+    Dim sSHDNLogFilename As String = ""
+    Dim dtSHDNLogFile As Date
     Dim bLoadingSHDNFiles As Boolean = True
     Dim tInformationBoxInfo As New List(Of String)
     Dim tInformationBoxError As New List(Of String)
@@ -132,32 +132,32 @@ Public Class LorveTia : Inherits Script
 
 #Region "Vehicle color tool vars"
     Dim mVehColorToolMenu As TMenu
-    Dim cVtae_pColor As VehicleColor = VehicleColor.MetallicBlack
-    Dim cVtae_sColor As VehicleColor = VehicleColor.MetallicBlack
-    Dim cVtae_cpColor As Color
-    Dim cVtae_csColor As Color
-    Dim cVetae_PEColor As VehicleColor = VehicleColor.MetallicBlack
-    Dim cVetae_RimColor As VehicleColor = VehicleColor.MetallicBlack
-    Dim cVetae_TrimColor As VehicleColor = VehicleColor.MetallicBlack
-    Dim cVetae_TireSmokeColor As Color
+    Dim vehColorTool_pColor As VehicleColor = VehicleColor.MetallicBlack
+    Dim vehColorTool_sColor As VehicleColor = VehicleColor.MetallicBlack
+    Dim vehColorTool_cpColor As Color
+    Dim vehColorTool_csColor As Color
+    Dim vehColorTool_PEColor As VehicleColor = VehicleColor.MetallicBlack
+    Dim vehColorTool_RimColor As VehicleColor = VehicleColor.MetallicBlack
+    Dim vehColorTool_TrimColor As VehicleColor = VehicleColor.MetallicBlack
+    Dim vehColorTool_TireSmokeColor As Color
     Dim vehColorTool_target As Vehicle = Nothing
     Dim vehColorTool_lastTarget As Vehicle = Nothing
 #End Region
 
 #Region "Screen FX vars"
-    Dim screeFXList_GTAV As New List(Of String)
+    Dim screenFXList_GTAV As New List(Of String)
     Dim screenFXListIndex As Integer = 0
     Dim sScreenFXFilter As String = ""
     Dim sScreenFXActual As String = ""
     Dim sScreenFXSelected As String = ""
-    Dim hkScreenFXTime As Integer = 1000
+    Dim screenFXTime As Integer = 1000
     Dim bScreenFXLoop As Boolean = False
     ''' <summary>
     ''' These two fields carry the delayed FX restart between UpdateHoldTimeScreenFX and
     ''' handleScreenFX.
     ''' </summary>
-    Dim hold_screenFXNaN As Date
-    Dim hold_screenFXX As Boolean = False
+    Dim hold_screenFXTime As Date
+    Dim hold_screenFXPending As Boolean = False
 #End Region
 
     ''' <summary>
@@ -288,14 +288,14 @@ Public Class LorveTia : Inherits Script
             mVehColorToolMenu = New TMenu("Vehicle colors tool (W.I.P.)")
             mVehColorToolMenu.topMenu = mDevMTMenu
 
-            mVehColorToolMenu.addItem("veCTool_pColor", "Primary color: ", CStr(CInt(cVtae_pColor)), -1).answerMode = TMenu.menuResult.valuesInc
-            mVehColorToolMenu.addItem("veCTool_sColor", "Secondary color: ", CStr(CInt(cVtae_sColor)), -1).answerMode = TMenu.menuResult.valuesInc
+            mVehColorToolMenu.addItem("veCTool_pColor", "Primary color: ", CStr(CInt(vehColorTool_pColor)), -1).answerMode = TMenu.menuResult.valuesInc
+            mVehColorToolMenu.addItem("veCTool_sColor", "Secondary color: ", CStr(CInt(vehColorTool_sColor)), -1).answerMode = TMenu.menuResult.valuesInc
             mVehColorToolMenu.addItem("clearcpColor", "Clear Custom Primary color", "", -1)
             mVehColorToolMenu.addItem("clearcsColor", "Clear Custom Secondary color", "", -1)
 
-            mVehColorToolMenu.addItem("veCTool_PearlescentColor", "Pearlescent color: ", CStr(CInt(cVetae_PEColor)), -1).answerMode = TMenu.menuResult.valuesInc
-            mVehColorToolMenu.addItem("veCTool_RimColor", "Rim color: ", CStr(CInt(cVetae_RimColor)), -1).answerMode = TMenu.menuResult.valuesInc
-            mVehColorToolMenu.addItem("veCTool_TrimColor", "Trim color: ", CStr(CInt(cVetae_TrimColor)), -1).answerMode = TMenu.menuResult.valuesInc
+            mVehColorToolMenu.addItem("veCTool_PearlescentColor", "Pearlescent color: ", CStr(CInt(vehColorTool_PEColor)), -1).answerMode = TMenu.menuResult.valuesInc
+            mVehColorToolMenu.addItem("veCTool_RimColor", "Rim color: ", CStr(CInt(vehColorTool_RimColor)), -1).answerMode = TMenu.menuResult.valuesInc
+            mVehColorToolMenu.addItem("veCTool_TrimColor", "Trim color: ", CStr(CInt(vehColorTool_TrimColor)), -1).answerMode = TMenu.menuResult.valuesInc
 
             mVehColorToolMenu.addItem("fix", "Fix vehicle", "", -1)
             mVehColorToolMenu.addItem("close", "Close", "", -1)
@@ -390,8 +390,7 @@ Public Class LorveTia : Inherits Script
 
             'ScreenFX tool
             sScreenFXFilter = tc.settingsGetString("screenFXFilter", "general", sScreenFXFilter, True).Trim.ToLower
-            ' The stored value must fit in a Short, or CShort throws here.
-            hkScreenFXTime = tc.settingsGetInt32("screenFXTime", "general", hkScreenFXTime, True)
+            screenFXTime = tc.settingsGetInt32("screenFXTime", "general", screenFXTime, True)
             bScreenFXLoop = (tc.settingsGetString("screenFXLoop", "general", "0", True) = "1")
 
             mScreenFXMenu = New TMenu("Screen FX tool")
@@ -782,7 +781,7 @@ Public Class LorveTia : Inherits Script
                 Dim voaAns As TMenu.menuResult = mVehColorToolMenu.keyDown(pKey)
                 If voaAns = TMenu.menuResult.selectItem Then
                     If mVehColorToolMenu.selectedItem.name = "veCTool_pColor" Then
-                        changeVehColor(cVtae_pColor, 1)
+                        changeVehColor(vehColorTool_pColor, 1)
                     ElseIf mVehColorToolMenu.selectedItem.name = "clearcpColor" Then
                         clearCustomPrimaryColor()
                     ElseIf mVehColorToolMenu.selectedItem.name = "clearcsColor" Then
@@ -794,7 +793,7 @@ Public Class LorveTia : Inherits Script
                             vehColorTool_target.ApplyForce(Vector3.WorldUp * 1.5F)
                         End If
                     ElseIf mVehColorToolMenu.selectedItem.name = "veCTool_sColor" Then
-                        changeVehColor(cVtae_sColor, 1)
+                        changeVehColor(vehColorTool_sColor, 1)
                     End If
                 ElseIf voaAns = TMenu.menuResult.valuesDec Then
                     changeSelectedVehColor(-1)
@@ -1309,12 +1308,12 @@ Public Class LorveTia : Inherits Script
                     tc.WriteINI("screenFXFilter", "general", sScreenFXFilter)
                     loadScreenFXMenu()
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd screenFXTime" Then
-                    hkScreenFXTime = mScreenFXMenu.getUserInp_Integer(hkScreenFXTime, "Set the new value for screenFXTime...", CStr(hkScreenFXTime), 20)
+                    screenFXTime = mScreenFXMenu.getUserInp_Integer(screenFXTime, "Set the new value for screenFXTime...", CStr(screenFXTime), 20)
 
                     UI.ShowSubtitle("Reseting the screen FX with new params", 5000)
-                    mScreenFXMenu.selectedItem.value = CStr(hkScreenFXTime)
+                    mScreenFXMenu.selectedItem.value = CStr(screenFXTime)
 
-                    tc.WriteINI("screenFXTime", "general", CStr(hkScreenFXTime))
+                    tc.WriteINI("screenFXTime", "general", CStr(screenFXTime))
                     UpdateHoldTimeScreenFX()
 
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd screenFXLoop" Then
@@ -2138,13 +2137,13 @@ Public Class LorveTia : Inherits Script
     Private Sub handleSHDNLogMonitor()
         If Not bCheckForSHDNMonitor Then Exit Sub
 
-        If sShHDNLogFilename <> "" Then
+        If sSHDNLogFilename <> "" Then
             ' Ctrl+L opens the log of the last report in Notepad. It works only after a report has
             ' been made.
             If THelper._iskeyPressed(Keys.ControlKey) AndAlso THelper._iskeyPressed(Keys.L) Then
                 UI.ShowSubtitle("Opening Notepad...", 1000)
                 Script.Wait(500)
-                Process.Start("notepad.exe", """" & sShHDNLogFilename & """")
+                Process.Start("notepad.exe", """" & sSHDNLogFilename & """")
                 Script.Wait(1000)
                 UI.ShowSubtitle("Command to open Notepad sent...", 5000)
             End If
@@ -2200,17 +2199,17 @@ Public Class LorveTia : Inherits Script
             ' later do.
             If bLoadingSHDNFiles Then
                 bLoadingSHDNFiles = False
-                dtSnDLogFile = Now
+                dtSHDNLogFile = Now
             End If
 
             For Each LogFile In LogFiles
                 Try
                     Dim voaFileInfo As New FileInfo(LogFile)
 
-                    ' dtSnDLogFile only moves forward, so after the loop voaLogFileName is the
+                    ' dtSHDNLogFile only moves forward, so after the loop voaLogFileName is the
                     ' most recently written log that is newer than the last one seen.
-                    If voaFileInfo.LastWriteTime > dtSnDLogFile Then
-                        dtSnDLogFile = voaFileInfo.LastWriteTime
+                    If voaFileInfo.LastWriteTime > dtSHDNLogFile Then
+                        dtSHDNLogFile = voaFileInfo.LastWriteTime
                         voaLogFileName = voaFileInfo.FullName
                         bFileDateChanged = True
                     End If
@@ -2231,8 +2230,8 @@ Public Class LorveTia : Inherits Script
                 Try
                     Dim voaLogContent As String = voaStream.ReadToEnd()
                     ' The same content is reported only once. Content is stored in
-                    ' sShHDNLogContent only when a report is actually made.
-                    If sShHDNLogContent = "" OrElse sShHDNLogContent <> voaLogContent Then
+                    ' sSHDNLogContent only when a report is actually made.
+                    If sSHDNLogContent = "" OrElse sSHDNLogContent <> voaLogContent Then
 
                         Dim voaPosError As Integer = voaLogContent.LastIndexOf("[error]", StringComparison.CurrentCultureIgnoreCase)
                         ' -1 means no "[error]"; one at the very start of the file is at 0.
@@ -2274,8 +2273,8 @@ Public Class LorveTia : Inherits Script
                             ' heading and the blank line. Otherwise both boxes are cleared and no
                             ' sound plays.
                             If tInformationBoxInfo.Count > 2 Then
-                                sShHDNLogContent = voaLogContent
-                                sShHDNLogFilename = voaLogFileName
+                                sSHDNLogContent = voaLogContent
+                                sSHDNLogFilename = voaLogFileName
                                 tInformationBoxInfo.Add("")
                                 tInformationBoxInfo.Add("Press BACKSPACE to close this message.")
                                 tInformationBoxInfo.Add("")
@@ -2498,11 +2497,11 @@ Public Class LorveTia : Inherits Script
     ''' </summary>
     Private Sub changeSelectedVehColor(ByVal pInc As Short)
         Select Case mVehColorToolMenu.selectedItem.name
-            Case "veCTool_sColor" : changeVehColor(cVtae_sColor, pInc)
-            Case "veCTool_PearlescentColor" : changeVehColor(cVetae_PEColor, pInc)
-            Case "veCTool_RimColor" : changeVehColor(cVetae_RimColor, pInc)
-            Case "veCTool_TrimColor" : changeVehColor(cVetae_TrimColor, pInc)
-            Case Else : changeVehColor(cVtae_pColor, pInc)
+            Case "veCTool_sColor" : changeVehColor(vehColorTool_sColor, pInc)
+            Case "veCTool_PearlescentColor" : changeVehColor(vehColorTool_PEColor, pInc)
+            Case "veCTool_RimColor" : changeVehColor(vehColorTool_RimColor, pInc)
+            Case "veCTool_TrimColor" : changeVehColor(vehColorTool_TrimColor, pInc)
+            Case Else : changeVehColor(vehColorTool_pColor, pInc)
         End Select
     End Sub
 
@@ -2539,19 +2538,19 @@ Public Class LorveTia : Inherits Script
                 If mRefCounter Mod 50 = 0 Then
                     If Not THelper.Exists(vehColorTool_lastTarget) OrElse vehColorTool_target.Handle <> vehColorTool_lastTarget.Handle Then
                         vehColorTool_lastTarget = vehColorTool_target
-                        cVtae_pColor = vehColorTool_target.PrimaryColor
-                        cVtae_sColor = vehColorTool_target.SecondaryColor
-                        cVtae_cpColor = vehColorTool_target.CustomPrimaryColor
-                        cVtae_csColor = vehColorTool_target.CustomSecondaryColor
-                        cVetae_PEColor = vehColorTool_target.PearlescentColor
-                        cVetae_RimColor = vehColorTool_target.RimColor
-                        cVetae_TrimColor = vehColorTool_target.TrimColor
-                        cVetae_TireSmokeColor = vehColorTool_target.TireSmokeColor
-                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_pColor").value = CStr(CInt(cVtae_pColor))
-                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_sColor").value = CStr(CInt(cVtae_sColor))
-                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_PearlescentColor").value = CStr(CInt(cVetae_PEColor))
-                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_RimColor").value = CStr(CInt(cVetae_RimColor))
-                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_TrimColor").value = CStr(CInt(cVetae_TrimColor))
+                        vehColorTool_pColor = vehColorTool_target.PrimaryColor
+                        vehColorTool_sColor = vehColorTool_target.SecondaryColor
+                        vehColorTool_cpColor = vehColorTool_target.CustomPrimaryColor
+                        vehColorTool_csColor = vehColorTool_target.CustomSecondaryColor
+                        vehColorTool_PEColor = vehColorTool_target.PearlescentColor
+                        vehColorTool_RimColor = vehColorTool_target.RimColor
+                        vehColorTool_TrimColor = vehColorTool_target.TrimColor
+                        vehColorTool_TireSmokeColor = vehColorTool_target.TireSmokeColor
+                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_pColor").value = CStr(CInt(vehColorTool_pColor))
+                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_sColor").value = CStr(CInt(vehColorTool_sColor))
+                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_PearlescentColor").value = CStr(CInt(vehColorTool_PEColor))
+                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_RimColor").value = CStr(CInt(vehColorTool_RimColor))
+                        mVehColorToolMenu.menuOnScreen.findItem("veCTool_TrimColor").value = CStr(CInt(vehColorTool_TrimColor))
                     End If
                 End If
             End If
@@ -2571,14 +2570,14 @@ Public Class LorveTia : Inherits Script
 
         sScreenFXFilter = sScreenFXFilter.Trim.ToLower
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd filter", "Filter: ", sScreenFXFilter)
-        mScreenFXMenu.addFixedItem("4fs6d5ajhcmd screenFXTime", "Time: ", CStr(hkScreenFXTime))
+        mScreenFXMenu.addFixedItem("4fs6d5ajhcmd screenFXTime", "Time: ", CStr(screenFXTime))
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd screenFXLoop", "Loop: ", CStr(bScreenFXLoop))
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd stop", "Stop actual screen FX", "")
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd stopall", "Stop all screen FX", "")
 
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd ---", "Actual FX List:", "")
         mScreenFXMenu.addFixedItem("4fs6d5ajhcmd ----", " ", "")
-        For Each ItemScFX In screeFXList_GTAV
+        For Each ItemScFX In screenFXList_GTAV
 
             If sScreenFXFilter = "" OrElse ItemScFX.ToLower.Contains(sScreenFXFilter) Then
                 mScreenFXMenu.addItem(ItemScFX, ItemScFX, "", -1)
@@ -2615,7 +2614,7 @@ Public Class LorveTia : Inherits Script
             If sScreenFXActual <> "" Then
                 Native.Function.Call(Hash._STOP_SCREEN_EFFECT, sScreenFXActual)
             End If
-            Native.Function.Call(Hash._START_SCREEN_EFFECT, sScreenFXSelected, hkScreenFXTime, bScreenFXLoop)
+            Native.Function.Call(Hash._START_SCREEN_EFFECT, sScreenFXSelected, screenFXTime, bScreenFXLoop)
             UI.ShowSubtitle("Started the screen FX: " & sScreenFXSelected, 5000)
 
             sScreenFXActual = sScreenFXSelected
@@ -2629,20 +2628,20 @@ Public Class LorveTia : Inherits Script
     ''' waits out.
     ''' </summary>
     Private Sub UpdateHoldTimeScreenFX()
-        hold_screenFXNaN = Now
-        hold_screenFXX = True
+        hold_screenFXTime = Now
+        hold_screenFXPending = True
     End Sub
 
     Private Sub handleScreenFX()
-        If hold_screenFXX Then
-            Dim voaSpan As TimeSpan = Now.Subtract(hold_screenFXNaN)
+        If hold_screenFXPending Then
+            Dim voaSpan As TimeSpan = Now.Subtract(hold_screenFXTime)
 
             ' The FX starts once 350 ms pass with no new request. Example: pressing Down every 200
             ' ms keeps delaying it, and the effect starts 350 ms after the last press. This stops
             ' scrolling from starting every effect it passes.
-            hold_screenFXX = voaSpan.TotalMilliseconds < 350
+            hold_screenFXPending = voaSpan.TotalMilliseconds < 350
 
-            If Not hold_screenFXX Then
+            If Not hold_screenFXPending Then
                 doScreenFX()
             End If
         End If
@@ -2656,8 +2655,8 @@ Public Class LorveTia : Inherits Script
         Try
             voaStream = New StreamWriter(".\scripts\Screen FX info.txt", True)
 
-            voaStream.WriteLine(Now.ToString & " - FX name: " & sScreenFXSelected & "   screenFXTime: " & CStr(hkScreenFXTime) & "   screenFXLoop: " & bScreenFXLoop)
-            voaStream.WriteLine("Native.Function.Call(Native.Hash._START_SCREEN_EFFECT, """ & sScreenFXSelected & """, " & CStr(hkScreenFXTime) & ", " & bScreenFXLoop & ")")
+            voaStream.WriteLine(Now.ToString & " - FX name: " & sScreenFXSelected & "   screenFXTime: " & CStr(screenFXTime) & "   screenFXLoop: " & bScreenFXLoop)
+            voaStream.WriteLine("Native.Function.Call(Native.Hash._START_SCREEN_EFFECT, """ & sScreenFXSelected & """, " & CStr(screenFXTime) & ", " & bScreenFXLoop & ")")
             voaStream.WriteLine("Native.Function.Call(Native.Hash._STOP_SCREEN_EFFECT, """ & sScreenFXSelected & """)" & vbCrLf)
             voaStream.Dispose()
             voaStream.Close()
@@ -2680,90 +2679,90 @@ Public Class LorveTia : Inherits Script
     ''' The name list is filled only the first time the tool opens.
     ''' </summary>
     Private Sub loadScreenFXList()
-        If screeFXList_GTAV.Count = 0 Then
-            screeFXList_GTAV.Add("SwitchHUDIn")
-            screeFXList_GTAV.Add("SwitchHUDOut")
-            screeFXList_GTAV.Add("FocusIn")
-            screeFXList_GTAV.Add("FocusOut")
-            screeFXList_GTAV.Add("MinigameEndNeutral")
-            screeFXList_GTAV.Add("MinigameEndTrevor")
-            screeFXList_GTAV.Add("MinigameEndFranklin")
-            screeFXList_GTAV.Add("MinigameEndMichael")
-            screeFXList_GTAV.Add("MinigameTransitionOut")
-            screeFXList_GTAV.Add("MinigameTransitionIn")
-            screeFXList_GTAV.Add("SwitchShortNeutralIn")
-            screeFXList_GTAV.Add("SwitchShortFranklinIn")
-            screeFXList_GTAV.Add("SwitchShortTrevorIn")
-            screeFXList_GTAV.Add("SwitchShortMichaelIn")
-            screeFXList_GTAV.Add("SwitchOpenMichaelIn")
-            screeFXList_GTAV.Add("SwitchOpenFranklinIn")
-            screeFXList_GTAV.Add("SwitchOpenTrevorIn")
-            screeFXList_GTAV.Add("SwitchHUDMichaelOut")
-            screeFXList_GTAV.Add("SwitchHUDFranklinOut")
-            screeFXList_GTAV.Add("SwitchHUDTrevorOut")
-            screeFXList_GTAV.Add("SwitchShortFranklinMid")
-            screeFXList_GTAV.Add("SwitchShortMichaelMid")
-            screeFXList_GTAV.Add("SwitchShortTrevorMid")
-            screeFXList_GTAV.Add("DeathFailOut")
-            screeFXList_GTAV.Add("CamPushInNeutral")
-            screeFXList_GTAV.Add("CamPushInFranklin")
-            screeFXList_GTAV.Add("CamPushInMichael")
-            screeFXList_GTAV.Add("CamPushInTrevor")
-            screeFXList_GTAV.Add("SwitchOpenMichaelIn")
-            screeFXList_GTAV.Add("SwitchSceneFranklin")
-            screeFXList_GTAV.Add("SwitchSceneTrevor")
-            screeFXList_GTAV.Add("SwitchSceneMichael")
-            screeFXList_GTAV.Add("SwitchSceneNeutral")
-            screeFXList_GTAV.Add("MP_Celeb_Win")
-            screeFXList_GTAV.Add("MP_Celeb_Win_Out")
-            screeFXList_GTAV.Add("MP_Celeb_Lose")
-            screeFXList_GTAV.Add("MP_Celeb_Lose_Out")
-            screeFXList_GTAV.Add("DeathFailNeutralIn")
-            screeFXList_GTAV.Add("DeathFailMPDark")
-            screeFXList_GTAV.Add("DeathFailMPIn")
-            screeFXList_GTAV.Add("MP_Celeb_Preload_Fade")
-            screeFXList_GTAV.Add("PeyoteEndOut")
-            screeFXList_GTAV.Add("PeyoteEndIn")
-            screeFXList_GTAV.Add("PeyoteIn")
-            screeFXList_GTAV.Add("PeyoteOut")
-            screeFXList_GTAV.Add("MP_race_crash")
-            screeFXList_GTAV.Add("SuccessFranklin")
-            screeFXList_GTAV.Add("SuccessTrevor")
-            screeFXList_GTAV.Add("SuccessMichael")
-            screeFXList_GTAV.Add("DrugsMichaelAliensFightIn")
-            screeFXList_GTAV.Add("DrugsMichaelAliensFight")
-            screeFXList_GTAV.Add("DrugsMichaelAliensFightOut")
-            screeFXList_GTAV.Add("DrugsTrevorClownsFightIn")
-            screeFXList_GTAV.Add("DrugsTrevorClownsFight")
-            screeFXList_GTAV.Add("DrugsTrevorClownsFightOut")
-            screeFXList_GTAV.Add("HeistCelebPass")
-            screeFXList_GTAV.Add("HeistCelebPassBW")
-            screeFXList_GTAV.Add("HeistCelebEnd")
-            screeFXList_GTAV.Add("HeistCelebToast")
-            screeFXList_GTAV.Add("MenuMGHeistIn")
-            screeFXList_GTAV.Add("MenuMGTournamentIn")
-            screeFXList_GTAV.Add("MenuMGSelectionIn")
-            screeFXList_GTAV.Add("ChopVision")
-            screeFXList_GTAV.Add("DMT_flight_intro")
-            screeFXList_GTAV.Add("DMT_flight")
-            screeFXList_GTAV.Add("DrugsDrivingIn")
-            screeFXList_GTAV.Add("DrugsDrivingOut")
-            screeFXList_GTAV.Add("SwitchOpenNeutralFIB5")
-            screeFXList_GTAV.Add("HeistLocate")
-            screeFXList_GTAV.Add("MP_job_load")
-            screeFXList_GTAV.Add("RaceTurbo")
-            screeFXList_GTAV.Add("MP_intro_logo")
-            screeFXList_GTAV.Add("HeistTripSkipFade")
-            screeFXList_GTAV.Add("MenuMGHeistOut")
-            screeFXList_GTAV.Add("MP_corona_switch")
-            screeFXList_GTAV.Add("MenuMGSelectionTint")
-            screeFXList_GTAV.Add("SuccessNeutral")
-            screeFXList_GTAV.Add("ExplosionJosh3")
-            screeFXList_GTAV.Add("SniperOverlay")
-            screeFXList_GTAV.Add("RampageOut")
-            screeFXList_GTAV.Add("Rampage")
-            screeFXList_GTAV.Add("Dont_tazeme_bro")
-            screeFXList_GTAV.Add("DeathFailOut")
+        If screenFXList_GTAV.Count = 0 Then
+            screenFXList_GTAV.Add("SwitchHUDIn")
+            screenFXList_GTAV.Add("SwitchHUDOut")
+            screenFXList_GTAV.Add("FocusIn")
+            screenFXList_GTAV.Add("FocusOut")
+            screenFXList_GTAV.Add("MinigameEndNeutral")
+            screenFXList_GTAV.Add("MinigameEndTrevor")
+            screenFXList_GTAV.Add("MinigameEndFranklin")
+            screenFXList_GTAV.Add("MinigameEndMichael")
+            screenFXList_GTAV.Add("MinigameTransitionOut")
+            screenFXList_GTAV.Add("MinigameTransitionIn")
+            screenFXList_GTAV.Add("SwitchShortNeutralIn")
+            screenFXList_GTAV.Add("SwitchShortFranklinIn")
+            screenFXList_GTAV.Add("SwitchShortTrevorIn")
+            screenFXList_GTAV.Add("SwitchShortMichaelIn")
+            screenFXList_GTAV.Add("SwitchOpenMichaelIn")
+            screenFXList_GTAV.Add("SwitchOpenFranklinIn")
+            screenFXList_GTAV.Add("SwitchOpenTrevorIn")
+            screenFXList_GTAV.Add("SwitchHUDMichaelOut")
+            screenFXList_GTAV.Add("SwitchHUDFranklinOut")
+            screenFXList_GTAV.Add("SwitchHUDTrevorOut")
+            screenFXList_GTAV.Add("SwitchShortFranklinMid")
+            screenFXList_GTAV.Add("SwitchShortMichaelMid")
+            screenFXList_GTAV.Add("SwitchShortTrevorMid")
+            screenFXList_GTAV.Add("DeathFailOut")
+            screenFXList_GTAV.Add("CamPushInNeutral")
+            screenFXList_GTAV.Add("CamPushInFranklin")
+            screenFXList_GTAV.Add("CamPushInMichael")
+            screenFXList_GTAV.Add("CamPushInTrevor")
+            screenFXList_GTAV.Add("SwitchOpenMichaelIn")
+            screenFXList_GTAV.Add("SwitchSceneFranklin")
+            screenFXList_GTAV.Add("SwitchSceneTrevor")
+            screenFXList_GTAV.Add("SwitchSceneMichael")
+            screenFXList_GTAV.Add("SwitchSceneNeutral")
+            screenFXList_GTAV.Add("MP_Celeb_Win")
+            screenFXList_GTAV.Add("MP_Celeb_Win_Out")
+            screenFXList_GTAV.Add("MP_Celeb_Lose")
+            screenFXList_GTAV.Add("MP_Celeb_Lose_Out")
+            screenFXList_GTAV.Add("DeathFailNeutralIn")
+            screenFXList_GTAV.Add("DeathFailMPDark")
+            screenFXList_GTAV.Add("DeathFailMPIn")
+            screenFXList_GTAV.Add("MP_Celeb_Preload_Fade")
+            screenFXList_GTAV.Add("PeyoteEndOut")
+            screenFXList_GTAV.Add("PeyoteEndIn")
+            screenFXList_GTAV.Add("PeyoteIn")
+            screenFXList_GTAV.Add("PeyoteOut")
+            screenFXList_GTAV.Add("MP_race_crash")
+            screenFXList_GTAV.Add("SuccessFranklin")
+            screenFXList_GTAV.Add("SuccessTrevor")
+            screenFXList_GTAV.Add("SuccessMichael")
+            screenFXList_GTAV.Add("DrugsMichaelAliensFightIn")
+            screenFXList_GTAV.Add("DrugsMichaelAliensFight")
+            screenFXList_GTAV.Add("DrugsMichaelAliensFightOut")
+            screenFXList_GTAV.Add("DrugsTrevorClownsFightIn")
+            screenFXList_GTAV.Add("DrugsTrevorClownsFight")
+            screenFXList_GTAV.Add("DrugsTrevorClownsFightOut")
+            screenFXList_GTAV.Add("HeistCelebPass")
+            screenFXList_GTAV.Add("HeistCelebPassBW")
+            screenFXList_GTAV.Add("HeistCelebEnd")
+            screenFXList_GTAV.Add("HeistCelebToast")
+            screenFXList_GTAV.Add("MenuMGHeistIn")
+            screenFXList_GTAV.Add("MenuMGTournamentIn")
+            screenFXList_GTAV.Add("MenuMGSelectionIn")
+            screenFXList_GTAV.Add("ChopVision")
+            screenFXList_GTAV.Add("DMT_flight_intro")
+            screenFXList_GTAV.Add("DMT_flight")
+            screenFXList_GTAV.Add("DrugsDrivingIn")
+            screenFXList_GTAV.Add("DrugsDrivingOut")
+            screenFXList_GTAV.Add("SwitchOpenNeutralFIB5")
+            screenFXList_GTAV.Add("HeistLocate")
+            screenFXList_GTAV.Add("MP_job_load")
+            screenFXList_GTAV.Add("RaceTurbo")
+            screenFXList_GTAV.Add("MP_intro_logo")
+            screenFXList_GTAV.Add("HeistTripSkipFade")
+            screenFXList_GTAV.Add("MenuMGHeistOut")
+            screenFXList_GTAV.Add("MP_corona_switch")
+            screenFXList_GTAV.Add("MenuMGSelectionTint")
+            screenFXList_GTAV.Add("SuccessNeutral")
+            screenFXList_GTAV.Add("ExplosionJosh3")
+            screenFXList_GTAV.Add("SniperOverlay")
+            screenFXList_GTAV.Add("RampageOut")
+            screenFXList_GTAV.Add("Rampage")
+            screenFXList_GTAV.Add("Dont_tazeme_bro")
+            screenFXList_GTAV.Add("DeathFailOut")
         End If
         loadScreenFXMenu()
         mScreenFXMenu.showMenu()

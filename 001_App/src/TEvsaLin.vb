@@ -9,7 +9,7 @@ Public Class TEvsaLin
     Dim lNews As New List(Of String)
     Dim lastNewID As Integer = 0
     Dim lastNewShowID As Integer = 0
-    Dim lastCheckCode As Date
+    Dim lastCheckDate As Date
     Dim lastCheckValue As String = "0"
 
     Private Sub loadOldNews()
@@ -98,7 +98,7 @@ Public Class TEvsaLin
         tempINI.WriteINI("lastNewShowID", "general", lastNewShowID)
     End Sub
 
-    Private Function getDeviceCode() As String
+    Private Function getNewsServiceUrl() As String
         Try
             ' The news service's address can be pointed elsewhere in EvsaLin.ini.
             Return New CustomIniFile(getIniFile).settingsGetString("newsServiceUrl", "general", "https://newsservice.example/rest/service/checkNews?code=", True)
@@ -113,13 +113,13 @@ Public Class TEvsaLin
     ''' </summary>
     Public Function getNewsCount(bForce As Boolean) As String
         If Not bForce Then
-            If (Now.Subtract(lastCheckCode).TotalMinutes < 10) Then
+            If (Now.Subtract(lastCheckDate).TotalMinutes < 10) Then
                 Return lastCheckValue
             End If
         End If
-        lastCheckCode = Now
+        lastCheckDate = Now
         loadLastShowIDConfig()
-        wClientDownloadString(getDeviceCode() + "1" + "&last=" & lastNewShowID, Nothing)
+        wClientDownloadString(getNewsServiceUrl() + "1" + "&last=" & lastNewShowID, Nothing)
         waitWebClient()
         If ClientResult.StartsWith("Error") Then ClientResult = "-1"
         If ClientResult.StartsWith("timeout") Then ClientResult = "-1"
@@ -132,7 +132,7 @@ Public Class TEvsaLin
         ' 400 ms download, the loop below waits the remaining 1100 ms.
         Dim StartDate As Date = Now
         loadLastIDConfig()
-        wClientDownloadString(getDeviceCode() + "2" + "&last=" & lastNewID, Nothing)
+        wClientDownloadString(getNewsServiceUrl() + "2" + "&last=" & lastNewID, Nothing)
         waitWebClient()
 
 
@@ -184,7 +184,7 @@ Public Class TEvsaLin
             If sLine <> "" Then
                 line2 = sLine.Split(";")
             Else
-                wClientDownloadString(getDeviceCode() + "3" + "&last=" & pNewID, Nothing)
+                wClientDownloadString(getNewsServiceUrl() + "3" + "&last=" & pNewID, Nothing)
                 waitWebClient()
                 If ClientResult.StartsWith("Error") Then
                     THelper.showMessage(ClientResult, "LorveTia News - Error :(", False, "Ok", True)
@@ -226,14 +226,13 @@ Public Class TEvsaLin
                 Dim lnk As String = line2(3)
                 Dim btn As String = line2(4)
                 Dim imgurl As String = line2(5)
-                Dim msg2 As String = msg
                 ' The service sends the literal "null" for an absent button caption.
                 If btn = "null" Then btn = ""
                 Dim btn2 As String = "Ok"
                 ' The message box offers a second button only when a link exists. Otherwise the
                 ' caption is "Ok" and nothing is opened.
                 If lnk <> "" Then btn2 = btn
-                If THelper.showMessage(msg2, title, lnk <> "", btn2, True) Then
+                If THelper.showMessage(msg, title, lnk <> "", btn2, True) Then
                     If lnk <> "" Then
                         Dim lnkUri As Uri = Nothing
                         ' Only absolute http or https addresses are handed to startProcess.
@@ -336,7 +335,7 @@ Public Class TEvsaLin
 
     Public Sub showNewsMenu(Optional bLogin As Boolean = True)
         Try
-            Dim nmDLL As New TMenu("LorveTia News")
+            Dim newsMenu As New TMenu("LorveTia News")
             Dim newNews As New List(Of String)
             If bLogin Then
                 loadLastShowIDConfig()
@@ -362,54 +361,54 @@ Public Class TEvsaLin
                         If msg.Contains("|") Then
                             msg = msg.Substring(0, msg.IndexOf("|"))
                         End If
-                        nmDLL.addItem(id, msg.Substring(0, System.Math.Min(50, msg.Length)) & more, "", -1)
+                        newsMenu.addItem(id, msg.Substring(0, System.Math.Min(50, msg.Length)) & more, "", -1)
                         ' id is a String assigned to an Integer field. A non-numeric newest id
                         ' throws, and the outer Catch shows the error.
                         If x = lNews.Count - 1 Then lastNewShowID = id
                     End If
                 Next
-                nmDLL.addItem("bEnabled", "Get news on LorveTia menu startup: ", bEnabled, -1).textColor = Color.FromArgb(255, 154, 232, 255)
+                newsMenu.addItem("bEnabled", "Get news on LorveTia menu startup: ", bEnabled, -1).textColor = Color.FromArgb(255, 154, 232, 255)
                 saveLastShowIDConfig()
                 ' The toggle item alone means there are no news.
-                If nmDLL.menuOnScreen.itens.Count = 1 Then
+                If newsMenu.menuOnScreen.itens.Count = 1 Then
                     THelper.showMessage("No news to show now :)", "LorveTia News", False, "Ok", True)
                     Exit Sub
                 End If
-                nmDLL.addItem("close", "Close", "", -1).textColor = Color.FromArgb(255, 154, 232, 255)
+                newsMenu.addItem("close", "Close", "", -1).textColor = Color.FromArgb(255, 154, 232, 255)
 
-                nmDLL.showMenu()
+                newsMenu.showMenu()
                 ' One iteration per game frame. Accept on a news item opens it, Cancel or "close"
                 ' leaves, Up/Down move the selection.
                 While True
 
 
                     Script.Wait(5)
-                    nmDLL.menuTick()
+                    newsMenu.menuTick()
 
                     If THelper.isButtonJustPressed(THelper.controls.INPUT_FRONTEND_ACCEPT, False) Then
-                        If nmDLL.selectedItem.name = "close" Then
+                        If newsMenu.selectedItem.name = "close" Then
                             Exit While
                         End If
-                        If nmDLL.selectedItem.name = "bEnabled" Then
+                        If newsMenu.selectedItem.name = "bEnabled" Then
                             bEnabled = Not bEnabled
-                            nmDLL.selectedItem.value = bEnabled
+                            newsMenu.selectedItem.value = bEnabled
                             ' The toggle is persisted at once, so it survives even if the menu is
                             ' left with Cancel.
                             saveEnabledState()
                         Else
-                            If Not showNews(nmDLL.selectedItem.name) Then
+                            If Not showNews(newsMenu.selectedItem.name) Then
                                 Exit While
                             End If
                         End If
                     ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_FRONTEND_CANCEL, False) Then
                         Exit While
                     ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_FRONTEND_DOWN, False) Then
-                        nmDLL.keyDown(Keys.Down)
+                        newsMenu.keyDown(Keys.Down)
                     ElseIf THelper.isButtonJustPressed(THelper.controls.INPUT_FRONTEND_UP, False) Then
-                        nmDLL.keyDown(Keys.Up)
+                        newsMenu.keyDown(Keys.Up)
                     End If
                 End While
-                nmDLL.closeMenu()
+                newsMenu.closeMenu()
             Else
                 ' Without bLogin nothing is fetched or shown. Only the shared result field is
                 ' reset.
@@ -443,9 +442,8 @@ Public Class TEvsaLin
 
     Private Sub wc_DownloadStringCompleted(sender As Object, e As DownloadStringCompletedEventArgs)
         If sender Is wcWaitedFor AndAlso Not (e.Cancelled OrElse e.Error IsNot Nothing) Then
-            Dim s As String = e.Result
             bWebClientWorking = True
-            ClientResult = s
+            ClientResult = e.Result
         End If
     End Sub
 
@@ -473,7 +471,7 @@ Public Class TEvsaLin
         loadOldNews()
         ' Pushes the last check 1h01m01s into the past so the first getNewsCount call is never
         ' served from its 10-minute cache.
-        lastCheckCode = Now.Subtract(New TimeSpan(1, 1, 1)) ' 1h antes :)
+        lastCheckDate = Now.Subtract(New TimeSpan(1, 1, 1)) ' 1h antes :)
     End Sub
 
 

@@ -499,8 +499,8 @@ Public Class TMenu
         pageText = ""
     End Sub
     Private Sub drawControllerHint()
-        Dim x As Double = 0.84
-        Dim y As Double = 0.835
+        Dim y As Double = 0.84
+        Dim x As Double = 0.835
         If hintFade > 0 Then
             ' The hint fades in over about 20 ticks, with alpha = 255 × (1 − hintFade). hintFade
             ' returns to 1 whenever no controller is used or the menu is closed, so the fade
@@ -510,16 +510,14 @@ Public Class TMenu
                 hintFade = 0
             End If
         End If
-        Dim col As Color = Color.FromArgb(CInt(255 * (1 - (hintFade / 1))), 255, 255, 255)
-        ' y (0.835) is used as the horizontal position and x (0.84) as the vertical one. x
-        ' advances per text line.
-        drawRect(y + 0.094, x + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - (hintFade / 1))), 0, 0, 0))
+        Dim col As Color = Color.FromArgb(CInt(255 * (1 - hintFade)), 255, 255, 255)
+        drawRect(x + 0.094, y + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - hintFade)), 0, 0, 0))
 
-        drawText("Controls:", y, x, col)
-        x += 0.04
-        drawText("Up/Down/Left/Right:  Navigate", y, x, col)
-        x += 0.025
-        drawText("Sprint:  Select item", y, x, col)
+        drawText("Controls:", x, y, col)
+        y += 0.04
+        drawText("Up/Down/Left/Right:  Navigate", x, y, col)
+        y += 0.025
+        drawText("Sprint:  Select item", x, y, col)
     End Sub
     Private Sub disableMenuControls()
         THelper.toggleControl(THelper.controls.INPUT_CELLPHONE_DOWN, False)
@@ -623,21 +621,21 @@ Public Class TMenu
                 End If
 
                 Dim x As Double = 0.015 + drawOffset_X
-                Dim jjj As Double = 0.028 * scaleCoef
+                Dim rowHeight As Double = 0.028 * scaleCoef
                 Dim y As Double = 0.025 + drawOffset_Y
                 Dim w As Double = Me.width
                 Dim h As Double = 0.027
                 ' Rectangles are placed at x plus half the width, less a small margin, while text
                 ' starts at x. This keeps each background under its text.
-                Dim aj1x As Double = (w * 0.5) - 0.003
-                Dim aj1y As Double = (h * 0.5) - 0.002
+                Dim rectOffsetX As Double = (w * 0.5) - 0.003
+                Dim rectOffsetY As Double = (h * 0.5) - 0.002
                 Dim selectY As Double = y
                 Dim yTitle As Double = y
                 Dim xTitle As Double = x
                 If menuOnScreen.title <> "" Then
                     ' With scaleCoef 0.9, the title takes 0.028 × 0.9 × 1.5 × 0.9 ≈ 0.034 of
                     ' height, and each row takes 0.0252.
-                    y += (jjj * 1.5) * scaleCoef
+                    y += (rowHeight * 1.5) * scaleCoef
                 End If
                 Dim targetItem As TMenuItem = Nothing
                 Dim iPage As Integer = menus.IndexOf(menuOnScreen)
@@ -651,47 +649,47 @@ Public Class TMenu
                     ' The selected row's normal background is skipped here and drawn last, so its
                     ' layered outline sits over the neighbouring rows.
                     If menuOnScreen.index <> itemIdx Then
-                        drawRect(x + aj1x, y + aj1y, w, h, Color.FromArgb(item.backGAlpha, item.backGColor.R, item.backGColor.G, item.backGColor.B))
+                        drawRect(x + rectOffsetX, y + rectOffsetY, w, h, Color.FromArgb(item.backGAlpha, item.backGColor.R, item.backGColor.G, item.backGColor.B))
                         drawText(item.getCaption, x, y, item.textColor, , , 0.3 * scaleCoef)
                     Else
                         targetItem = menuOnScreen.itens(itemIdx)
                         selectY = y
                     End If
-                    y += jjj
+                    y += rowHeight
                 Next
                 If Not targetItem Is Nothing Then
                     ' Descriptions start below the last row, the selected item's first and then
                     ' the menu-wide lines.
                     If targetItem.description.Count > 0 Then
                         For Each s As String In targetItem.description
-                            drawRect(x + aj1x, y + aj1y, w, h * 0.7, Color.FromArgb(150, 0, 0, 0))
+                            drawRect(x + rectOffsetX, y + rectOffsetY, w, h * 0.7, Color.FromArgb(150, 0, 0, 0))
                             drawText(s, x, y, Color.White, , , 0.21)
-                            y += jjj
+                            y += rowHeight
                         Next
                     End If
                 End If
                 If menuDescription.Count > 0 Then
                     For Each s As String In menuDescription
-                        drawRect(x + aj1x, y + aj1y, w, h * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        drawRect(x + rectOffsetX, y + rectOffsetY, w, h * 0.7, Color.FromArgb(150, 0, 0, 0))
                         drawText(s, x, y, Color.White, , , 0.21)
-                        y += jjj
+                        y += rowHeight
                     Next
                 End If
                 If Not targetItem Is Nothing Then
                     y = selectY
-                    drawRect(x + aj1x, y + aj1y, w + 0.0085, h + 0.017, System.Drawing.Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + aj1x, y + aj1y, w + 0.005, h + 0.01, System.Drawing.Color.FromArgb(200, 25, 200, 255))
-                    drawRect(x + aj1x, y + aj1y, w + 0.0025, h + 0.005, System.Drawing.Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + aj1x, y + aj1y, w, h, System.Drawing.Color.FromArgb(200, 255, 255, 255))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, w + 0.0085, h + 0.017, System.Drawing.Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, w + 0.005, h + 0.01, System.Drawing.Color.FromArgb(200, 25, 200, 255))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, w + 0.0025, h + 0.005, System.Drawing.Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, w, h, System.Drawing.Color.FromArgb(200, 255, 255, 255))
                     drawText(selectedItem.getCaption, x, y, System.Drawing.Color.Black, , , 0.3 * scaleCoef)
                 End If
 
                 ' The title is drawn last, over the space kept at the top. The page label is
                 ' appended to it.
                 If Not menuOnScreen.title = "" Then
-                    drawRect(xTitle + aj1x, yTitle + aj1y, w * 1.045, h * 1.55, System.Drawing.Color.FromArgb(200, 0, 0, 0))
-                    drawRect(xTitle + aj1x, yTitle + aj1y, w * 1.015, h * 1.15, System.Drawing.Color.FromArgb(200, 255, 255, 255))
-                    drawText(menuOnScreen.title + pageText, xTitle - aj1x * 0.02, yTitle - aj1y * 0.3, System.Drawing.Color.Black, , , 0.4 * scaleCoef)
+                    drawRect(xTitle + rectOffsetX, yTitle + rectOffsetY, w * 1.045, h * 1.55, System.Drawing.Color.FromArgb(200, 0, 0, 0))
+                    drawRect(xTitle + rectOffsetX, yTitle + rectOffsetY, w * 1.015, h * 1.15, System.Drawing.Color.FromArgb(200, 255, 255, 255))
+                    drawText(menuOnScreen.title + pageText, xTitle - rectOffsetX * 0.02, yTitle - rectOffsetY * 0.3, System.Drawing.Color.Black, , , 0.4 * scaleCoef)
                 End If
             Else
                 hintFade = 1

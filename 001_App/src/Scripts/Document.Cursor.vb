@@ -37,10 +37,9 @@ Namespace Scripts
         End Sub
 
         Public Function GetCurrentItem() As DescriptionElement
-            Dim isEmpty As Boolean = GetItemCount(CType(CurrentItem, Block).Items) = 0
 
             ' An empty list shows a message and returns Nothing, so callers must handle Nothing.
-            If isEmpty Then
+            If GetItemCount(CType(CurrentItem, Block).Items) = 0 Then
                 DirectoryHelper.ShowMessage(Localizer.GetText(77904, Localizer.TextTableKey), DirectoryHelper.ShowMessageHandler)
                 Return Nothing
             End If
@@ -67,11 +66,10 @@ Namespace Scripts
             CType(CurrentItem, Block).SelectedIndex = SelectedIndex
 
             Try
-                Dim skipEntry As Boolean = TextComparer.Compare(DirectCast(CType(CurrentItem, Block).Items(SelectedIndex).Text, String), Localizer.GetText(12314, Localizer.TextTableKey), False, TextComparer.CompareHandler) = 0
 
                 ' When the restored entry's text matches text 12314, the cursor moves one entry
                 ' on, unless it is already the last entry.
-                If skipEntry Then
+                If TextComparer.Compare(DirectCast(CType(CurrentItem, Block).Items(SelectedIndex).Text, String), Localizer.GetText(12314, Localizer.TextTableKey), False, TextComparer.CompareHandler) = 0 Then
                     If SelectedIndex + 1 < GetItemCount(CType(CurrentItem, Block).Items) Then
                         SelectedIndex += 1
                         CType(CurrentItem, Block).SelectedIndex = SelectedIndex
@@ -83,9 +81,8 @@ Namespace Scripts
             End Try
 
             Try
-                Dim hasPages As Boolean = GetPageCount(Blocks) > 1
 
-                If hasPages Then
+                If GetPageCount(Blocks) > 1 Then
                     ' With more than one page, the first and last entries are not kept as the
                     ' restored position; IntegerOps.Combine supplies the new index.
                     If CType(CurrentItem, Block).SelectedIndex = 0 Then

@@ -45,8 +45,7 @@ Partial Public Class Document
 
             Public Sub ProcessPeds()
                 Dim playerState As Boolean = CompletionChecker.hph(ModelFactory.glj(ModelHashes.glh(ModelHashes.glg), ModelFactory.gli), CompletionChecker.hox)
-                Dim shouldResume As Boolean = Me._isPaused AndAlso Not playerState AndAlso Me._isActive
-                If shouldResume Then
+                If Me._isPaused AndAlso Not playerState AndAlso Me._isActive Then
                     Me._isPaused = False
                     ht.gmg(Me, ControlOps.gqs(ModelFactory.glj(ModelHashes.glh(ModelHashes.glg), ModelFactory.gli), ControlOps.gqa), ht.gme)
                 End If
@@ -69,16 +68,14 @@ Partial Public Class Document
                 Dim elapsed As TimeSpan = ElapsedCalculator.gnk(currentTime, Me._lastUpdate, ElapsedCalculator.gnj)
                 ' The effects pass runs only when the span value exceeds 500, so most calls skip
                 ' it.
-                Dim isDue As Boolean = SpanCalculator.gno(elapsed, SpanCalculator.gnl) > 500.0
-                If isDue Then
+                If SpanCalculator.gno(elapsed, SpanCalculator.gnl) > 500.0 Then
                     Me._lastUpdate = GameClock.glq(GameClock.glp)
                     Dim isTarget As Boolean
                     For Each foundPed As Ped In Me._matchedPeds
                         ' Failures are swallowed per ped, so one bad ped does not stop effects on
                         ' the rest.
                         Try
-                            Dim exists As Boolean = PedQuery.gzb(foundPed, PedQuery.gyu)
-                            If exists Then
+                            If PedQuery.gzb(foundPed, PedQuery.gyu) Then
                                 isTarget = ModelChecks.gih(foundPed, ModelChecks.ghx) OrElse ControlOps.gqs(foundPed, ControlOps.gqd) >= 0
                                 If isTarget Then
                                     mu.hfm(foundPed, 2000, 2000, CType(-666, ConfigHost.AnimationTasks.TRagdollType), True, True, False, mu.hfl)
@@ -127,8 +124,7 @@ Partial Public Class Document
                     ' Only a start aimed at the player's own handle sets the pause that
                     ' ProcessPeds clears. If jih throws first, nothing is paused and False is
                     ' returned.
-                    Dim isPlayer As Boolean = targetHandle = ControlOps.gqs(ModelFactory.glj(ModelHashes.glh(ModelHashes.glg), ModelFactory.gli), ControlOps.gqa)
-                    If isPlayer Then
+                    If targetHandle = ControlOps.gqs(ModelFactory.glj(ModelHashes.glh(ModelHashes.glg), ModelFactory.gli), ControlOps.gqa) Then
                         Me._isPaused = True
                     End If
                     result = True
@@ -188,8 +184,7 @@ Partial Public Class Document
                 Dim entry As PartAttacher = FindEntry(ped)
                 ' With replaceExisting, a new entry is added alongside the old one for the same
                 ' ped. The old entry is not removed.
-                Dim createNew As Boolean = entry Is Nothing OrElse replaceExisting
-                If createNew Then
+                If entry Is Nothing OrElse replaceExisting Then
                     entry = New PartAttacher(ped, Me)
                     ' Secondary and flagged apply only to newly created entries. A reused entry
                     ' keeps its earlier values.

@@ -3,11 +3,11 @@ Imports Scripts
 
 Namespace App.Data
 	Partial Public Class ScriptHost
-		Private _cachedTarget As Object
-		Public Owner As Object
-		Public Source As Object
-		Private _lastState As Object
-		Public Handler As Object
+		Private _filterGraph As Object
+		Public MediaControl As Object
+		Public BasicAudio As Object
+		Private _mediaSeeking As Object
+		Public MediaPosition As Object
 		<DebuggerBrowsable(DebuggerBrowsableState.Never)>
 		Private _callback As Callback
 		Private Shared _instance As Object
@@ -29,14 +29,14 @@ Namespace App.Data
 
 		Private Sub Reset()
 			Try
-				_lastState = Nothing
-				Handler = Nothing
-				Owner = Nothing
-				Source = Nothing
+				_mediaSeeking = Nothing
+				MediaPosition = Nothing
+				MediaControl = Nothing
+				BasicAudio = Nothing
 				' The cached target is released before its reference is cleared. Clearing first
 				' would pass Nothing to Release.
-				KeyConverter.Release(_cachedTarget, KeyConverter.ReleaseTarget)
-				_cachedTarget = Nothing
+				KeyConverter.Release(_filterGraph, KeyConverter.ReleaseTarget)
+				_filterGraph = Nothing
 				ScreenFade.Start(ScreenFade.StartTarget)
 			Catch ex As Exception
 				ExceptionLogger.Log(ex, ExceptionLogger.LogTarget)

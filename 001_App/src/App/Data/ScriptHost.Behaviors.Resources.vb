@@ -106,8 +106,7 @@ Partial Public Class ScriptHost
         Private Function FormatSource() As String
             Dim result As String = Nothing
             Try
-                Dim notDebug As Boolean = Not IsDebugMode
-                If notDebug Then
+                If Not IsDebugMode Then
                     result = StringJoiner.Join(DirectCast(Attacker, String), Localizer.GetText(99694, Localizer.TextTableKey), StringJoiner.JoinTarget)
                 Else
                     result = StringJoiner.Join(DirectCast(Attacker, String), Localizer.GetText(101260, Localizer.TextTableKey), StringJoiner.JoinTarget)

@@ -17,15 +17,13 @@ Namespace App.Data
                 ' IsDone turns True. IsPaused is set once there and is not forced back on every
                 ' tick, so the key handlers below can clear it.
                 Dim done As Boolean = IsDone
-                Dim justDone As Boolean = done AndAlso Not _isSwimming
-                If justDone Then
+                If done AndAlso Not _isSwimming Then
                     IsPaused = True
                 End If
                 _isSwimming = done
 
                 ' _isRagdoll is cleared only when the caller passes [as] while it is set.
-                Dim forceStop As Boolean = _isRagdoll AndAlso [as]
-                If forceStop Then
+                If _isRagdoll AndAlso [as] Then
                     _isRagdoll = False
                 End If
 
@@ -99,13 +97,11 @@ Namespace App.Data
                 ' only when seconds is an exact multiple of _stunLevel, for example 10 or 15 with
                 ' _stunLevel 5, but not 12. With _stunLevel 0 the floating Mod gives NaN, so only
                 ' _isFrozen or o with _isLocked can open the gate.
-                Dim shouldUpdate As Boolean = seconds Mod _stunLevel = 0 OrElse _isFrozen OrElse (o AndAlso _isLocked)
-                If shouldUpdate Then
+                If seconds Mod _stunLevel = 0 OrElse _isFrozen OrElse (o AndAlso _isLocked) Then
                     ' _scaleY remembers the last second handled, so the many ticks inside one
                     ' second run the update once. o and _isFrozen bypass that, and _isFrozen is
                     ' consumed here as a one-shot.
-                    Dim refresh As Boolean = _scaleY <> seconds OrElse o OrElse _isFrozen
-                    If refresh Then
+                    If _scaleY <> seconds OrElse o OrElse _isFrozen Then
                         _isFrozen = False
                         _scaleY = seconds
                         ' _isFinished is set when the countdown runs out. The next periodic

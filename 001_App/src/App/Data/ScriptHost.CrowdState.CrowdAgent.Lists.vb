@@ -29,8 +29,7 @@ Namespace App.Data
                     Dim elapsed As TimeSpan = ElapsedCalculator.Elapsed(now, _lastCheck, ElapsedCalculator.ElapsedHandle)
                     ' Between scans the cached list is reused even if center or radius changed, so
                     ' a new scan runs at most once per 1000 ms.
-                    Dim refresh As Boolean = SpanCalculator.Milliseconds(elapsed, SpanCalculator.MillisecondsHandle) > 1000.0
-                    If refresh Then
+                    If SpanCalculator.Milliseconds(elapsed, SpanCalculator.MillisecondsHandle) > 1000.0 Then
                         ' The clock is read again here, not taken from now, so the next window
                         ' starts after this check.
                         _lastCheck = GameClock.Current(GameClock.CurrentHandle)

@@ -2,30 +2,27 @@ Imports DirectShowLib
 
 Namespace App.Data
 Partial Public Class ScriptHost
-    ' Fields
     Public _filePath As Object
-    Public _isPlaying As Boolean
-    Private _ticksPerSecond As Integer
-    Private _lastPosition As Double
-    Private _retryCount As Short
+    Public _isStopped As Boolean
+    Private _basicAudioConstant As Integer
+    Private _lastDuration As Double
+    Private _repeatCount As Short
     Private _lastUpdateTime As DateTime
 
     Private Event ErrorOccurred As Callback
 
-    ' Methods
     Public Sub SetRate(Optional rate As Double = 1.0)
-        DirectCast(_lastState, IMediaSeeking).SetRate(rate)
+        DirectCast(_mediaSeeking, IMediaSeeking).SetRate(rate)
     End Sub
 
     Public Sub Start(force As Boolean, Optional limit As Double = 0.0, Optional minSeconds As Double = 0.0)
         Dim hr As Integer
-        _retryCount = 0
-        _isPlaying = False
+        _repeatCount = 0
+        _isStopped = False
         hr = 0
         ' Comparing a String with Nothing is also true for "", so an empty path returns before the
         ' graph is used.
-        Dim isEmpty As Boolean = DirectCast(_filePath, String) = Nothing
-        If isEmpty Then
+        If DirectCast(_filePath, String) = Nothing Then
             Return
         End If
         ' Baseline for the minSeconds timer in TryUpdatePosition.
@@ -40,7 +37,7 @@ Partial Public Class ScriptHost
             If ready Then
                 Seek(0.0)
             End If
-            hr = DirectCast(Owner, IMediaControl).Run()
+            hr = DirectCast(MediaControl, IMediaControl).Run()
             ' Turns a failing HRESULT into an exception so the listener is notified. Nothing is
             ' rethrown.
             DsError.ThrowExceptionForHR(hr)
@@ -55,29 +52,27 @@ Partial Public Class ScriptHost
     Public Sub Seek(position As Double)
         Try
             ' Restarts the repeat count used by TryUpdatePosition.
-            _retryCount = 0
-            DirectCast(_lastState, IMediaSeeking).SetPositions(CLng(position), AMSeekingSeekingFlags.AbsolutePositioning, CLng(position), AMSeekingSeekingFlags.NoFlush)
+            _repeatCount = 0
+            DirectCast(_mediaSeeking, IMediaSeeking).SetPositions(CLng(position), AMSeekingSeekingFlags.AbsolutePositioning, CLng(position), AMSeekingSeekingFlags.NoFlush)
         Catch ex As Exception
         End Try
     End Sub
 
     Public Sub Pause()
-        _isPlaying = True
+        _isStopped = True
         Try
-            Dim hasOwner As Boolean = Owner IsNot Nothing
-            If hasOwner Then
-                DirectCast(Owner, IMediaControl).Pause()
+            If MediaControl IsNot Nothing Then
+                DirectCast(MediaControl, IMediaControl).Pause()
             End If
         Catch ex As Exception
         End Try
     End Sub
 
     Public Sub [Stop]()
-        _isPlaying = True
+        _isStopped = True
         Try
-            Dim hasOwner As Boolean = Owner IsNot Nothing
-            If hasOwner Then
-                DirectCast(Owner, IMediaControl).Stop()
+            If MediaControl IsNot Nothing Then
+                DirectCast(MediaControl, IMediaControl).Stop()
             End If
         Catch ex As Exception
         End Try
@@ -86,7 +81,7 @@ Partial Public Class ScriptHost
     Public Function GetPosition() As Double
         Dim result As Double = 0.0
         Try
-            DirectCast(Handler, IMediaPosition).get_CurrentPosition(result)
+            DirectCast(MediaPosition, IMediaPosition).get_CurrentPosition(result)
         Catch ex As Exception
         End Try
         Return result
@@ -95,7 +90,7 @@ Partial Public Class ScriptHost
     Public Function GetDuration() As Double
         Dim result As Double = 0.0
         Try
-            DirectCast(Handler, IMediaPosition).get_Duration(result)
+            DirectCast(MediaPosition, IMediaPosition).get_Duration(result)
         Catch ex As Exception
         End Try
         Return result
@@ -103,7 +98,7 @@ Partial Public Class ScriptHost
 
     Public Sub SetBalance(value As Double)
         Try
-            DirectCast(Source, IBasicAudio).put_Balance(CInt(value * CDouble(_ticksPerSecond)))
+            DirectCast(BasicAudio, IBasicAudio).put_Balance(CInt(value * _basicAudioConstant))
         Catch ex As Exception
         End Try
     End Sub
@@ -111,10 +106,9 @@ Partial Public Class ScriptHost
     Public Sub SetVolume(value As Double)
         Try
             ' Skips the write when the value is within 0.0001 of what GetVolume reports.
-            Dim changed As Boolean = Math.Abs(GetVolume() - value) > 0.0001
-            If changed Then
+            If Math.Abs(GetVolume() - value) > 0.0001 Then
                 ' With value 0.5, this writes 0.5 * 2000 - 2000 = -1000.
-                DirectCast(Source, IBasicAudio).put_Volume(CInt(value * CDouble(_ticksPerSecond) - CDouble(_ticksPerSecond)))
+                DirectCast(BasicAudio, IBasicAudio).put_Volume(CInt(value * _basicAudioConstant - _basicAudioConstant))
             End If
         Catch ex As Exception
         End Try
@@ -123,26 +117,25 @@ Partial Public Class ScriptHost
     Public Function GetVolume() As Double
         Dim volume As Integer = 0
         Try
-            DirectCast(Source, IBasicAudio).get_Volume(volume)
+            DirectCast(BasicAudio, IBasicAudio).get_Volume(volume)
         Catch ex As Exception
         End Try
-        ' With _ticksPerSecond = 2000, a raw value of 0 gives 1.0 and -2000 gives 0.0. If the read
-        ' fails, volume stays 0 and 1.0 is returned.
-        Dim result As Double = 1.0 + CDouble(volume) / CDouble(_ticksPerSecond)
-        Return result
+        ' With _basicAudioConstant = 2000, a raw value of 0 gives 1.0 and -2000 gives 0.0. If the
+        ' read fails, volume stays 0 and 1.0 is returned.
+        Return 1.0 + volume / _basicAudioConstant
     End Function
 
     Public Sub New()
-        _cachedTarget = Nothing
-        Owner = Nothing
-        Source = Nothing
-        _lastState = Nothing
-        Handler = Nothing
+        _filterGraph = Nothing
+        MediaControl = Nothing
+        BasicAudio = Nothing
+        _mediaSeeking = Nothing
+        MediaPosition = Nothing
         _filePath = String.Empty
-        _isPlaying = False
-        _ticksPerSecond = 2000
-        _lastPosition = -1.0
-        _retryCount = 0
+        _isStopped = False
+        _basicAudioConstant = 2000
+        _lastDuration = -1.0
+        _repeatCount = 0
     End Sub
 
     ''' <summary>
@@ -153,41 +146,40 @@ Partial Public Class ScriptHost
         Try
             ' With minSeconds > 0 only the time since the last Start counts, and the graph is not
             ' queried.
-            Dim useTimer As Boolean = minSeconds > 0.0
-            If useTimer Then
+            If minSeconds > 0.0 Then
                 Dim current As DateTime = DateTime.Now
                 Dim elapsed As TimeSpan = current.Subtract(_lastUpdateTime)
                 result = elapsed.TotalSeconds > minSeconds
-            ElseIf Handler Is Nothing Then
+            ElseIf MediaPosition Is Nothing Then
                 result = True
             Else
                 Dim position As Double = 0.0
                 Dim duration As Double = 0.0
-                DirectCast(Handler, IMediaPosition).get_CurrentPosition(position)
-                DirectCast(Handler, IMediaPosition).get_Duration(duration)
+                DirectCast(MediaPosition, IMediaPosition).get_CurrentPosition(position)
+                DirectCast(MediaPosition, IMediaPosition).get_Duration(duration)
                 Dim isValid As Boolean = duration >= position
                 ' While the position is past the duration, accept only when the duration repeats
                 ' the previous call's value on ten calls in a row. The counter then restarts.
                 If Not isValid Then
-                    isValid = _lastPosition = duration
+                    isValid = _lastDuration = duration
                     If isValid Then
-                        _retryCount += 1S
-                        If _retryCount < 10 Then
+                        _repeatCount += 1S
+                        If _repeatCount < 10 Then
                             isValid = False
                         Else
-                            _retryCount = 0
+                            _repeatCount = 0
                         End If
                     End If
                 End If
                 If isValid Then
-                    ' _lastPosition holds the previous call's duration in seconds and limit is in
+                    ' _lastDuration holds the previous call's duration in seconds and limit is in
                     ' milliseconds. With limit 5000, the previous duration must be at least 5 s.
-                    ' The first call always fails this, since _lastPosition starts at -1.
-                    If Not (limit <= 0.0) AndAlso _lastPosition * 1000.0 < limit Then
+                    ' The first call always fails this, since _lastDuration starts at -1.
+                    If Not (limit <= 0.0) AndAlso _lastDuration * 1000.0 < limit Then
                         isValid = False
                     End If
                 End If
-                _lastPosition = duration
+                _lastDuration = duration
                 result = isValid
             End If
         Catch ex As Exception
@@ -201,7 +193,7 @@ Partial Public Class ScriptHost
         Try
             Dim hr As Integer = 0
             Dim rate As Double = 1.0
-            hr = DirectCast(Handler, IMediaPosition).get_Rate(rate)
+            hr = DirectCast(MediaPosition, IMediaPosition).get_Rate(rate)
             DsError.ThrowExceptionForHR(hr)
             result = rate
         Catch ex As Exception
@@ -218,7 +210,7 @@ Partial Public Class ScriptHost
     Public Sub SetRateAndNotify(rate As Double)
         Try
             Dim hr As Integer = 0
-            hr = DirectCast(Handler, IMediaPosition).put_Rate(rate)
+            hr = DirectCast(MediaPosition, IMediaPosition).put_Rate(rate)
             DsError.ThrowExceptionForHR(hr)
         Catch ex As Exception
             RaiseEvent ErrorOccurred()
