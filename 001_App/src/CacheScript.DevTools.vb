@@ -14,16 +14,16 @@ Partial Public Class CacheScript
     End Sub
 
     Private Sub UpdateHashTarget()
-        If IsSelected Then
+        If bHandleGetEntityPos Then
             THelper.getHashFromTarget(True)
             If THelper._iskeyPressed(Keys.Back) = True Then
-                IsSelected = False
+                bHandleGetEntityPos = False
             End If
         End If
     End Sub
 
     Private Sub DrawScreenPointer()
-        If IsHovered Then
+        If bShowTargetInfo Then
             ' The ray reaches 100 units from the camera, so nothing farther away is inspected.
             Dim hit As RaycastResult = World.Raycast(GameplayCamera.Position, GameplayCamera.Position + GameplayCamera.Direction * 100.0F, IntersectOptions.Everything)
 
@@ -174,30 +174,30 @@ Partial Public Class CacheScript
     End Sub
 
     Private Sub ApplyVehicleMultipliers()
-        ' Runs only on frames where _frameCounter is a multiple of 1000 (0, 1000, 2000 and so on),
+        ' Runs only on frames where mRefCounter is a multiple of 1000 (0, 1000, 2000 and so on),
         ' so the loop over all vehicles stays rare.
-        If _frameCounter Mod 1000 <> 0 Then Return
+        If mRefCounter Mod 1000 <> 0 Then Return
         If Not Game.Player.CanControlCharacter Then Return
 
 
         ' Skips the vehicle scan when none of the three options is on.
-        If ShowHud OrElse IsMuted OrElse IsLocked Then
+        If bSetAllVehEnginePowerMulti OrElse bSetAllVehEngineTorqueMulti OrElse bSetAllVehStrongAxles Then
             For Each vehi As Vehicle In World.GetAllVehicles()
                 ' An exception on one vehicle is swallowed, so the loop goes on to the remaining
                 ' vehicles.
                 Try
                     If THelper.Exists(vehi) Then
-                        If ShowHud Then
+                        If bSetAllVehEnginePowerMulti Then
                             ' The Double setting is narrowed to Single for the engine property.
-                            vehi.EnginePowerMultiplier = CSng(PositionY)
+                            vehi.EnginePowerMultiplier = CSng(allVehEnginePower)
                         End If
-                        If IsMuted Then
-                            vehi.EngineTorqueMultiplier = CSng(PositionX)
+                        If bSetAllVehEngineTorqueMulti Then
+                            vehi.EngineTorqueMultiplier = CSng(allVehEngineTorque)
                         End If
 
-                        If IsLocked Then
-                            ' Calls the native with this vehicle and the IsReady flag.
-                            Native.Function.Call(Hash.SET_VEHICLE_HAS_STRONG_AXLES, vehi, IsReady)
+                        If bSetAllVehStrongAxles Then
+                            ' Calls the native with this vehicle and the bSetAllVehHasStrAxles flag.
+                            Native.Function.Call(Hash.SET_VEHICLE_HAS_STRONG_AXLES, vehi, bSetAllVehHasStrAxles)
                         End If
                     End If
                 Catch

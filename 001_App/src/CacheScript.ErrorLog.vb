@@ -7,78 +7,78 @@ Partial Public Class CacheScript
     Inherits Script
 
     Private Sub CheckErrorLog()
-        If (Not IsSaving) Then Return
+        If (Not bCheckForSHDNMonitor) Then Return
 
         ' Ctrl+L works only after a file has been parsed. The Waits block the script so a held
         ' combination does not start the viewer every frame.
-        If (PlayerTitle <> "") Then
+        If (sSHDNLogFilename <> "") Then
             If (THelper._iskeyPressed(Keys.ControlKey) AndAlso THelper._iskeyPressed(Keys.L)) Then
                 UI.ShowSubtitle(Texts.ShowingLog, 1000)
                 Wait(500)
-                Process.Start(Texts.LogViewer, """" + PlayerTitle + """")
+                Process.Start(Texts.LogViewer, """" + sSHDNLogFilename + """")
 
                 Wait(1000)
                 UI.ShowSubtitle(Texts.DrawingLastString, 5000)
             End If
         End If
 
-        If (LogMessages.Count > 0) Then
-            If (IsDebug) Then
+        If (tInformationBoxInfo.Count > 0) Then
+            If (bInformationBoxOn) Then
                 'draw list
-                MenuController.DrawRect(0.5, 0.025 * LogMessages.Count * 0.5, 1.0, 0.025 * LogMessages.Count, Color.FromArgb(150, &H0, &H0, &H0))
-                For Each message As String In LogMessages
-                    Dim messageIndex As Integer = LogMessages.IndexOf(message)
-                    MenuController.DrawText(LogMessages(messageIndex), 0.01, 0.01 + 0.021 * messageIndex, Nothing, False, True, 0.3, 0, True)
+                MenuController.DrawRect(0.5, 0.025 * tInformationBoxInfo.Count * 0.5, 1.0, 0.025 * tInformationBoxInfo.Count, Color.FromArgb(150, &H0, &H0, &H0))
+                For Each message As String In tInformationBoxInfo
+                    Dim messageIndex As Integer = tInformationBoxInfo.IndexOf(message)
+                    MenuController.DrawText(tInformationBoxInfo(messageIndex), 0.01, 0.01 + 0.021 * messageIndex, Nothing, False, True, 0.3, 0, True)
                 Next
                 If (THelper._iskeyPressed(Keys.Back)) Then
-                    LogMessages.Clear()
-                    WarningMessages.Clear()
-                    IsDebug = False
+                    tInformationBoxInfo.Clear()
+                    tInformationBoxError.Clear()
+                    bInformationBoxOn = False
                 End If
             Else
-                If (WarningMessages.Count > 0) Then
-                    MenuController.DrawRect(0.5, 0.025 * WarningMessages.Count * 0.5, 1.0, 0.025 * WarningMessages.Count, Color.FromArgb(150, &H0, &H0, &H0))
-                    For Each warning As String In WarningMessages
-                        Dim warningIndex As Integer = WarningMessages.IndexOf(warning)
-                        MenuController.DrawText(WarningMessages(warningIndex), 0.01, 0.0015 + 0.021 * warningIndex, Nothing, False, True, 0.3, 0, True)
+                If (tInformationBoxError.Count > 0) Then
+                    MenuController.DrawRect(0.5, 0.025 * tInformationBoxError.Count * 0.5, 1.0, 0.025 * tInformationBoxError.Count, Color.FromArgb(150, &H0, &H0, &H0))
+                    For Each warning As String In tInformationBoxError
+                        Dim warningIndex As Integer = tInformationBoxError.IndexOf(warning)
+                        MenuController.DrawText(tInformationBoxError(warningIndex), 0.01, 0.0015 + 0.021 * warningIndex, Nothing, False, True, 0.3, 0, True)
                     Next
 
                     Dim currentTime As Date = Now
-                    Dim elapsed As TimeSpan = currentTime.Subtract(TimeStamp)
+                    Dim elapsed As TimeSpan = currentTime.Subtract(dtInformationBoxError)
                     ' The warning banner disappears 10 seconds after the error was parsed. The
                     ' full list stays until Backspace is pressed.
                     If (elapsed.TotalSeconds > 10) Then
-                        WarningMessages.Clear()
+                        tInformationBoxError.Clear()
                     End If
 
                     If (THelper._iskeyPressed(Keys.Back)) Then
-                        WarningMessages.Clear()
-                        LogMessages.Clear()
-                        IsDebug = False
+                        tInformationBoxError.Clear()
+                        tInformationBoxInfo.Clear()
+                        bInformationBoxOn = False
                     End If
                 End If
             End If
         End If
 
-        ' The folder is scanned only on every 500th counter value, or at once when HasError is
-        ' set.
-        If ((_frameCounter Mod 500) = 0 OrElse HasError) Then
+        ' The folder is scanned only on every 500th counter value, or at once when
+        ' bLoadingSHDNFiles is set.
+        If ((mRefCounter Mod 500) = 0 OrElse bLoadingSHDNFiles) Then
             Dim files() As String = IO.Directory.GetFiles(".\", Texts.LogFilePattern, IO.SearchOption.TopDirectoryOnly)
             Dim lastFile As String = ""
-            ' When HasError is set, only files written from now on count. The scan also goes on
-            ' even if none is found.
-            Dim lastFound As Boolean = HasError
-            If (HasError) Then
-                HasError = False
-                ExpiryTime = Now
+            ' When bLoadingSHDNFiles is set, only files written from now on count. The scan also
+            ' goes on even if none is found.
+            Dim lastFound As Boolean = bLoadingSHDNFiles
+            If (bLoadingSHDNFiles) Then
+                bLoadingSHDNFiles = False
+                dtSHDNLogFile = Now
             End If
             For Each file As String In files
                 Try
                     Dim fi As New IO.FileInfo(file)
-                    ' ExpiryTime only moves forward, so each scan picks the newest file written
+                    ' dtSHDNLogFile only moves forward, so each scan picks the newest file written
                     ' after the previously newest one.
-                    If (fi.LastWriteTime > ExpiryTime) Then
-                        ExpiryTime = fi.LastWriteTime
+                    If (fi.LastWriteTime > dtSHDNLogFile) Then
+                        dtSHDNLogFile = fi.LastWriteTime
                         lastFile = fi.FullName
                         lastFound = True
                     End If
@@ -92,20 +92,20 @@ Partial Public Class CacheScript
                 Dim lastTextReader As New IO.StreamReader(lastFile)
                 Try
                     Dim text As String = lastTextReader.ReadToEnd()
-                    ' PlayerName holds the whole text of the last parsed file, so an unchanged
+                    ' sSHDNLogContent holds the whole text of the last parsed file, so an unchanged
                     ' file is not parsed again.
-                    If Not (PlayerName <> "" AndAlso PlayerName = text) Then
+                    If Not (sSHDNLogContent <> "" AndAlso sSHDNLogContent = text) Then
                         ' Only the last marker in the file is parsed; -1 means there is none.
                         Dim errorStart As Integer = text.LastIndexOf(Texts.ErrorMarker, StringComparison.CurrentCultureIgnoreCase)
                         If (errorStart >= 0) Then
                             Dim currentLine As String = ""
                             Dim currentChar As String = ""
-                            WarningMessages.Clear()
-                            WarningMessages.Add(Now.ToString() + Texts.ErrorNotice)
-                            TimeStamp = Now
-                            LogMessages.Clear()
-                            LogMessages.Add(Texts.ErrorHeader)
-                            LogMessages.Add("")
+                            tInformationBoxError.Clear()
+                            tInformationBoxError.Add(Now.ToString() + Texts.ErrorNotice)
+                            dtInformationBoxError = Now
+                            tInformationBoxInfo.Clear()
+                            tInformationBoxInfo.Add(Texts.ErrorHeader)
+                            tInformationBoxInfo.Add("")
                             ' The loop reads from the last marker to the end of the text.
                             Do While (errorStart < text.Length)
                                 currentChar = CStr(text(errorStart))
@@ -116,7 +116,7 @@ Partial Public Class CacheScript
                                     currentLine += currentChar
                                 Else
                                     If currentLine.Trim() <> "" Then
-                                        LogMessages.Add(currentLine)
+                                        tInformationBoxInfo.Add(currentLine)
                                     End If
                                     currentLine = ""
                                 End If
@@ -124,22 +124,22 @@ Partial Public Class CacheScript
                                 errorStart += 1
                             Loop
                             ' The last line may end with the file, with no character after it.
-                            If currentLine.Trim() <> "" Then LogMessages.Add(currentLine)
+                            If currentLine.Trim() <> "" Then tInformationBoxInfo.Add(currentLine)
 
                             ' More than the header and blank line means at least one error line
                             ' was kept. Only then is the file remembered and the sound played.
                             ' Otherwise nothing is shown.
-                            If (LogMessages.Count > 2) Then
-                                PlayerName = text
-                                PlayerTitle = lastFile
-                                LogMessages.Add("")
-                                LogMessages.Add(Texts.LastFileNotice)
-                                LogMessages.Add("")
-                                LogMessages.Add(Texts.SharePrompt)
+                            If (tInformationBoxInfo.Count > 2) Then
+                                sSHDNLogContent = text
+                                sSHDNLogFilename = lastFile
+                                tInformationBoxInfo.Add("")
+                                tInformationBoxInfo.Add(Texts.LastFileNotice)
+                                tInformationBoxInfo.Add("")
+                                tInformationBoxInfo.Add(Texts.SharePrompt)
                                 THelper.playPainSound(Game.Player.Character, THelper.TPainType.pain_pos_puke)
                             Else
-                                WarningMessages.Clear()
-                                LogMessages.Clear()
+                                tInformationBoxError.Clear()
+                                tInformationBoxInfo.Clear()
                             End If
                         End If
                     End If
@@ -157,7 +157,7 @@ Partial Public Class CacheScript
     End Sub
 
     Private Sub DrawDebugInfo()
-        If (Not IsVisible) Then Return
+        If (Not bGetPlayerPos) Then Return
 
         Dim pos As Vector3 = Game.Player.Character.Position
         pos.X = CSng(System.Math.Round(pos.X, 2))
@@ -182,7 +182,7 @@ Partial Public Class CacheScript
         End If
 
         If (THelper._iskeyPressed(Keys.C) AndAlso THelper._iskeyPressed(Keys.ControlKey)) Then
-            Dim hash As String = Api.PromptForString("", Texts.PromptTitle, "", 100).Trim()
+            Dim hash As String = mMenu.PromptForString("", Texts.PromptTitle, "", 100).Trim()
             THelper.logMsg("", True, False, False, Texts.HashLogTag, 0)
             THelper.logMsg(Texts.HashPrefix + hash, True, True, True, Texts.KeyboardLogTag, 0)
 

@@ -7,30 +7,30 @@ Partial Public Class CacheScript
     Inherits Script
 
     Private Sub ScanWatchedItems()
-        QuinaryObject.ResetActiveMenu()
-        Title = Title.Trim().ToLower()
-        QuinaryObject.AddMenuItem(Texts.FilterItemText, Texts.FilterItemDescription, Title)
-        QuinaryObject.AddMenuItem(Texts.PriorityItemText, Texts.PriorityItemDescription, CStr(Priority))
-        QuinaryObject.AddMenuItem(Texts.OverlayItemText, Texts.OverlayItemDescription, CStr(IsOverlay))
-        QuinaryObject.AddMenuItem(Texts.ApplyItemText, Texts.ApplyItemDescription, "")
-        QuinaryObject.AddMenuItem(Texts.LogItemText, Texts.LogItemDescription, "")
-        QuinaryObject.AddMenuItem(Texts.ClearItemText, Texts.ClearItemDescription, "")
-        QuinaryObject.AddMenuItem(Texts.VehiclesHeaderText, " ", "")
+        mScreenFXMenu.ResetActiveMenu()
+        sScreenFXFilter = sScreenFXFilter.Trim().ToLower()
+        mScreenFXMenu.AddMenuItem(Texts.FilterItemText, Texts.FilterItemDescription, sScreenFXFilter)
+        mScreenFXMenu.AddMenuItem(Texts.PriorityItemText, Texts.PriorityItemDescription, CStr(screenFXTime))
+        mScreenFXMenu.AddMenuItem(Texts.OverlayItemText, Texts.OverlayItemDescription, CStr(bScreenFXLoop))
+        mScreenFXMenu.AddMenuItem(Texts.ApplyItemText, Texts.ApplyItemDescription, "")
+        mScreenFXMenu.AddMenuItem(Texts.LogItemText, Texts.LogItemDescription, "")
+        mScreenFXMenu.AddMenuItem(Texts.ClearItemText, Texts.ClearItemDescription, "")
+        mScreenFXMenu.AddMenuItem(Texts.VehiclesHeaderText, " ", "")
 
-        For Each device In VehicleNames
+        For Each device In screenFXList_GTAV
             ' An empty filter lists every vehicle; otherwise names match by case-insensitive
-            ' substring, since Title was lowercased above.
-            If Not (Title <> "" AndAlso Not device.ToLower().Contains(Title)) Then
-                QuinaryObject.AddMenuOption(device, device, "", -1)
+            ' substring, since sScreenFXFilter was lowercased above.
+            If Not (sScreenFXFilter <> "" AndAlso Not device.ToLower().Contains(sScreenFXFilter)) Then
+                mScreenFXMenu.AddMenuOption(device, device, "", -1)
             End If
         Next
 
-        If Not Description = "" Then
+        If Not sScreenFXActual = "" Then
             ' If several menus hold the item, the last one in the stack becomes active.
-            For Each VEHICLE As MenuController.MenuList In QuinaryObject.MenuStack
-                If Not VEHICLE.findItem(Description) Is Nothing Then
-                    QuinaryObject.ActiveMenu = VEHICLE
-                    QuinaryObject.ActiveMenu.index = VEHICLE.itens.IndexOf(VEHICLE.findItem(Description))
+            For Each VEHICLE As MenuController.MenuList In mScreenFXMenu.MenuStack
+                If Not VEHICLE.findItem(sScreenFXActual) Is Nothing Then
+                    mScreenFXMenu.ActiveMenu = VEHICLE
+                    mScreenFXMenu.ActiveMenu.index = VEHICLE.itens.IndexOf(VEHICLE.findItem(sScreenFXActual))
                 End If
             Next
         End If
@@ -38,33 +38,33 @@ Partial Public Class CacheScript
     End Sub
 
     Private Sub ApplyItemChange()
-        ' Header rows are not taken as a choice, so Footer keeps its earlier value.
-        If Not QuinaryObject.GetSelectedItem().name.StartsWith(Texts.HeaderPrefix) Then Footer = QuinaryObject.GetSelectedItem().name
-        If Not Footer = "" Then
-            If Not Description = "" Then
-                Native.Function.Call(Hash._STOP_SCREEN_EFFECT, Description)
+        ' Header rows are not taken as a choice, so sScreenFXSelected keeps its earlier value.
+        If Not mScreenFXMenu.GetSelectedItem().name.StartsWith(Texts.HeaderPrefix) Then sScreenFXSelected = mScreenFXMenu.GetSelectedItem().name
+        If Not sScreenFXSelected = "" Then
+            If Not sScreenFXActual = "" Then
+                Native.Function.Call(Hash._STOP_SCREEN_EFFECT, sScreenFXActual)
             End If
-            Native.Function.Call(Hash._START_SCREEN_EFFECT, Footer, Priority, IsOverlay)
-            ShowSubtitle(Texts.AppliedMessage + Footer, 5000)
+            Native.Function.Call(Hash._START_SCREEN_EFFECT, sScreenFXSelected, screenFXTime, bScreenFXLoop)
+            ShowSubtitle(Texts.AppliedMessage + sScreenFXSelected, 5000)
             ' Remembers the applied name, so the next apply passes it first and the menu rebuild
             ' can reselect it.
-            Description = Footer
+            sScreenFXActual = sScreenFXSelected
         End If
     End Sub
 
     Private Sub MarkCheckTime()
-        DeadlineTime = Now
-        IsCancelled = True
+        hold_screenFXTime = Now
+        hold_screenFXPending = True
     End Sub
 
     Private Sub ProcessDebouncedCheck()
 
-        If IsCancelled = True Then
+        If hold_screenFXPending = True Then
             ' Stays True until 350 ms have passed since the last MarkCheckTime, and each new mark
             ' restarts the wait, so only the last change in a burst is applied. Marks at 0 and 200
             ' ms apply at the first check at or after 550 ms.
-            IsCancelled = Now().Subtract(DeadlineTime).TotalMilliseconds < 350
-            If IsCancelled = False Then
+            hold_screenFXPending = Now().Subtract(hold_screenFXTime).TotalMilliseconds < 350
+            If hold_screenFXPending = False Then
                 ApplyItemChange()
             End If
         End If
@@ -76,9 +76,9 @@ Partial Public Class CacheScript
         Try
             ' True appends, so earlier entries are kept.
             writer = New StreamWriter(Texts.LogFilePath, True)
-            writer.WriteLine(Now.ToString() + Texts.LogNameLabel + Footer + Texts.LogPriorityLabel + CStr(Priority) + Texts.LogOverlayLabel + CStr(IsOverlay))
-            writer.WriteLine(Texts.LogCallPrefix + Footer + Texts.LogCallSeparator + CStr(Priority) + ", " + CStr(IsOverlay) + ")")
-            writer.WriteLine(Texts.LogModelPrefix + Footer + Texts.LogModelSuffix)
+            writer.WriteLine(Now.ToString() + Texts.LogNameLabel + sScreenFXSelected + Texts.LogPriorityLabel + CStr(screenFXTime) + Texts.LogOverlayLabel + CStr(bScreenFXLoop))
+            writer.WriteLine(Texts.LogCallPrefix + sScreenFXSelected + Texts.LogCallSeparator + CStr(screenFXTime) + ", " + CStr(bScreenFXLoop) + ")")
+            writer.WriteLine(Texts.LogModelPrefix + sScreenFXSelected + Texts.LogModelSuffix)
             writer.Dispose()
             writer.Close()
             ShowSubtitle(Texts.LogSavedMessage)

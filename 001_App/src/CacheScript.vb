@@ -3,108 +3,108 @@ Imports System.Management
 Partial Public Class CacheScript
     Inherits GTA.Script
 
-    Private ModelName As String
+    Private ver As String
     Private LabelText As String
     Private VehicleName As String
     Private WeaponName As String
-    Private Shared RandomGenerator As System.Random
-    Public Api As MenuController
-    Private ProcessHandle As ArgumentSink
-    Private ToggleKey As System.Windows.Forms.Keys
-    Private ActivationKey As System.Windows.Forms.Keys
-    Private IsEnabled As Boolean
-    Private LastUpdateTime As DateTime
+    Private Shared rnd As System.Random
+    Public mMenu As MenuController
+    Private tc As ArgumentSink
+    Private hkShowMenu As System.Windows.Forms.Keys
+    Private hkShowMenuKeyTwo As System.Windows.Forms.Keys
+    Private bScriptStarted As Boolean
+    Private dtLoadMod As DateTime
     Private QueryCompleted As Boolean
     Private CurrentObject As ManagementObject
     Private DeviceCaption As String
-    Private IsRunning As Boolean
-    Private MaxRetries As Integer
-    Private RetryCount As Integer
-    Private StartTime As DateTime
-    Private IsPaused As Boolean
-    Private IsLoaded As Boolean
-    Private IsVisible As Boolean
-    Private CreatedTime As DateTime
-    Private Entries As List(Of String)
-    Private DefaultObject As MenuController
-    Private AuxiliaryMenu As MenuController
-    Private SecondaryObject As MenuController
-    Private TertiaryObject As MenuController
-    Private QuaternaryObject As MenuController
-    Private QuinaryObject As MenuController
+    Private bTimeFlowInfinity As Boolean
+    Private timeCoef As Integer
+    Private timeFlowInterval As Integer
+    Private dtTimeFlowInfinity As DateTime
+    Private bCheckComponentValid As Boolean
+    Private bCheckPropValid As Boolean
+    Private bGetPlayerPos As Boolean
+    Private dtMenuReload As DateTime
+    Private tAuxLines As List(Of String)
+    Private mSpawnMTMenu As MenuController
+    Private mDevMTMenu As MenuController
+    Private mClothesMTMenu As MenuController
+    Private mPedPropsMTMenu As MenuController
+    Private mTimeFlowMenu As MenuController
+    Private mScreenFXMenu As MenuController
     Private SenaryObject As MenuController
     ''' <summary>
     ''' Shared initializer runs once, when the class is first touched, so this keeps the Ped the
     ''' player controlled at that moment and is not updated if the character changes later.
     ''' </summary>
-    Private Shared PlayerPed As GTA.Ped = GTA.Game.Player.Character
-    Private SpawnedPeds As List(Of Cursor)
-    Private PedCache As List(Of Cursor)
-    Private WidthLimit As Integer
-    Private HeightLimit As Integer
-    Private OffsetX As Integer
-    Private OffsetY As Integer
-    Private HasFocus As Boolean
-    Private LastCheckTime As DateTime
-    Private IsFinished As Boolean
-    Private ConfigValue As NewsFeedScript
-    Private IsSelected As Boolean
-    Private IsHovered As Boolean
-    Private IsToggled As Boolean
-    Private _frameCounter As Integer
-    Private ShowHud As Boolean
-    Private IsMuted As Boolean
-    Private IsLocked As Boolean
-    Private IsActive As Boolean
-    Private PositionX As Double
-    Private PositionY As Double
-    Private IsReady As Boolean
-    Private IsSaving As Boolean
-    Private PlayerName As String
-    Private PlayerTitle As String
-    Private ExpiryTime As DateTime
-    Private HasError As Boolean
-    Private LogMessages As List(Of String)
-    Private WarningMessages As List(Of String)
-    Private IsDebug As Boolean
-    Private TimeStamp As DateTime
-    Private IsRestarting As Boolean
-    Private StepIndex As Integer
-    Private IsPreviewing As Boolean
-    Private HasPendingChanges As Boolean
+    Private Shared p As GTA.Ped = GTA.Game.Player.Character
+    Private clothes_comp_var_data As List(Of Cursor)
+    Private Props_comp_var_data As List(Of Cursor)
+    Private sClothesValue As Integer
+    Private sClothesPropsValue As Integer
+    Private latestMenu As Integer
+    Private latestMenuItem As Integer
+    Private bFirstScroll As Boolean
+    Private dtLatestMenuChanged As DateTime
+    Private bLatestMenuChanged As Boolean
+    Private mEvsaLin As NewsFeedScript
+    Private bHandleGetEntityPos As Boolean
+    Private bShowTargetInfo As Boolean
+    Private bHandleDeleteEntity As Boolean
+    Private mRefCounter As Integer
+    Private bSetAllVehEnginePowerMulti As Boolean
+    Private bSetAllVehEngineTorqueMulti As Boolean
+    Private bSetAllVehStrongAxles As Boolean
+    Private bSetVehHasStrongAxles As Boolean
+    Private allVehEngineTorque As Double
+    Private allVehEnginePower As Double
+    Private bSetAllVehHasStrAxles As Boolean
+    Private bCheckForSHDNMonitor As Boolean
+    Private sSHDNLogContent As String
+    Private sSHDNLogFilename As String
+    Private dtSHDNLogFile As DateTime
+    Private bLoadingSHDNFiles As Boolean
+    Private tInformationBoxInfo As List(Of String)
+    Private tInformationBoxError As List(Of String)
+    Private bInformationBoxOn As Boolean
+    Private dtInformationBoxError As DateTime
+    Private bGetButtonPressed As Boolean
+    Private lastPlayerHandle As Integer
+    Private bTargetPedIsPlayer As Boolean
+    Private bUsingController As Boolean
     Private LicenseValidator As DirectShowPlayer.LicenseChecker
     Private ModelPath As String
-    Private FocusEntity As GTA.Entity
-    Private ReferenceEntity As GTA.Entity
-    Private TargetEntity As GTA.Entity
-    Private AttachBone As GTA.Bone
-    Private SceneCamera As GTA.Camera
-    Private OriginPosition As GTA.Math.Vector3
-    Private TargetPosition As GTA.Math.Vector3
-    Private StatusText As String
-    Private PrimaryPanel As MenuController
-    Private SecondaryPanel As MenuController
-    Private TertiaryPanel As MenuController
-    Private QuaternaryPanel As MenuController
-    Private PrimaryColor As GTA.VehicleColor
-    Private SecondaryColor As GTA.VehicleColor
-    Private HighlightColor As System.Drawing.Color
-    Private ShadowColor As System.Drawing.Color
-    Private AccentColor As GTA.VehicleColor
-    Private TrimColor As GTA.VehicleColor
-    Private RoofColor As GTA.VehicleColor
-    Private TextColor As System.Drawing.Color
-    Private CurrentVehicle As GTA.Vehicle
-    Private PreviousVehicle As GTA.Vehicle
-    Private VehicleNames As List(Of String)
-    Private SelectedIndex As Integer
-    Private Title As String
-    Private Description As String
-    Private Footer As String
-    Private Priority As Short
-    Private IsOverlay As Boolean
-    Private DeadlineTime As DateTime
-    Private IsCancelled As Boolean
+    Private mAttachHelper_target As GTA.Entity
+    Private mAttachHelper_ent_attach As GTA.Entity
+    Private mAttachHelper_ent_attach_in As GTA.Entity
+    Private mAttachHelper_BoneIndex As GTA.Bone
+    Private mAttachHelper_cam As GTA.Camera
+    Private mAttachHelper_offset As GTA.Math.Vector3
+    Private mAttachHelper_offsetrot As GTA.Math.Vector3
+    Private mAttachHelper_ChangeAxis As String
+    Private mAttachHelper As MenuController
+    Private mSelectBoneMenu As MenuController
+    Private mLoadEntityAttachInfoMenu As MenuController
+    Private mVehColorToolMenu As MenuController
+    Private vehColorTool_pColor As GTA.VehicleColor
+    Private vehColorTool_sColor As GTA.VehicleColor
+    Private vehColorTool_cpColor As System.Drawing.Color
+    Private vehColorTool_csColor As System.Drawing.Color
+    Private vehColorTool_PEColor As GTA.VehicleColor
+    Private vehColorTool_RimColor As GTA.VehicleColor
+    Private vehColorTool_TrimColor As GTA.VehicleColor
+    Private vehColorTool_TireSmokeColor As System.Drawing.Color
+    Private vehColorTool_target As GTA.Vehicle
+    Private vehColorTool_lastTarget As GTA.Vehicle
+    Private screenFXList_GTAV As List(Of String)
+    Private screenFXListIndex As Integer
+    Private sScreenFXFilter As String
+    Private sScreenFXActual As String
+    Private sScreenFXSelected As String
+    Private screenFXTime As Short
+    Private bScreenFXLoop As Boolean
+    Private hold_screenFXTime As DateTime
+    Private hold_screenFXPending As Boolean
 
     ''' <summary>
     ''' Raised once for each result of the asynchronous query. With several results, each call
