@@ -53,8 +53,8 @@ Partial Public Class Document
         ''' <summary>
         ''' Nothing for a Vector2 structure gives the zero vector, not a null reference.
         ''' </summary>
-        Public Size As Vector2 = Nothing
-        Public Offset2 As Vector2 = Nothing
+        Public TextPosition As Vector2 = Nothing
+        Public RowSize As Vector2 = Nothing
         'Runtime
         Private _currentText As Object
         Private _isEditable As Boolean = False

@@ -143,10 +143,10 @@ Partial Public Class Document
                 Me.Description = ""
             End If
 
-            Me.IsDirty2 = True
+            Me.IsPageItemsPending = True
         End If
 
-        Me.IsLocked2 = True
+        Me.IsIndexRestorePending = True
         ' Cache is cleared before the duplicate check, so a rejected duplicate leaves Cache as
         ' Nothing rather than the previous entry.
         CType(Me.CurrentBlock, Block).Cache = Nothing

@@ -36,8 +36,8 @@ Namespace Scripts
                     ' room for.
                     If TextComparer.gfa(LastSavedText, "", False, TextComparer.gez) <> 0 AndAlso im.gpa(im.goz) Then topOffset = 0.038360000000000005
 
-                    If IsDirty2 Then
-                        IsDirty2 = False
+                    If IsPageItemsPending Then
+                        IsPageItemsPending = False
                         If Blocks.Count > 0 Then
                             For Each section As Block In Blocks
                                 ' The lookup by name keeps repeated runs from inserting the same
@@ -65,8 +65,8 @@ Namespace Scripts
                     End If
 
                     If IsEnabledState Then
-                        If IsLocked2 Then
-                            IsLocked2 = False
+                        If IsIndexRestorePending Then
+                            IsIndexRestorePending = False
                             Try
                                 Notifier2.ijl(Me, Notifier2.iis)
                                 ' Both indices default to 0 when nothing is stored, so a first run
@@ -209,10 +209,10 @@ Namespace Scripts
                             HudRectangle.hpj(leftX + halfWidth, y + halfHeight + topOffset, width, height, ColorFactory.ghe(element.Alpha, ColorChannels.gki(element.BackColor, ColorChannels.gkf), ColorChannels.gki(element.BackColor, ColorChannels.gkg), ColorChannels.gki(element.BackColor, ColorChannels.gkh), ColorFactory.ghd), HudRectangle.hpi)
                             ' Each row stores its width, height and text position on the element
                             ' on every frame.
-                            element.Offset2.X = CSng(width)
-                            element.Offset2.Y = CSng(height)
-                            element.Size.X = CSng(leftX + 0.0025)
-                            element.Size.Y = CSng(y + topOffset)
+                            element.RowSize.X = CSng(width)
+                            element.RowSize.Y = CSng(height)
+                            element.TextPosition.X = CSng(leftX + 0.0025)
+                            element.TextPosition.Y = CSng(y + topOffset)
                             If Not element.IsEnabled Then
                                 TextRenderer.hpl(Identity.hfg(element, Identity.hev), leftX + 0.0025, y + topOffset, element.TextColor, False, True, 0.3 * ScaleX, 0, True, 80, TextRenderer.hpk)
                             Else
@@ -297,10 +297,10 @@ Namespace Scripts
                         HudRectangle.hpj(leftX + halfWidth, y + halfHeight + topOffset, width + 0.0025, height + 0.005, PressedColor, HudRectangle.hpi)
                         HudRectangle.hpj(leftX + halfWidth, y + halfHeight + topOffset, width, height, ColorFactory.ghe(200, 255, 255, 255, ColorFactory.ghd), HudRectangle.hpi)
                         TextRenderer.hpl(Identity.hfg(lm.ham(Me, lm.hal), Identity.hev), leftX, y + topOffset, lm.ham(Me, lm.hal).HighlightColor, False, True, 0.3 * ScaleX, 0, True, 80, TextRenderer.hpk)
-                        lm.ham(Me, lm.hal).Size.X = CSng(leftX)
-                        lm.ham(Me, lm.hal).Size.Y = CSng(y + topOffset)
-                        lm.ham(Me, lm.hal).Offset2.X = CSng(width)
-                        lm.ham(Me, lm.hal).Offset2.Y = CSng(height)
+                        lm.ham(Me, lm.hal).TextPosition.X = CSng(leftX)
+                        lm.ham(Me, lm.hal).TextPosition.Y = CSng(y + topOffset)
+                        lm.ham(Me, lm.hal).RowSize.X = CSng(width)
+                        lm.ham(Me, lm.hal).RowSize.Y = CSng(height)
                     End If
 
                     If TextComparer.gfa(LastSavedText, "", False, TextComparer.gez) <> 0 AndAlso im.gpa(im.goz) Then

@@ -9,7 +9,7 @@ Namespace Scripts
         Public Shared ShadowColor As Color = ColorFactory2.BaseColor
         Public Shared LastSavedText As Object = ""
         Public Shared EmptyText As Object = ""
-        Private Shared ShouldRefresh As Boolean = False
+        Private Shared SavedFileExists As Boolean = False
         Private Shared IsRefreshPending As Boolean = True
         Public IsVisible As Boolean
         Public IsEnabledState As Boolean
@@ -42,7 +42,7 @@ Namespace Scripts
         Public Blocks As List(Of Block)
         Public ScaleX As Double
         Public ScaleY As Double
-        Private IsDirty2 As Boolean
+        Private IsPageItemsPending As Boolean
         Private Fade As Double
         Private _fadeStartTime As DateTime
         Public Shared AccentColor As Color = Color.FromArgb(255, 154, 232, 255)
@@ -56,7 +56,7 @@ Namespace Scripts
         Public CurrentItem As Object
         Public CurrentBlock As Object
         Public ChildItems As List(Of DescriptionElement)
-        Private IsLocked2 As Boolean
+        Private IsIndexRestorePending As Boolean
         Public IsReadOnly As Boolean
         Public MinimumWidth As Double
         Public MaximumWidth As Double
@@ -78,12 +78,12 @@ Namespace Scripts
         ''' and caches the answer. Later calls return the cached value even if the file appears or
         ''' disappears afterwards.
         ''' </summary>
-        Private Shared Function ShouldRefresh2() As Boolean
+        Private Shared Function CheckSavedFileExists() As Boolean
             If IsRefreshPending Then
                 IsRefreshPending = False
-                ShouldRefresh = IO.File.Exists(DirectCast(LastSavedText, String))
+                SavedFileExists = IO.File.Exists(DirectCast(LastSavedText, String))
             End If
-            Return ShouldRefresh
+            Return SavedFileExists
         End Function
 
         Public Function IsRecentlyUpdated() As Boolean

@@ -61,7 +61,7 @@ Namespace App.Data
 			Private _isActive As Boolean
 			Private TargetLabel As Object
 			Private OffsetValue As Double
-			Private _scaleY As Double
+			Private _lastHandledSecond As Double
 			Private _isLocked As Boolean
 			Private _healthPoints As Integer
 			Private IsArmed As Boolean
@@ -71,7 +71,7 @@ Namespace App.Data
 			Private _isFrozen As Boolean
 			Private _isBurning As Boolean
 			Private _isStunned As Boolean
-			Private _stunLevel As Integer
+			Private _intervalSeconds As Integer
 			Private _isRagdoll As Boolean
 			Private _isFinished As Boolean
 			Public IsPlayer As Boolean
@@ -79,7 +79,7 @@ Namespace App.Data
 			Public IsDone As Boolean
 			Public Target As Object
 			Private IsPaused As Boolean
-			Private _isSwimming As Boolean
+			Private _wasDone As Boolean
 			Private _isCrouching As Boolean
 			Private _isSprinting As Boolean
 			Private _lastSpawnTime As Date

@@ -13,14 +13,14 @@ Namespace App.Data
             ''' refresh on the update gate below, and [as] clears _isRagdoll.
             ''' </summary>
             Public Function Run(Optional ByVal o As Boolean = False, Optional ByVal s As Boolean = False, Optional ByVal [as] As Boolean = False) As Object
-                ' _isSwimming holds last tick's IsDone, so justDone is True only on the tick
+                ' _wasDone holds last tick's IsDone, so the check below passes only on the tick
                 ' IsDone turns True. IsPaused is set once there and is not forced back on every
                 ' tick, so the key handlers below can clear it.
                 Dim done As Boolean = IsDone
-                If done AndAlso Not _isSwimming Then
+                If done AndAlso Not _wasDone Then
                     IsPaused = True
                 End If
-                _isSwimming = done
+                _wasDone = done
 
                 ' _isRagdoll is cleared only when the caller passes [as] while it is set.
                 If _isRagdoll AndAlso [as] Then
@@ -93,20 +93,20 @@ Namespace App.Data
                 Dim elapsed As TimeSpan = TimeConverter2.FromMilliseconds(TimeHelper.GetGameTime(TimeHelper.GameTimeTarget), TimeConverter2.FromMillisecondsTarget)
                 Dim seconds As Double = TimeReader.ReadSeconds(elapsed, TimeReader.ReadSecondsTarget)
 
-                ' Seconds here is the game time read as a TimeSpan. The periodic trigger fires
-                ' only when seconds is an exact multiple of _stunLevel, for example 10 or 15 with
-                ' _stunLevel 5, but not 12. With _stunLevel 0 the floating Mod gives NaN, so only
-                ' _isFrozen or o with _isLocked can open the gate.
-                If seconds Mod _stunLevel = 0 OrElse _isFrozen OrElse (o AndAlso _isLocked) Then
-                    ' _scaleY remembers the last second handled, so the many ticks inside one
-                    ' second run the update once. o and _isFrozen bypass that, and _isFrozen is
+                ' Seconds here is the game time read as a TimeSpan. The periodic trigger fires only
+                ' when seconds is an exact multiple of _intervalSeconds, for example 10 or 15 with
+                ' _intervalSeconds 5, but not 12. With _intervalSeconds 0 the floating Mod gives
+                ' NaN, so only _isFrozen or o with _isLocked can open the gate.
+                If seconds Mod _intervalSeconds = 0 OrElse _isFrozen OrElse (o AndAlso _isLocked) Then
+                    ' _lastHandledSecond remembers the last second handled, so the many ticks inside
+                    ' one second run the update once. o and _isFrozen bypass that, and _isFrozen is
                     ' consumed here as a one-shot.
-                    If _scaleY <> seconds OrElse o OrElse _isFrozen Then
+                    If _lastHandledSecond <> seconds OrElse o OrElse _isFrozen Then
                         _isFrozen = False
-                        _scaleY = seconds
+                        _lastHandledSecond = seconds
                         ' _isFinished is set when the countdown runs out. The next periodic
                         ' boundary consumes it and reports inactive once.
-                        If seconds Mod _stunLevel = 0 AndAlso _isFinished Then
+                        If seconds Mod _intervalSeconds = 0 AndAlso _isFinished Then
                             _isFinished = False
                             Return False
                         End If
@@ -205,9 +205,9 @@ Namespace App.Data
                         _isBurning = False
                         TextRenderer.Draw(Localizer.GetText(96014, Localizer.TextTableKey), 0.75, 0.15, New Color(), False, True, 0.3, 0, True, 80, TextRenderer.DrawTarget)
                         If Not _isStunned Then
-                            ' The full instructions need _stunLevel above 0, the same condition
-                            ' that enables NextKey below.
-                            If Not _isEnabled AndAlso _stunLevel > 0 Then
+                            ' The full instructions need _intervalSeconds above 0, the same
+                            ' condition that enables NextKey below.
+                            If Not _isEnabled AndAlso _intervalSeconds > 0 Then
                                 TextRenderer.Draw(Composer.Join(Localizer.GetText(96666, Localizer.TextTableKey), Accessor.GetString(Me, Accessor.TitleText), Localizer.GetText(96728, Localizer.TextTableKey), Composer.JoinTarget), 0.5, 0.375, ColorFactory2.GetColor(ColorFactory2.DefaultColor), True, True, 0.3, 0, True, 80, TextRenderer.DrawTarget)
                                 TextRenderer.Draw(Composer.Join(Localizer.GetText(96764, Localizer.TextTableKey), Accessor.GetString(Me, Accessor.KeyText), Localizer.GetText(96802, Localizer.TextTableKey), Composer.JoinTarget), 0.5, 0.425, ColorFactory2.GetColor(ColorFactory2.DefaultColor), True, True, 0.3, 0, True, 80, TextRenderer.DrawTarget)
                                 TextRenderer.Draw(Composer.Join(Localizer.GetText(96882, Localizer.TextTableKey), Accessor.GetString(Me, Accessor.DetailText), Localizer.GetText(96918, Localizer.TextTableKey), Composer.JoinTarget), 0.5, 0.47, ColorFactory2.GetColor(ColorFactory2.DefaultColor), True, True, 0.3, 0, True, 80, TextRenderer.DrawTarget)
@@ -249,7 +249,7 @@ Namespace App.Data
 
                     ' At most one key is handled per tick, in this priority order, and each
                     ' handler clears IsPaused first.
-                    If Not _isStunned AndAlso _stunLevel > 0 AndAlso KeyState.IsPressed(NextKey, KeyState.IsPressedTarget) Then
+                    If Not _isStunned AndAlso _intervalSeconds > 0 AndAlso KeyState.IsPressed(NextKey, KeyState.IsPressedTarget) Then
                         IsPaused = False
                         PedStyle.Apply(Me, PedStyle.FinalStyle)
                     ElseIf _isDirty AndAlso KeyState.IsPressed(PreviousKey, KeyState.IsPressedTarget) Then

@@ -14,10 +14,10 @@ Namespace App.Data
                 If asPlayer Then
                     IsPlayer = True
                 End If
-                If wasDone AndAlso Not _isSwimming Then
+                If wasDone AndAlso Not _wasDone Then
                     IsPaused = True
                 End If
-                _isSwimming = wasDone
+                _wasDone = wasDone
                 If _isRagdoll AndAlso clearRagdoll Then
                     _isRagdoll = False
                 End If
@@ -85,20 +85,21 @@ Namespace App.Data
 
                 Dim clock As TimeSpan = TimeConverter2.iow(TimeHelper.iyl(TimeHelper.iyk), TimeConverter2.iov)
                 Dim seconds As Double = TimeReader.gve(clock, TimeReader.gvd)
-                ' Fires when seconds is an exact multiple of _stunLevel, or when frozen, or when a
-                ' player call arrives while already locked. Example: with _stunLevel 30, seconds
-                ' 120 fires and 125 does not. At _stunLevel zero the Double remainder is NaN,
-                ' which never equals 0.0, so only the other two conditions can fire.
-                If seconds Mod _stunLevel = 0.0 OrElse _isFrozen OrElse (asPlayer AndAlso _isLocked) Then
-                    ' _scaleY keeps the seconds value that last fired, so one matching second
-                    ' fires once rather than on every tick inside it. asPlayer and _isFrozen
+                ' Fires when seconds is an exact multiple of _intervalSeconds, or when frozen, or
+                ' when a player call arrives while already locked. Example: with _intervalSeconds
+                ' 30, seconds 120 fires and 125 does not. At _intervalSeconds zero the Double
+                ' remainder is NaN, which never equals 0.0, so only the other two conditions can
+                ' fire.
+                If seconds Mod _intervalSeconds = 0.0 OrElse _isFrozen OrElse (asPlayer AndAlso _isLocked) Then
+                    ' _lastHandledSecond keeps the seconds value that last fired, so one matching
+                    ' second fires once rather than on every tick inside it. asPlayer and _isFrozen
                     ' bypass that guard.
-                    If _scaleY <> seconds OrElse asPlayer OrElse _isFrozen Then
+                    If _lastHandledSecond <> seconds OrElse asPlayer OrElse _isFrozen Then
                         _isFrozen = False
-                        _scaleY = seconds
+                        _lastHandledSecond = seconds
                         ' A finished countdown consumes exactly one firing second. The flag is
                         ' cleared and the method returns False without re-entering the lock.
-                        If seconds Mod _stunLevel = 0.0 AndAlso _isFinished Then
+                        If seconds Mod _intervalSeconds = 0.0 AndAlso _isFinished Then
                             _isFinished = False
                             Return False
                         End If
@@ -176,7 +177,7 @@ Namespace App.Data
                             _isBurning = False
                             TextRenderer.hpl(Localizer.gdo(96014, Localizer.TextTableKey), 0.75, 0.15, Nothing, False, True, 0.3, 0, True, 80, TextRenderer.hpk)
                             If Not _isStunned Then
-                                If Not _isEnabled AndAlso _stunLevel > 0 Then
+                                If Not _isEnabled AndAlso _intervalSeconds > 0 Then
                                     TextRenderer.hpl(Composer.gug(Localizer.gdo(96666, Localizer.TextTableKey), Accessor.jdw(Me, Accessor.jdi), Localizer.gdo(96728, Localizer.TextTableKey), Composer.guf), 0.5, 0.375, ColorFactory2.guq(ColorFactory2.guk), True, True, 0.3, 0, True, 80, TextRenderer.hpk)
                                     TextRenderer.hpl(Composer.gug(Localizer.gdo(96764, Localizer.TextTableKey), Accessor.jdw(Me, Accessor.jdg), Localizer.gdo(96802, Localizer.TextTableKey), Composer.guf), 0.5, 0.425, ColorFactory2.guq(ColorFactory2.guk), True, True, 0.3, 0, True, 80, TextRenderer.hpk)
                                     TextRenderer.hpl(Composer.gug(Localizer.gdo(96882, Localizer.TextTableKey), Accessor.jdw(Me, Accessor.jdj), Localizer.gdo(96918, Localizer.TextTableKey), Composer.guf), 0.5, 0.47, ColorFactory2.guq(ColorFactory2.guk), True, True, 0.3, 0, True, 80, TextRenderer.hpk)
@@ -230,7 +231,7 @@ Namespace App.Data
                         ' Only the first matching key in this chain is handled per tick. Priority
                         ' is Next, then Previous, then Menu, then Exit, then Back. Every branch
                         ' also clears IsPaused.
-                        If Not _isStunned AndAlso _stunLevel > 0 AndAlso KeyState.gzf(NextKey, KeyState.gze) Then
+                        If Not _isStunned AndAlso _intervalSeconds > 0 AndAlso KeyState.gzf(NextKey, KeyState.gze) Then
                             IsPaused = False
                             PedStyle.izg(Me, PedStyle.izd)
                         ElseIf _isDirty AndAlso KeyState.gzf(PreviousKey, KeyState.gze) Then
