@@ -638,7 +638,6 @@ Public Class TMenu
                     y += (rowHeight * 1.5) * scaleCoef
                 End If
                 Dim targetItem As TMenuItem = Nothing
-                Dim iPage As Integer = menus.IndexOf(menuOnScreen)
                 For itemIdx As Short = 0 To menuOnScreen.itens.Count - 1
                     Dim item As TMenuItem = menuOnScreen.itens(itemIdx)
                     ' Only a "close" item still in the default white is recolored, so a color set
