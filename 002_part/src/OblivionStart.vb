@@ -19,15 +19,15 @@ Partial Public Class Oblivion
 
         rnd = New Random()
         ini = New CustomIniFile(".\scripts\Oblivion.ini")
-        iniAux = New CustomIniFile(".\scripts\FenvoVia.ini")     '   where LorveTia's launcher asks for this menu
+        launcherIni = New CustomIniFile(".\scripts\FenvoVia.ini")     '   where LorveTia's launcher asks for this menu
 
         bEnabled = ini.settingsGetBoolean("bEnabled", "general", bEnabled, True)
         bDisableShootSound = ini.settingsGetBoolean("bDisableShootSound", "general", bDisableShootSound, True)
-        ADistanceCoef = getDoubleOption("droneSeparationRangeCoef", ADistanceCoef)
-        mDroneDamagedRatioAi = getDoubleOption("droneAiCauseDamageCoef", mDroneDamagedRatioAi)
-        mDroneReceivedDamagedRatioAi = getDoubleOption("droneAiReceiveDamageCoef", mDroneReceivedDamagedRatioAi)
-        mDroneCausedDamagedPlayerMod = getDoubleOption("dronePlayerCauseDamageCoef", mDroneCausedDamagedPlayerMod)
-        mDroneReceivedDamagedPlayerMod = getDoubleOption("dronePlayerReceiveDamageCoef", mDroneReceivedDamagedPlayerMod)
+        droneSeparationRangeCoef = getDoubleOption("droneSeparationRangeCoef", droneSeparationRangeCoef)
+        droneAiCauseDamageCoef = getDoubleOption("droneAiCauseDamageCoef", droneAiCauseDamageCoef)
+        droneAiReceiveDamageCoef = getDoubleOption("droneAiReceiveDamageCoef", droneAiReceiveDamageCoef)
+        dronePlayerCauseDamageCoef = getDoubleOption("dronePlayerCauseDamageCoef", dronePlayerCauseDamageCoef)
+        dronePlayerReceiveDamageCoef = getDoubleOption("dronePlayerReceiveDamageCoef", dronePlayerReceiveDamageCoef)
 
         mOpenMenu = ini.settingsGetKey("openMenu", "hotkeys", mOpenMenu, True)
         mOpenMenuAux = ini.settingsGetKey("openMenuAux", "hotkeys", mOpenMenuAux, True)
@@ -55,11 +55,11 @@ Partial Public Class Oblivion
         mOptMenu = New TMenu(scriptName & " options")
         mOptMenu.addItem("bEnabled", "Enabled: ", CStr(bEnabled))
         mOptMenu.addItem("bDisableShootSound", "Disable shoot sound: ", CStr(bDisableShootSound))
-        mOptMenu.addItem("droneSeparationRangeCoef", "Drone separation range coef: ", CStr(ADistanceCoef))
-        mOptMenu.addItem("droneAiCauseDamageCoef", "Drone AI cause damage coef: ", CStr(mDroneDamagedRatioAi))
-        mOptMenu.addItem("droneAiReceiveDamageCoef", "Drone AI receive damage coef: ", CStr(mDroneReceivedDamagedRatioAi))
-        mOptMenu.addItem("dronePlayerCauseDamageCoef", "Drone player cause damage coef: ", CStr(mDroneCausedDamagedPlayerMod))
-        mOptMenu.addItem("dronePlayerReceiveDamageCoef", "Drone player receive damage coef: ", CStr(mDroneReceivedDamagedPlayerMod))
+        mOptMenu.addItem("droneSeparationRangeCoef", "Drone separation range coef: ", CStr(droneSeparationRangeCoef))
+        mOptMenu.addItem("droneAiCauseDamageCoef", "Drone AI cause damage coef: ", CStr(droneAiCauseDamageCoef))
+        mOptMenu.addItem("droneAiReceiveDamageCoef", "Drone AI receive damage coef: ", CStr(droneAiReceiveDamageCoef))
+        mOptMenu.addItem("dronePlayerCauseDamageCoef", "Drone player cause damage coef: ", CStr(dronePlayerCauseDamageCoef))
+        mOptMenu.addItem("dronePlayerReceiveDamageCoef", "Drone player receive damage coef: ", CStr(dronePlayerReceiveDamageCoef))
         mOptMenu.addItem("close", "Close")
         Return True
     End Function

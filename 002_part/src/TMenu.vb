@@ -10,20 +10,20 @@ Public Class TMenu
     Public sMenuTitle As String = ""
     Public userInputTimer As Date = Now
     Public bSearchOnKeypress As Boolean = False
-    Private stringUserInput As String = ""
-    Private lastKeyPressed As Date = Now
+    Private searchText As String = ""
+    Private searchTimer As Date = Now
     Public bUpDownSupport As Boolean = True
-    Private bActivateDisabledControls As Boolean = True 'at start
+    Private bControlsDisabled As Boolean = True 'at start
     ''' <summary>
     ''' This menu is shown again whenever this one closes through keyDown.
     ''' </summary>
     Public topMenu As TMenu = Nothing
-    Private sMenuIndex As String = ""
+    Private pageText As String = ""
     Public bMenuOn As Boolean = False
     ''' <summary>
     ''' closeMenu saves the selection here and showMenu restores it.
     ''' </summary>
-    Private iLastIndex As Integer = 0
+    Private lastIndex As Integer = 0
     ''' <summary>
     ''' This page size includes the fixed items.
     ''' </summary>
@@ -31,9 +31,9 @@ Public Class TMenu
 
     Public menus As List(Of TMenuOnScreen) = New List(Of TMenuOnScreen)  'multiples pages
 
-    Private fMenu_Font_Size As Double = 0.9
-    Private bMenuCreated As Boolean = False
-    Private fMenu_Unselect_Fade As Double = 1
+    Private scaleCoef As Double = 0.9
+    Private bAddPageItems As Boolean = False
+    Private hintFade As Double = 1
     Public menuOnScreen As TMenuOnScreen = Nothing
 
     ''' <summary>
@@ -118,28 +118,28 @@ Public Class TMenu
                 ' codes from NumPad0 up also read as letters, so they do not type.
                 Dim c As Char = ChrW(e)
                 If e < Keys.NumPad0 AndAlso (Char.IsLetter(c) = True OrElse Char.IsNumber(c)) Then
-                    stringUserInput &= c
+                    searchText &= c
                     Dim found As Boolean = False
-                    stringUserInput = stringUserInput.ToLower()
+                    searchText = searchText.ToLower()
                     ' Search covers only the page on screen. A caption that starts with the typed
                     ' text beats one that merely contains it, and the first match in list order
                     ' wins. If nothing matches, the selection stays put.
                     For Each menuItem As TMenuItem In menuOnScreen.itens
-                        If menuItem.caption.ToLower().IndexOf(stringUserInput) = 0 Then menuOnScreen.index = menuOnScreen.itens.IndexOf(menuItem) : found = True : Exit For
+                        If menuItem.caption.ToLower().IndexOf(searchText) = 0 Then menuOnScreen.index = menuOnScreen.itens.IndexOf(menuItem) : found = True : Exit For
                     Next
                     If found = False Then
                         'if not found the exact startswith, find if item contains some part of the text
                         For Each menuItem As TMenuItem In menuOnScreen.itens
-                            If menuItem.caption.ToLower().Contains(stringUserInput) Then menuOnScreen.index = menuOnScreen.itens.IndexOf(menuItem) : Exit For
+                            If menuItem.caption.ToLower().Contains(searchText) Then menuOnScreen.index = menuOnScreen.itens.IndexOf(menuItem) : Exit For
                         Next
                     End If
                     ' menuTick drops the typed text one second after this time.
-                    lastKeyPressed = Now
+                    searchTimer = Now
                 ElseIf e = Keys.Back Then
-                    If stringUserInput.Length > 0 Then
-                        stringUserInput = stringUserInput.Substring(0, stringUserInput.Length - 1)
+                    If searchText.Length > 0 Then
+                        searchText = searchText.Substring(0, searchText.Length - 1)
                     End If
-                    lastKeyPressed = Now
+                    searchTimer = Now
                 End If
             End If
             If e = Keys.PageUp OrElse e = Keys.NumPad8 OrElse (e = Keys.Up AndAlso bUpDownSupport) Then
@@ -222,9 +222,9 @@ Public Class TMenu
         ' of page 3 and shows " (Page 3 of 3)".
         Dim iPage As Integer = menus.IndexOf(menuOnScreen)
         If menus.Count > 1 Then
-            sMenuIndex = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
+            pageText = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
         Else
-            sMenuIndex = ""
+            pageText = ""
         End If
 
         If e = Windows.Forms.Keys.Left OrElse e = Windows.Forms.Keys.NumPad4 Then
@@ -265,17 +265,17 @@ Public Class TMenu
         End If
 
         If menus.Count > 1 Then
-            sMenuIndex = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
+            pageText = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
         Else
-            sMenuIndex = ""
+            pageText = ""
         End If
     End Sub
     Private Sub flipPageRight(ByVal e As Keys)
         Dim iPage As Integer = menus.IndexOf(menuOnScreen)
         If menus.Count > 1 Then
-            sMenuIndex = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
+            pageText = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
         Else
-            sMenuIndex = ""
+            pageText = ""
         End If
 
         If e = Windows.Forms.Keys.Right OrElse e = Windows.Forms.Keys.NumPad6 Then
@@ -315,9 +315,9 @@ Public Class TMenu
         End If
 
         If menus.Count > 1 Then
-            sMenuIndex = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
+            pageText = " (Page " & (iPage + 1) & " of " & menus.Count & ")"
         Else
-            sMenuIndex = ""
+            pageText = ""
         End If
     End Sub
 
@@ -336,13 +336,13 @@ Public Class TMenu
         ' This guard keeps a second closeMenu from overwriting the saved index.
         If bMenuOn = True Then
             bMenuOn = False
-            iLastIndex = menuOnScreen.index
+            lastIndex = menuOnScreen.index
         End If
     End Sub
     Public Sub showMenu()
         Native.Function.Call(CType(&H88CBB5CEB96B7BD2UL, Hash), Game.Player.Character, 0, 0)
         ' A saved index past the end of a list rebuilt shorter starts at 0, as in selectedItem.
-        menuOnScreen.index = If(iLastIndex < menuOnScreen.itens.Count, iLastIndex, 0)
+        menuOnScreen.index = If(lastIndex < menuOnScreen.itens.Count, lastIndex, 0)
         If menus.Count > 1 Then
             ' On a multi-page menu, row 0 and the last row hold the page-flip items, so a restored
             ' index on either is moved one row inward. Min and Max keep it valid on pages with one
@@ -359,7 +359,7 @@ Public Class TMenu
     Public Shared Sub drawRect(ByVal xPerc As Double, ByVal yPerc As Double, ByVal wPerc As Double, ByVal hPerc As Double, ByVal col As Drawing.Color)
         ' A Nothing colour arrives as the default Color and is drawn black.
         If col = Nothing Then col = Color.Black
-        Native.Function.Call(Hash.DRAW_RECT, xPerc, yPerc, wPerc, hPerc, CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
+        Native.Function.Call(Hash.DRAW_RECT, xPerc, yPerc, wPerc, hPerc, col.R, col.G, col.B, col.A)
     End Sub
 
     ''' <summary>
@@ -367,10 +367,10 @@ Public Class TMenu
     ''' </summary>
     Public Shared Sub drawText(ByVal sText As String, ByVal xPerc As Double, ByVal yPerc As Double, Optional ByVal col As Drawing.Color = Nothing, Optional ByVal centered As Boolean = False, Optional ByVal dropShadow As Boolean = True, Optional ByVal sizeCoef As Double = 0.3, Optional ByVal font As Short = 0)
         If col = Nothing Then col = Color.White
-        Native.Function.Call(Hash.SET_TEXT_FONT, CInt(font))
-        Native.Function.Call(CType(&H7C837F9A01C34C9UL, Hash), 0.0, CDbl(sizeCoef))
-        Native.Function.Call(Hash.SET_TEXT_COLOUR, CInt(col.R), CInt(col.G), CInt(col.B), CInt(col.A))
-        Native.Function.Call(CType(&HC02F4DBFB51D988BUL, Hash), CBool(centered))
+        Native.Function.Call(Hash.SET_TEXT_FONT, font)
+        Native.Function.Call(CType(&H7C837F9A01C34C9UL, Hash), 0.0, sizeCoef)
+        Native.Function.Call(Hash.SET_TEXT_COLOUR, col.R, col.G, col.B, col.A)
+        Native.Function.Call(CType(&HC02F4DBFB51D988BUL, Hash), centered)
         If dropShadow Then
             Native.Function.Call(CType(&H465C84BC39F1C351UL, Hash), 1, 1, 1, 1, 1)
         Else
@@ -390,28 +390,28 @@ Public Class TMenu
         menus.Clear()
         menus.Add(menuOnScreen)
         fixedMenuItens.Clear()
-        sMenuIndex = ""
+        pageText = ""
     End Sub
 
     Private Sub drawHelp()
-        Dim startX As Double = 0.84
-        Dim iX As Double = 0.835
+        Dim y As Double = 0.84
+        Dim x As Double = 0.835
         ' Each call moves the fade 0.05 toward 0, so the hints reach full opacity after 20 frames.
         ' Halfway, text alpha is about 128 and the backdrop about 75.
-        If fMenu_Unselect_Fade > 0 Then
-            fMenu_Unselect_Fade -= 0.05
+        If hintFade > 0 Then
+            hintFade -= 0.05
             ' Repeated 0.05 steps from 1 leave a tiny remainder instead of exact zero. Snapping it
             ' to 0 stops one more step taking the fade below zero, which would push the alpha past
             ' 255 and make Color.FromArgb throw.
-            If fMenu_Unselect_Fade < 0.001 Then fMenu_Unselect_Fade = 0
+            If hintFade < 0.001 Then hintFade = 0
         End If
-        Dim textColor As Color = Color.FromArgb(CInt(255 * (1 - (fMenu_Unselect_Fade / 1))), 255, 255, 255)
-        drawRect(iX + 0.094, startX + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - (fMenu_Unselect_Fade / 1))), 0, 0, 0))
-        drawText("Controls:", iX, startX, textColor)
-        startX += 0.04
-        drawText("Up/Down/Left/Right:  Navigate", iX, startX, textColor)
-        startX += 0.025
-        drawText("Sprint:  Select item", iX, startX, textColor)
+        Dim textColor As Color = Color.FromArgb(CInt(255 * (1 - hintFade)), 255, 255, 255)
+        drawRect(x + 0.094, y + 0.0435, 0.2, 0.1, Color.FromArgb(CInt(150 * (1 - hintFade)), 0, 0, 0))
+        drawText("Controls:", x, y, textColor)
+        y += 0.04
+        drawText("Up/Down/Left/Right:  Navigate", x, y, textColor)
+        y += 0.025
+        drawText("Sprint:  Select item", x, y, textColor)
     End Sub
 
     ''' <summary>
@@ -434,11 +434,9 @@ Public Class TMenu
 
     Dim timerAux As Date
     Public Sub menuTick()
-        Dim timer As Date = Now
-        Dim aux As TimeSpan = timer.Subtract(timerAux)
         ' timerAux is set on each controller frame, so these inputs stay blocked for 500 ms after
         ' the menu stops reading them, including after it closes.
-        If aux.TotalMilliseconds < 500 Then
+        If Now.Subtract(timerAux).TotalMilliseconds < 500 Then
             toggleAutoCloseControls()
         End If
 
@@ -447,8 +445,8 @@ Public Class TMenu
         Try
             If bMenuOn = True Then
 
-                If bMenuCreated = True Then
-                    bMenuCreated = False
+                If bAddPageItems = True Then
+                    bAddPageItems = False
                     If menus.Count > 0 Then
                         For Each menu As TMenuOnScreen In menus
                             ' This runs only when addItem has made a new page since the last tick.
@@ -485,7 +483,7 @@ Public Class TMenu
                 Else
                     ' This resets on keyboard frames so the hints fade in again the next time a
                     ' controller is used.
-                    fMenu_Unselect_Fade = 1
+                    hintFade = 1
                 End If
 
                 'disable controls
@@ -493,7 +491,7 @@ Public Class TMenu
                     ' This marks the controls so the closed branch re-enables them once. It starts
                     ' True, so the first closed tick re-enables them even if they were never
                     ' disabled.
-                    bActivateDisabledControls = True
+                    bControlsDisabled = True
                     THelper.toggleControl(THelper.controls.INPUT_COVER, False)
                     THelper.toggleControl(THelper.controls.INPUT_TALK, False)
                     THelper.toggleControl(THelper.controls.INPUT_PICKUP, False)
@@ -521,14 +519,12 @@ Public Class TMenu
                     THelper.toggleControl(THelper.controls.INPUT_SELECT_WEAPON_UNARMED, False)
                 End If
 
-                If bSearchOnKeypress AndAlso stringUserInput <> "" Then
-                    UI.ShowSubtitle(stringUserInput, 100)
-                    timer = Now
-                    aux = timer.Subtract(lastKeyPressed)
+                If bSearchOnKeypress AndAlso searchText <> "" Then
+                    UI.ShowSubtitle(searchText, 100)
                     ' The search text is cleared once a second passes with no letter, digit or
                     ' Backspace.
-                    If aux.TotalMilliseconds > 1000 Then
-                        stringUserInput = ""
+                    If Now.Subtract(searchTimer).TotalMilliseconds > 1000 Then
+                        searchText = ""
                     End If
                 End If
 
@@ -537,82 +533,79 @@ Public Class TMenu
                 ' This tells the closed branch to call toggleMenuControl(True) once.
                 bRestorePhone = True
 
-                timer = Now
-                aux = timer.Subtract(menuOnScreen.timerAux)
-                If aux.TotalMilliseconds > 100 Then menuOnScreen.timerAux = Now
+                If Now.Subtract(menuOnScreen.timerAux).TotalMilliseconds > 100 Then menuOnScreen.timerAux = Now
 
-                ' At defaults, rows are 0.028 * 0.9 = 0.0252 apart and the title adds 0.0252 * 1.5
-                ' * 0.9 ≈ 0.034. cy = 0.097 and ch = 0.0115 offset each rectangle from the point
-                ' x, y where its text starts.
-                Dim x As Double = 0.015 + drawOffset_X : Dim yOff As Double = 0.028 * fMenu_Font_Size : Dim y As Double = 0.025 + drawOffset_Y
+                ' At defaults, rows are 0.028 * 0.9 = 0.0252 apart and the title adds 0.0252 * 1.5 *
+                ' 0.9 ≈ 0.034. rectOffsetX = 0.097 and rectOffsetY = 0.0115 offset each rectangle
+                ' from the point x, y where its text starts.
+                Dim x As Double = 0.015 + drawOffset_X : Dim rowHeight As Double = 0.028 * scaleCoef : Dim y As Double = 0.025 + drawOffset_Y
                 Dim width As Double = Me.width : Dim h As Double = 0.027
-                Dim cy As Double = width * 0.5 - 0.003 : Dim ch As Double = h * 0.5 - 0.002
-                Dim ly As Double = y
-                Dim sy As Double = y : Dim sx As Double = x
-                If menuOnScreen.title <> "" Then y += (yOff * 1.5) * fMenu_Font_Size
+                Dim rectOffsetX As Double = width * 0.5 - 0.003 : Dim rectOffsetY As Double = h * 0.5 - 0.002
+                Dim selectY As Double = y
+                Dim yTitle As Double = y : Dim xTitle As Double = x
+                If menuOnScreen.title <> "" Then y += (rowHeight * 1.5) * scaleCoef
                 Dim selectedMenuItem As TMenuItem = Nothing
 
-                Dim iIndex As Integer = menus.IndexOf(menuOnScreen)
                 'draw current page menu
                 Dim textColor As Color = Nothing
                 ' The selected row is skipped here and drawn after the descriptions, so its
-                ' highlight is painted over them. ly keeps its y.
+                ' highlight is painted over them. selectY keeps its y.
                 For item As Short = 0 To menuOnScreen.itens.Count - 1
                     Dim menuItem As TMenuItem = menuOnScreen.itens(item)
                     If menuOnScreen.index <> item Then 'unselected
-                        drawRect(x + cy, y + ch, width, h, Color.FromArgb(150, 0, 0, 0))
-                        drawText(menuItem.getCaption(), x, y, textColor, , , 0.3 * fMenu_Font_Size)
+                        drawRect(x + rectOffsetX, y + rectOffsetY, width, h, Color.FromArgb(150, 0, 0, 0))
+                        drawText(menuItem.getCaption(), x, y, textColor, , , 0.3 * scaleCoef)
                     Else
                         selectedMenuItem = menuOnScreen.itens.Item(item)
-                        ly = y
+                        selectY = y
                     End If
-                    y += yOff
+                    y += rowHeight
                 Next
 
                 ' Descriptions go below the last row, the selected item's first and then
                 ' menuDescription, at 0.7 row height and text size 0.21.
                 If selectedMenuItem IsNot Nothing AndAlso selectedMenuItem.description.Count > 0 Then
                     For Each s As String In selectedMenuItem.description
-                        drawRect(x + cy, y + ch, width, h * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        drawRect(x + rectOffsetX, y + rectOffsetY, width, h * 0.7, Color.FromArgb(150, 0, 0, 0))
                         drawText(s, x, y, Color.White, , , 0.21)
-                        y += yOff
+                        y += rowHeight
                     Next
                 End If
                 If menuDescription.Count > 0 Then
                     For Each s As String In menuDescription
-                        drawRect(x + cy, y + ch, width, h * 0.7, Color.FromArgb(150, 0, 0, 0))
+                        drawRect(x + rectOffsetX, y + rectOffsetY, width, h * 0.7, Color.FromArgb(150, 0, 0, 0))
                         drawText(s, x, y, Color.White, , , 0.21)
-                        y += yOff
+                        y += rowHeight
                     Next
                 End If
 
                 If selectedMenuItem IsNot Nothing Then
-                    y = ly
+                    y = selectY
                     ' Four shrinking rectangles, largest first, leave black, blue and black
                     ' borders around a white face with black text.
-                    drawRect(x + cy, y + ch, width + 0.0085, h + 0.017, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + cy, y + ch, width + 0.005, h + 0.01, Color.FromArgb(200, 25, 200, 255))
-                    drawRect(x + cy, y + ch, width + 0.0025, h + 0.005, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + cy, y + ch, width, h, Color.FromArgb(200, 255, 255, 255))
-                    drawText(selectedItem().getCaption(), x, y, Color.Black, , , 0.3 * fMenu_Font_Size)
+                    drawRect(x + rectOffsetX, y + rectOffsetY, width + 0.0085, h + 0.017, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, width + 0.005, h + 0.01, Color.FromArgb(200, 25, 200, 255))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, width + 0.0025, h + 0.005, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + rectOffsetX, y + rectOffsetY, width, h, Color.FromArgb(200, 255, 255, 255))
+                    drawText(selectedItem().getCaption(), x, y, Color.Black, , , 0.3 * scaleCoef)
                 End If
 
                 'draw title
                 If menuOnScreen.title <> "" Then
                     ' The title is drawn last at the original y, in the space the rows were
                     ' shifted down for.
-                    drawRect(x + cy, sy + ch, width * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
-                    drawRect(x + cy, sy + ch, width * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
-                    drawText(menuOnScreen.title & sMenuIndex, sx - (cy * 0.02), sy - (ch * 0.30), Color.Black, , , 0.4 * fMenu_Font_Size)
+                    drawRect(x + rectOffsetX, yTitle + rectOffsetY, width * 1.045, h * 1.55, Color.FromArgb(200, 0, 0, 0))
+                    drawRect(x + rectOffsetX, yTitle + rectOffsetY, width * 1.015, h * 1.15, Color.FromArgb(200, 255, 255, 255))
+                    drawText(menuOnScreen.title & pageText, xTitle - (rectOffsetX * 0.02), yTitle - (rectOffsetY * 0.30), Color.Black, , , 0.4 * scaleCoef)
                 End If
             Else
-                fMenu_Unselect_Fade = 1
+                hintFade = 1
                 If bRestorePhone = True Then
                     bRestorePhone = False
                     THelper.toggleMenuControl(True)
                 End If
                 'enable controls
-                If bActivateDisabledControls Then
+                If bControlsDisabled Then
                     THelper.toggleControl(THelper.controls.INPUT_COVER, True)
                     THelper.toggleControl(THelper.controls.INPUT_TALK, True)
                     THelper.toggleControl(THelper.controls.INPUT_PICKUP, True)
@@ -638,7 +631,7 @@ Public Class TMenu
                     THelper.toggleControl(THelper.controls.INPUT_SELECT_WEAPON_SNIPER, True)
                     THelper.toggleControl(THelper.controls.INPUT_SELECT_WEAPON_SPECIAL, True)
                     THelper.toggleControl(THelper.controls.INPUT_SELECT_WEAPON_UNARMED, True)
-                    bActivateDisabledControls = False
+                    bControlsDisabled = False
                 End If
             End If
         Catch
@@ -669,11 +662,11 @@ Public Class TMenu
                 End If
             Next
         End If
-        Dim m2 As TMenuItem = New TMenuItem(sName, sCaption)
-        lastMenuOnScreenCreated.itens.Add(m2)
-        lastMenuOnScreenCreated.latestItemCreated = m2
-        m2.value = sValue
-        fixedMenuItens.Add(m2)
+        Dim newItem As TMenuItem = New TMenuItem(sName, sCaption)
+        lastMenuOnScreenCreated.itens.Add(newItem)
+        lastMenuOnScreenCreated.latestItemCreated = newItem
+        newItem.value = sValue
+        fixedMenuItens.Add(newItem)
         Return lastMenuOnScreenCreated.latestItemCreated
     End Function
 
@@ -695,12 +688,12 @@ Public Class TMenu
             menus.Add(lastMenuOnScreenCreated)
             If menus.Count > 1 Then
                 ' The page shown stays the first, so the label names page 1.
-                sMenuIndex = " (Page 1 of " & menus.Count & ")"
+                pageText = " (Page 1 of " & menus.Count & ")"
             Else
-                sMenuIndex = ""
+                pageText = ""
             End If
             repositionFixedItens()
-            bMenuCreated = True
+            bAddPageItems = True
         End If
 
         lastMenuOnScreenCreated.latestItemCreated = Nothing
@@ -712,17 +705,17 @@ Public Class TMenu
                 End If
             Next
         End If
-        Dim menu As TMenuItem = New TMenuItem(sName, sCaption)
+        Dim newItem As TMenuItem = New TMenuItem(sName, sCaption)
         ' At index 0 the item is appended. Otherwise it is inserted before the page's selected
         ' row.
         If lastMenuOnScreenCreated.index = 0 Then
-            lastMenuOnScreenCreated.itens.Add(menu)
+            lastMenuOnScreenCreated.itens.Add(newItem)
         Else
-            lastMenuOnScreenCreated.itens.Insert(lastMenuOnScreenCreated.index, menu)
+            lastMenuOnScreenCreated.itens.Insert(lastMenuOnScreenCreated.index, newItem)
         End If
 
-        lastMenuOnScreenCreated.latestItemCreated = menu
-        menu.value = sValue
+        lastMenuOnScreenCreated.latestItemCreated = newItem
+        newItem.value = sValue
         Return lastMenuOnScreenCreated.latestItemCreated
     End Function
 

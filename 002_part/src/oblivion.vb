@@ -17,13 +17,13 @@ Partial Public Class Oblivion
     Public mMenu As TMenu = Nothing
     Public mOptMenu As TMenu = Nothing
 
-    Private iniAux As CustomIniFile
+    Private launcherIni As CustomIniFile
     Private bgUpdateTimer As Date = Now
     Private mOpenMenu As Keys = Keys.N                  '   assigned by the user
     Private mOpenMenuAux As Keys = Keys.LControlKey     '   assigned by the user as auxiliar menu button
     Private ini As CustomIniFile
     Private refreshTime As Short = 5                    '   In milliseconds !!
-    Private customControlsSheme As Boolean = True
+    Private customControlsScheme As Boolean = True
     Private timerStart As Date                          '   marks the "time zero" when the script starts
     Private useCamFilter As Boolean = True
     Private mToggleControlDrone As Keys = Keys.None
@@ -66,11 +66,11 @@ Partial Public Class Oblivion
     Private Shared lookBehindTimer As Date
     Private Shared MainDirectory As String = ".\scripts\Oblivion files\"
     Private Shared bEnabled As Boolean = True
-    Private Shared ADistanceCoef As Double = 1                      '   distance coef applied to the drones formation
-    Private Shared mDroneDamagedRatioAi As Double = 1
-    Private Shared mDroneReceivedDamagedRatioAi As Double = 1
-    Private Shared mDroneCausedDamagedPlayerMod As Double = 1
-    Private Shared mDroneReceivedDamagedPlayerMod As Double = 1
+    Private Shared droneSeparationRangeCoef As Double = 1                      '   distance coef applied to the drones formation
+    Private Shared droneAiCauseDamageCoef As Double = 1
+    Private Shared droneAiReceiveDamageCoef As Double = 1
+    Private Shared dronePlayerCauseDamageCoef As Double = 1
+    Private Shared dronePlayerReceiveDamageCoef As Double = 1
     Private Shared tickCounter As Short = 0
     Private Shared usingController As Boolean = False
     Private Shared playerWantedLevel As Short = 0
@@ -94,16 +94,14 @@ Partial Public Class Oblivion
     '   Reopens the main menu when another script requests it, uses a timer so it wont update every frame
     '-------------------------------------------------------------------------------------------------------------------------------------------------------------
     Private Sub updateBG()
-        Dim time1 As Date = Now
-        Dim timeDiff As TimeSpan = time1.Subtract(bgUpdateTimer)
-        If timeDiff.TotalMilliseconds > 1000 Then
+        If Now.Subtract(bgUpdateTimer).TotalMilliseconds > 1000 Then
             bgUpdateTimer = Now
-            If iniAux.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
-                iniAux.WriteINI("menu", "display", "")
-                If mOptMenu Is Nothing <> True Then
+            If launcherIni.settingsGetString("menu", "display", "", True) = THelper.getScriptname() Then
+                launcherIni.WriteINI("menu", "display", "")
+                If mOptMenu IsNot Nothing Then
                     mOptMenu.closeMenu()
                 End If
-                If mMenu Is Nothing <> True Then
+                If mMenu IsNot Nothing Then
                     mMenu.closeMenu()
                     mMenu.showMenu()
                 End If
@@ -114,8 +112,8 @@ Partial Public Class Oblivion
     '   constructor, sets the tick interval
     Public Sub New()
         '   tick interval is in milliseconds
-        Me.Interval = CInt(refreshTime)
-        customControlsSheme = True
+        Me.Interval = refreshTime
+        customControlsScheme = True
         timerStart = Now
     End Sub
 
@@ -174,7 +172,7 @@ Partial Public Class Oblivion
             If mMenu.selectedItem().name = "close" Then
 
             ElseIf mMenu.selectedItem().name = "controlDrone" Then
-                aDrone = Me.spawnADrone1(False, True, False)
+                aDrone = Me.spawnADrone(False, True, False)
 
                 If aDrone.bOk = True Then
                     currentRCDrone = aDrone
@@ -184,10 +182,10 @@ Partial Public Class Oblivion
 
                 Me.mMenu.closeMenu()
             ElseIf mMenu.selectedItem().name = "spawnA" Then
-                Me.spawnADrone1(False, True, False)
+                Me.spawnADrone(False, True, False)
 
             ElseIf mMenu.selectedItem().name = "spawnE" Then
-                Me.spawnADrone1(True, False, False)
+                Me.spawnADrone(True, False, False)
 
             ElseIf mMenu.selectedItem().name = "spawnK" Then
                 Me.spawnKillerDrone()
@@ -224,7 +222,7 @@ Partial Public Class Oblivion
                 mOptMenu.closeMenu()
                 mMenu.showMenu()
             ElseIf mOptMenu.selectedItem().name = "bEnabled" Then
-                Toggleenabled()
+                toggleEnabled()
                 mOptMenu.selectedItem().value = CStr(bEnabled)
 
             ElseIf mOptMenu.selectedItem().name = "bDisableShootSound" Then
@@ -233,15 +231,15 @@ Partial Public Class Oblivion
                 mOptMenu.selectedItem().value = CStr(bDisableShootSound)
 
             ElseIf mOptMenu.selectedItem().name = "droneSeparationRangeCoef" Then
-                Me.setDoubleOptionValue(ADistanceCoef, "droneSeparationRangeCoef")
+                Me.setDoubleOptionValue(droneSeparationRangeCoef, "droneSeparationRangeCoef")
             ElseIf mOptMenu.selectedItem().name = "droneAiCauseDamageCoef" Then
-                Me.setDoubleOptionValue(mDroneDamagedRatioAi, "droneAiCauseDamageCoef")
+                Me.setDoubleOptionValue(droneAiCauseDamageCoef, "droneAiCauseDamageCoef")
             ElseIf mOptMenu.selectedItem().name = "droneAiReceiveDamageCoef" Then
-                Me.setDoubleOptionValue(mDroneReceivedDamagedRatioAi, "droneAiReceiveDamageCoef")
+                Me.setDoubleOptionValue(droneAiReceiveDamageCoef, "droneAiReceiveDamageCoef")
             ElseIf mOptMenu.selectedItem().name = "dronePlayerCauseDamageCoef" Then
-                Me.setDoubleOptionValue(mDroneCausedDamagedPlayerMod, "dronePlayerCauseDamageCoef")
+                Me.setDoubleOptionValue(dronePlayerCauseDamageCoef, "dronePlayerCauseDamageCoef")
             ElseIf mOptMenu.selectedItem().name = "dronePlayerReceiveDamageCoef" Then
-                Me.setDoubleOptionValue(mDroneReceivedDamagedPlayerMod, "dronePlayerReceiveDamageCoef")
+                Me.setDoubleOptionValue(dronePlayerReceiveDamageCoef, "dronePlayerReceiveDamageCoef")
 
             End If
         End If
@@ -300,10 +298,10 @@ Partial Public Class Oblivion
         End If
 
         If pKey = mToggleControlDrone Then
-            Me.spawnADrone1(False, True, False)
+            Me.spawnADrone(False, True, False)
         ElseIf pKey = mSpawnDroneEnemy Then
             '   ENEMY drone
-            Me.spawnADrone1(True, False, False)
+            Me.spawnADrone(True, False, False)
         ElseIf pKey = mSpawnKiller Then
             Me.spawnKillerDrone()
         End If
@@ -315,7 +313,7 @@ Partial Public Class Oblivion
         End If
     End Sub
 
-    Private Sub Toggleenabled()
+    Private Sub toggleEnabled()
         bEnabled = Not bEnabled
 
         Me.ini.WriteINIBool("bEnabled", "general", bEnabled)
@@ -394,7 +392,7 @@ Partial Public Class Oblivion
     End Sub
 
     Private Sub spawnKillerDrone()
-        Dim aDrone As TDrone = spawnADrone1(False, False, True)
+        Dim aDrone As TDrone = spawnADrone(False, False, True)
         If aDrone.bOk Then droneInvasionDrones.Add(aDrone)
     End Sub
 
@@ -588,7 +586,7 @@ Partial Public Class Oblivion
         rayResult = World.Raycast(THelper.getPlayerCamPos() + THelper.getPlayerCamDir() * 3.0F, THelper.getPlayerCamPos() + THelper.getPlayerCamDir() * 100.0F, IntersectOptions.Everything, currentRCDrone.drone)
         dist = 100
         If rayResult.DitHitAnything Then
-            If Not (rayResult.DitHitEntity AndAlso currentRCDrone.isEntDamageAux(rayResult.HitEntity)) Then
+            If Not (rayResult.DitHitEntity AndAlso currentRCDrone.isDamageCheckDrone(rayResult.HitEntity)) Then
                 dist = System.Math.Max(10.0F, rayResult.HitCoords.DistanceTo(THelper.getPlayerCamPos()))
             End If
         End If
@@ -613,11 +611,11 @@ Partial Public Class Oblivion
         If rightPressed() Then currentRCDrone.timerMoveRight = Now
         If upPressed() Then currentRCDrone.timerMoveUp = Now
         If downPressed() Then currentRCDrone.timerMoveDown = Now
-        If breakPressed() Then currentRCDrone.timerBreak = Now
+        If brakePressed() Then currentRCDrone.timerBrake = Now
         If hackJustPressed() Then currentRCDrone.toggleRemoteControl()
     End Sub
 
-    Private Function breakPressed() As Boolean
+    Private Function brakePressed() As Boolean
         If usingController Then
             Return THelper.isButtonPressed(THelper.controls.INPUT_JUMP)
         Else
@@ -783,7 +781,7 @@ Partial Public Class Oblivion
             ElseIf hudSpinH < -170 Then
                 hudSpinH = hudSpinH Mod 170
             End If
-            spinAmount = currentRCDrone.drone.Velocity.Z / 1.0F * 0.01
+            spinAmount = currentRCDrone.drone.Velocity.Z * 0.01
             hudSpinV += 20 * spinAmount
             If hudSpinV > 170 Then
                 hudSpinV = hudSpinV Mod 170
@@ -876,7 +874,7 @@ Partial Public Class Oblivion
         If isLookingBehind() Then Return
 
         screenPos = THelper.Convert3dTo2d(pPos)
-        crosshairSpin += 1 * crosshairSpinSpeed
+        crosshairSpin += crosshairSpinSpeed
         If crosshairSpin > 170 Then crosshairSpin = crosshairSpin Mod 170
         sizeCoef = 0.85
         spinOffsetCoef = 1.09
@@ -955,7 +953,7 @@ Partial Public Class Oblivion
         End If
     End Sub
 
-    Private Function spawnADrone1(ByVal pEnemy As Boolean, ByVal pAlly As Boolean, ByVal pKiller As Boolean) As TDrone
+    Private Function spawnADrone(ByVal pEnemy As Boolean, ByVal pAlly As Boolean, ByVal pKiller As Boolean) As TDrone
         Dim aDrone As TDrone = New TDrone(Nothing)
         If aDrone.bOk Then
             Dim droneVeh As Vehicle
@@ -963,14 +961,14 @@ Partial Public Class Oblivion
                 aDrone.ent_enemy = Game.Player.Character
                 aDrone.team = 1
                 aDrone.drone.Position = Game.Player.Character.Position.Around(300.0F) + Vector3.WorldUp * 100.0F
-                If THelper.blipExists(aDrone.blipp) Then aDrone.blipp.Color = BlipColor.Red
+                If THelper.blipExists(aDrone.droneBlip) Then aDrone.droneBlip.Color = BlipColor.Red
                 aDrone.bEnemy = True
                 If mMenu.bMenuOn Then GTA.UI.ShowSubtitle("Enemy Drone 166 created...")
             End If
             If pKiller Then
                 aDrone.team = 0
                 aDrone.drone.Position = Game.Player.Character.Position.Around(100.0F) + Vector3.WorldUp * 25.0F
-                If THelper.blipExists(aDrone.blipp) Then aDrone.blipp.Color = BlipColor.Yellow
+                If THelper.blipExists(aDrone.droneBlip) Then aDrone.droneBlip.Color = BlipColor.Yellow
                 aDrone.bKiller = True
                 If mMenu.bMenuOn Then GTA.UI.ShowSubtitle("Killer Drone 166 created...")
             End If
@@ -978,7 +976,7 @@ Partial Public Class Oblivion
                 aDrone.ent_vip = Game.Player.Character
                 aDrone.team = 2
                 aDrone.drone.Position = Game.Player.Character.Position.Around(100.0F) + Vector3.WorldUp * 100.0F
-                If THelper.blipExists(aDrone.blipp) Then aDrone.blipp.Color = BlipColor.White
+                If THelper.blipExists(aDrone.droneBlip) Then aDrone.droneBlip.Color = BlipColor.White
                 aDrone.canBeControlled = True
                 aDrone.bAlly = True
                 If mMenu.bMenuOn Then GTA.UI.ShowSubtitle("Ally Drone 166 created...")
@@ -1033,7 +1031,7 @@ Partial Public Class Oblivion
     Private Shared Function getDroneByHandle(ByVal pHandle As Integer, Optional ByVal pEnt As Entity = Nothing) As TDrone
         For Each aDrone As TDrone In oblivionDrones
             Try
-                If THelper.Exists(aDrone.drone) AndAlso (aDrone.drone.Handle = pHandle OrElse aDrone.pilot.Handle = pHandle OrElse aDrone.isEntDamageAux(pEnt)) Then Return aDrone
+                If THelper.Exists(aDrone.drone) AndAlso (aDrone.drone.Handle = pHandle OrElse aDrone.pilot.Handle = pHandle OrElse aDrone.isDamageCheckDrone(pEnt)) Then Return aDrone
             Catch
             End Try
         Next
@@ -1119,9 +1117,9 @@ Partial Public Class Oblivion
         Public timerMoveRight As Date
         Public timerMoveUp As Date
         Public timerMoveDown As Date
-        Public timerBreak As Date
+        Public timerBrake As Date
         Public flightDir As Vector3
-        Public blipp As Blip
+        Public droneBlip As Blip
         Public user As Ped = Nothing
         Public pilot As Ped = Nothing
         Public team As Short = 0
@@ -1254,11 +1252,11 @@ Partial Public Class Oblivion
                 End If
                 oblivionDrones.Add(Me)
                 bOk = True
-                blipp = drone.AddBlip()
+                droneBlip = drone.AddBlip()
                 THelper.setEntityProofs(drone, False, True, True, False, False, False, False, False)
-                If THelper.blipExists(blipp) Then
-                    blipp.Name = "Drone 166"
-                    blipp.Scale = 0.8F
+                If THelper.blipExists(droneBlip) Then
+                    droneBlip.Name = "Drone 166"
+                    droneBlip.Scale = 0.8F
                 End If
                 drone.EngineHealth = 1000
                 drone.Health = 1000
@@ -1304,7 +1302,7 @@ Partial Public Class Oblivion
                 Catch
                 End Try
             Next
-            If THelper.blipExists(blipp) Then blipp.Remove()
+            If THelper.blipExists(droneBlip) Then droneBlip.Remove()
             If loopSound IsNot Nothing Then loopSound.stopPlay()
             If voiceSound IsNot Nothing Then voiceSound.stopPlay()
             If clearedSound IsNot Nothing Then clearedSound.stopPlay()
@@ -1513,7 +1511,7 @@ Partial Public Class Oblivion
                 If speedUp > -1 Then speedUp -= 0.025
                 upMoveTimer = Now
             End If
-            If Now.Subtract(timerBreak).TotalMilliseconds < 200 Then
+            If Now.Subtract(timerBrake).TotalMilliseconds < 200 Then
                 If System.Math.Abs(speedFwd) > 0.01 Then
                     speedFwd *= 0.9
                     If System.Math.Abs(speedFwd) < 0.01 Then speedFwd = 0
@@ -1849,9 +1847,9 @@ Partial Public Class Oblivion
                     damageCheckTimer = Now
                     If healthLoss > 0 Then
                         If Not bAIMode Then
-                            changeHealth(healthLoss * -0.2 * mDroneReceivedDamagedPlayerMod)
+                            changeHealth(healthLoss * -0.2 * dronePlayerReceiveDamageCoef)
                         Else
-                            changeHealth(healthLoss * -0.2 * mDroneReceivedDamagedRatioAi)
+                            changeHealth(healthLoss * -0.2 * droneAiReceiveDamageCoef)
                         End If
                     End If
                 End If
@@ -1868,9 +1866,9 @@ Partial Public Class Oblivion
                         explosionDamage = 0.35
                     End If
                     If Not bAIMode Then
-                        explosionDamage *= mDroneReceivedDamagedPlayerMod
+                        explosionDamage *= dronePlayerReceiveDamageCoef
                     Else
-                        explosionDamage *= mDroneReceivedDamagedRatioAi
+                        explosionDamage *= droneAiReceiveDamageCoef
                     End If
                     changeHealth(rnd.Next(20, 31) * -1 * explosionDamage)
                 End If
@@ -1905,7 +1903,7 @@ Partial Public Class Oblivion
                 If rayResult.DitHitAnything Then
                     collisionTimer = Now
                     If rayResult.DitHitEntity Then
-                        If THelper.entityIs(rayResult.HitEntity, drone) OrElse THelper.entityIs(rayResult.HitEntity, pilot) OrElse THelper.entityIs(rayResult.HitEntity, user) OrElse isEntDamageAux(rayResult.HitEntity) Then
+                        If THelper.entityIs(rayResult.HitEntity, drone) OrElse THelper.entityIs(rayResult.HitEntity, pilot) OrElse THelper.entityIs(rayResult.HitEntity, user) OrElse isDamageCheckDrone(rayResult.HitEntity) Then
                             Return
                         End If
                         targetHeading = THelper.directionToHeading(Vector3.Normalize(rayResult.HitEntity.Velocity))
@@ -2478,9 +2476,9 @@ Partial Public Class Oblivion
                     End If
                 End If
                 If Not bAIMode Then
-                    damage *= mDroneCausedDamagedPlayerMod
+                    damage *= dronePlayerCauseDamageCoef
                 Else
-                    damage *= mDroneDamagedRatioAi
+                    damage *= droneAiCauseDamageCoef
                 End If
                 If Not pCentral Then
                     THelper.fireSingleBullet(worldPos, worldPos + bulletDir * 100.0F, user, CInt(damage), 1000, bulletWeapon, True, True, True, True)
@@ -2552,7 +2550,7 @@ Partial Public Class Oblivion
                             formationOffset = formationOffset0
                             formationDistance = prevDrone.formationDistance + 5
                         End If
-                        targetPos = prevDrone.drone.GetOffsetInWorldCoords(formationOffset * CSng(ADistanceCoef)) + awayDir * CSng(formationDistance)
+                        targetPos = prevDrone.drone.GetOffsetInWorldCoords(formationOffset * CSng(droneSeparationRangeCoef)) + awayDir * CSng(formationDistance)
                     End If
                 End If
                 turnTowards(followEnt.Position)
@@ -2599,11 +2597,11 @@ Partial Public Class Oblivion
                     rayStart = drone.Position + THelper.RotationToDirection(drone.Rotation) * 1.5F
                     rayEnd = rayStart + Vector3.Normalize(targetPos - rayStart) * System.Math.Min(20.0F, rayStart.DistanceTo(targetPos))
                     rayResult = World.Raycast(rayStart, rayEnd, IntersectOptions.Everything, drone)
-                    If rayResult.DitHitAnything AndAlso Not isEntDamageAux(rayResult.HitEntity) AndAlso rayResult.HitCoords.DistanceTo(targetPos) > 3.0F Then
+                    If rayResult.DitHitAnything AndAlso Not isDamageCheckDrone(rayResult.HitEntity) AndAlso rayResult.HitCoords.DistanceTo(targetPos) > 3.0F Then
                         targetPos = rayResult.HitCoords + Vector3.WorldUp * 5.0F
                     End If
                     rayResult = World.RaycastCapsule(rayStart, rayStart, 2.0F, IntersectOptions.Everything, drone)
-                    If rayResult.DitHitEntity AndAlso Not isEntDamageAux(rayResult.HitEntity) Then
+                    If rayResult.DitHitEntity AndAlso Not isDamageCheckDrone(rayResult.HitEntity) Then
                         targetPos += Vector3.Normalize(drone.Position - rayResult.HitCoords) * 1.0F
                     End If
                     groundAvoid = THelper.getGroundPos(drone.Position + Vector3.WorldUp * 3.0F)
@@ -2671,7 +2669,7 @@ Partial Public Class Oblivion
             End If
         End Sub
 
-        Public Function isEntDamageAux(ByVal ent As Entity) As Boolean
+        Public Function isDamageCheckDrone(ByVal ent As Entity) As Boolean
             If THelper.Exists(ent) Then
                 For Each checkDrone As Vehicle In damageCheckDrones
                     Try
