@@ -9,7 +9,7 @@ Partial Public Class CacheScript
     Private WeaponName As String
     Private Shared rnd As System.Random
     Public mMenu As MenuController
-    Private tc As ArgumentSink
+    Private settingsIni As ArgumentSink
     Private hkShowMenu As System.Windows.Forms.Keys
     Private hkShowMenuKeyTwo As System.Windows.Forms.Keys
     Private bScriptStarted As Boolean
@@ -37,7 +37,7 @@ Partial Public Class CacheScript
     ''' Shared initializer runs once, when the class is first touched, so this keeps the Ped the
     ''' player controlled at that moment and is not updated if the character changes later.
     ''' </summary>
-    Private Shared p As GTA.Ped = GTA.Game.Player.Character
+    Private Shared targetPed As GTA.Ped = GTA.Game.Player.Character
     Private clothes_comp_var_data As List(Of Cursor)
     Private Props_comp_var_data As List(Of Cursor)
     Private sClothesValue As Integer

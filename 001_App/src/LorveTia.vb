@@ -21,7 +21,7 @@ Public Class LorveTia : Inherits Script
 #End Region
 
 #Region "Refresh vars"
-    Dim tc As CustomIniFile
+    Dim settingsIni As CustomIniFile
     Dim hkShowMenu As Keys = Keys.N
     Dim hkShowMenuKeyTwo As Keys = Keys.LControlKey
     Dim bScriptStarted As Boolean = False
@@ -164,7 +164,7 @@ Public Class LorveTia : Inherits Script
     ''' Target ped of the clothes and props tools. It starts as the player and changes with "Set
     ''' target ped" or a model swap.
     ''' </summary>
-    Public Shared p As Ped = Game.Player.Character
+    Public Shared targetPed As Ped = Game.Player.Character
 
     ''' <summary>
     ''' OnTick runs about every 5 ms. mRefCounter counts in the same steps.
@@ -195,13 +195,13 @@ Public Class LorveTia : Inherits Script
             ' The flag is set before any menu is built, so OnTick never calls this again, even if
             ' a later step fails.
             bScriptStarted = True
-            ' tc must exist first. Almost every handler after this reads or writes settings
+            ' settingsIni must exist first. Almost every handler after this reads or writes settings
             ' through it.
-            tc = New CustomIniFile(".\scripts\FenvoVia.ini")
+            settingsIni = New CustomIniFile(".\scripts\FenvoVia.ini")
             ' The value held before the read is the fallback when the key is missing.
-            hkShowMenu = tc.settingsGetKey("hkShowMenu", "hotkeys", hkShowMenu, True)
+            hkShowMenu = settingsIni.settingsGetKey("hkShowMenu", "hotkeys", hkShowMenu, True)
 
-            hkShowMenuKeyTwo = tc.settingsGetKey("hkShowMenuKeyTwo", "hotkeys", hkShowMenuKeyTwo, True)
+            hkShowMenuKeyTwo = settingsIni.settingsGetKey("hkShowMenuKeyTwo", "hotkeys", hkShowMenuKeyTwo, True)
 
             ' mMenu must exist before loadMenu, which clears and refills it.
             mMenu = New TMenu(ver)
@@ -248,7 +248,7 @@ Public Class LorveTia : Inherits Script
             mSpawnMTMenu.bSearchOnKeypress = True
 
             ' Only the exact text "1" turns this on, and "1" is the default.
-            bCheckForSHDNMonitor = (tc.settingsGetString("bCheckSHDotNetLogErrors", "general", "1", True) = "1")
+            bCheckForSHDNMonitor = (settingsIni.settingsGetString("bCheckSHDotNetLogErrors", "general", "1", True) = "1")
 
             'new menu
             mDevMTMenu = New TMenu("Developer tools")
@@ -301,8 +301,8 @@ Public Class LorveTia : Inherits Script
             mVehColorToolMenu.addItem("close", "Close", "", -1)
 
             'Clothes tool menu
-            bCheckComponentValid = (tc.settingsGetString("bCheckComponentValid", "general", "1", True) = "1")
-            bCheckPropValid = (tc.settingsGetString("bCheckPropValid", "general", "1", True) = "1")
+            bCheckComponentValid = (settingsIni.settingsGetString("bCheckComponentValid", "general", "1", True) = "1")
+            bCheckPropValid = (settingsIni.settingsGetString("bCheckPropValid", "general", "1", True) = "1")
             mClothesMTMenu = New TMenu("Clothes combination")
             mClothesMTMenu.addItem("clothes_component", "Component: ", THelper.getDrawableName(0), -1)
             mClothesMTMenu.addItem("clothes_var", "Variation: ", CStr(0), -1)
@@ -377,8 +377,8 @@ Public Class LorveTia : Inherits Script
             mSelectBoneMenu.topMenu = mAttachHelper
 
             'Time flow control
-            timeCoef = tc.settingsGetInt32("timeCoef", "timeFlowControl", timeCoef, True)
-            timeFlowInterval = tc.settingsGetInt32("timeFlowInterval", "timeFlowControl", timeFlowInterval, True)
+            timeCoef = settingsIni.settingsGetInt32("timeCoef", "timeFlowControl", timeCoef, True)
+            timeFlowInterval = settingsIni.settingsGetInt32("timeFlowInterval", "timeFlowControl", timeFlowInterval, True)
 
             mTimeFlowMenu = New TMenu("Day time flow control")
             mTimeFlowMenu.addItem("enabled", "Enabled: ", CStr(bTimeFlowInfinity), -1)
@@ -389,9 +389,9 @@ Public Class LorveTia : Inherits Script
             mTimeFlowMenu.topMenu = mDevMTMenu
 
             'ScreenFX tool
-            sScreenFXFilter = tc.settingsGetString("screenFXFilter", "general", sScreenFXFilter, True).Trim.ToLower
-            screenFXTime = tc.settingsGetInt32("screenFXTime", "general", screenFXTime, True)
-            bScreenFXLoop = (tc.settingsGetString("screenFXLoop", "general", "0", True) = "1")
+            sScreenFXFilter = settingsIni.settingsGetString("screenFXFilter", "general", sScreenFXFilter, True).Trim.ToLower
+            screenFXTime = settingsIni.settingsGetInt32("screenFXTime", "general", screenFXTime, True)
+            bScreenFXLoop = (settingsIni.settingsGetString("screenFXLoop", "general", "0", True) = "1")
 
             mScreenFXMenu = New TMenu("Screen FX tool")
             mScreenFXMenu.topMenu = mDevMTMenu
@@ -513,14 +513,14 @@ Public Class LorveTia : Inherits Script
         Try
             voaStream = New StreamWriter(".\scripts\LorveTia_clothesprops_info.txt", True)
             voaStream.WriteLine(vbCrLf & vbCrLf & Now.ToString)
-            voaStream.WriteLine("Ped model hash: " & p.Model.Hash)
+            voaStream.WriteLine("Ped model hash: " & targetPed.Model.Hash)
             voaStream.WriteLine(vbCrLf & """Clothes"" variation:" & vbCrLf)
             For i = 0 To 12
-                voaStream.WriteLine(THelper.getDrawableName(i) & "  -  var = " & Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, i) & "  texvar = " & Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, p, i))
+                voaStream.WriteLine(THelper.getDrawableName(i) & "  -  var = " & Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, targetPed, i) & "  texvar = " & Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, targetPed, i))
             Next
             voaStream.WriteLine(vbCrLf & """Props"" variation:" & vbCrLf)
             For i = 0 To 3
-                voaStream.WriteLine("Prop index: " & i & "  -  var = " & Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, p, i) & "   texvar = " & Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, p, i))
+                voaStream.WriteLine("Prop index: " & i & "  -  var = " & Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, targetPed, i) & "   texvar = " & Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, targetPed, i))
             Next
 
             voaStream.Close()
@@ -547,12 +547,12 @@ Public Class LorveTia : Inherits Script
         'Load comp var data
         If clothes_comp_var_data.Count = 0 Then
             For i = 0 To 12
-                clothes_comp_var_data.Add(New TUserClothesVarTex_C(i, Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, i), Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, p, i)))
+                clothes_comp_var_data.Add(New TUserClothesVarTex_C(i, Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, targetPed, i), Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, targetPed, i)))
             Next
         End If
         If Props_comp_var_data.Count = 0 Then
             For i = 0 To 4
-                Props_comp_var_data.Add(New TUserClothesVarTex_C(i, Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, p, i), Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, p, i)))
+                Props_comp_var_data.Add(New TUserClothesVarTex_C(i, Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, targetPed, i), Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, targetPed, i)))
             Next
         End If
     End Sub
@@ -562,7 +562,7 @@ Public Class LorveTia : Inherits Script
     ''' Clothes and weapons are saved for the old model hash first.
     ''' </summary>
     Private Sub openUserModel()
-        Dim voaVal As String = mClothesMTMenu.getUserInp_Str("", "Set the model name", tc.settingsGetString("mname", "change_pl_model", "", True), 100).Trim()
+        Dim voaVal As String = mClothesMTMenu.getUserInp_Str("", "Set the model name", settingsIni.settingsGetString("mname", "change_pl_model", "", True), 100).Trim()
         If voaVal <> "" Then
             Dim voaModel As New Model(voaVal)
             voaModel.Request()
@@ -577,13 +577,13 @@ Public Class LorveTia : Inherits Script
                     End If
                 Next
 
-                tc.WriteINI("mname", "change_pl_model", voaVal)
+                settingsIni.WriteINI("mname", "change_pl_model", voaVal)
                 Dim voaModelHash As Integer = THelper.getHashKey(voaVal)
                 UI.ShowSubtitle("Changing model...", 5000)
                 Dim voaPed As Ped = Game.Player.Character
-                ' The tool target p follows the new player ped only if it was the player before
-                ' the swap.
-                Dim voaSameHandle As Boolean = (voaPed.Handle = p.Handle)
+                ' The tool target, targetPed, follows the new player ped only if it was the player
+                ' before the swap.
+                Dim voaSameHandle As Boolean = (voaPed.Handle = targetPed.Handle)
                 THelper.saveUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                 THelper.saveUserWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
                 Script.Wait(100)
@@ -593,7 +593,7 @@ Public Class LorveTia : Inherits Script
                 Script.Wait(500)
                 THelper.restoreUserClothes(Game.Player.Character, Game.Player.Character.Model.Hash)
                 THelper.restorePedWeapons(Game.Player.Character, Game.Player.Character.Model.Hash)
-                If voaSameHandle Then p = Game.Player.Character
+                If voaSameHandle Then targetPed = Game.Player.Character
                 Native.Function.Call(Hash.SET_PED_DEFAULT_COMPONENT_VARIATION, Game.Player.Character)
                 If mClothesMTMenu.bMenuOn Then mClothesMTMenu.menuOnScreen.findItem("changePlModel").value = voaVal
 
@@ -652,7 +652,7 @@ Public Class LorveTia : Inherits Script
             Script.Wait(10)
 
         End While
-        p = tempPed
+        targetPed = tempPed
         loadPedCompVarList()
     End Sub
 
@@ -685,8 +685,8 @@ Public Class LorveTia : Inherits Script
             If mEvsaLin.bEnabled Then
                 ' The setting is read and then set to False at once, so this question appears only
                 ' on the first open.
-                Dim voaIniFileCheck As Boolean = tc.settingsGetBoolean("EvsaLinIniCheck", "general", True, True)
-                tc.WriteINI("EvsaLinIniCheck", "general", False)
+                Dim voaIniFileCheck As Boolean = settingsIni.settingsGetBoolean("EvsaLinIniCheck", "general", True, True)
+                settingsIni.WriteINI("EvsaLinIniCheck", "general", False)
                 If voaIniFileCheck Then
                     If Not THelper.showMessage("Would you like to check for News when the LorveTia menu starts?", ver, True, "Ok", True) Then
                         mEvsaLin.bEnabled = False
@@ -719,8 +719,8 @@ Public Class LorveTia : Inherits Script
             ' index that is out of range is ignored.
             If bFirstScroll Then
                 bFirstScroll = False
-                latestMenu = tc.settingsGetInt32("latestMenuIndex", "general", 0, True)
-                latestMenuItem = tc.settingsGetInt32("latestMenuItemIndex", "general", 0, True)
+                latestMenu = settingsIni.settingsGetInt32("latestMenuIndex", "general", 0, True)
+                latestMenuItem = settingsIni.settingsGetInt32("latestMenuItemIndex", "general", 0, True)
                 Try
                     mMenu.menuOnScreen = mMenu.menus(latestMenu)
                     mMenu.menuOnScreen.index = latestMenuItem
@@ -986,12 +986,12 @@ Public Class LorveTia : Inherits Script
         ElseIf mPedPropsMTMenu.bMenuOn Then
             If mPedPropsMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
                 If mPedPropsMTMenu.selectedItem.name = "prop_remove" Then
-                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, sClothesPropsValue, 0, 0) Then
-                        Native.Function.Call(Hash.CLEAR_PED_PROP, p, sClothesPropsValue)
+                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, targetPed, sClothesPropsValue, 0, 0) Then
+                        Native.Function.Call(Hash.CLEAR_PED_PROP, targetPed, sClothesPropsValue)
                         UI.ShowSubtitle("Prop removed")
                     End If
                 ElseIf mPedPropsMTMenu.selectedItem.name = "prop_remove_all" Then
-                    Native.Function.Call(Hash.CLEAR_ALL_PED_PROPS, p)
+                    Native.Function.Call(Hash.CLEAR_ALL_PED_PROPS, targetPed)
                     UI.ShowSubtitle("All Props removed")
                 ElseIf mPedPropsMTMenu.selectedItem.name = "setTarget" Then
                     getTargetedPedClothesProps()
@@ -1001,7 +1001,7 @@ Public Class LorveTia : Inherits Script
                     saveUserClothesPropsInfo()
                 ElseIf mPedPropsMTMenu.selectedItem.name = "bCheckPropValid" Then
                     bCheckPropValid = Not bCheckPropValid
-                    tc.WriteINIBool("bCheckPropValid", "general", bCheckPropValid)
+                    settingsIni.WriteINIBool("bCheckPropValid", "general", bCheckPropValid)
                     mPedPropsMTMenu.selectedItem.value = CStr(bCheckPropValid)
                 Else
                     If mPedPropsMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
@@ -1045,7 +1045,7 @@ Public Class LorveTia : Inherits Script
                     ' anything is applied. Pressing minus again keeps it at -1.
                     If Props_comp_var_data(sClothesPropsValue).varIndex < -1 Then Props_comp_var_data(sClothesPropsValue).varIndex = -1
                     If Props_comp_var_data(sClothesPropsValue).varIndex = -1 Then
-                        Native.Function.Call(Hash.CLEAR_PED_PROP, p, sClothesPropsValue)
+                        Native.Function.Call(Hash.CLEAR_PED_PROP, targetPed, sClothesPropsValue)
                         UI.ShowSubtitle("Prop removed")
                         Exit Sub
                     End If
@@ -1061,12 +1061,12 @@ Public Class LorveTia : Inherits Script
                 ' are applied to the ped.
                 If mPedPropsMTMenu.selectedItem.name <> "prop_component" Then
                     Dim voaProp As TUserClothesVarTex_C = Props_comp_var_data(sClothesPropsValue)
-                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, voaProp.component, voaProp.getVar.ID, voaProp.getVar.texIndex) Then
+                    If Not bCheckPropValid OrElse Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, targetPed, voaProp.component, voaProp.getVar.ID, voaProp.getVar.texIndex) Then
                         UI.ShowSubtitle("", 5000)
-                        Native.Function.Call(Hash.SET_PED_PROP_INDEX, p, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex, True)
+                        Native.Function.Call(Hash.SET_PED_PROP_INDEX, targetPed, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex, True)
                         ' After applying, the same check runs again. A failure leaves the prop on
                         ' and reports "invalid but set".
-                        If Not Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, p, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex) Then
+                        If Not Native.Function.Call(Of Boolean)(Hash._IS_PED_PROP_VALID, targetPed, Props_comp_var_data(sClothesPropsValue).component, Props_comp_var_data(sClothesPropsValue).getVar.ID, Props_comp_var_data(sClothesPropsValue).getVar.texIndex) Then
                             UI.ShowSubtitle("Prop invalid but set (c: " & Props_comp_var_data(sClothesPropsValue).component & ", v: " & Props_comp_var_data(sClothesPropsValue).getVar.ID & ", t:" & Props_comp_var_data(sClothesPropsValue).getVar.texIndex & ")", 5000)
                         End If
                     Else
@@ -1079,12 +1079,12 @@ Public Class LorveTia : Inherits Script
         ElseIf mClothesMTMenu.bMenuOn Then
             If mClothesMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
                 If mClothesMTMenu.selectedItem.name = "default" Then
-                    Native.Function.Call(Hash.SET_PED_DEFAULT_COMPONENT_VARIATION, p)
+                    Native.Function.Call(Hash.SET_PED_DEFAULT_COMPONENT_VARIATION, targetPed)
                 ElseIf mClothesMTMenu.selectedItem.name = "random" Then
-                    Native.Function.Call(Hash.SET_PED_RANDOM_COMPONENT_VARIATION, p)
+                    Native.Function.Call(Hash.SET_PED_RANDOM_COMPONENT_VARIATION, targetPed)
                 ElseIf mClothesMTMenu.selectedItem.name = "bCheckComponentValid" Then
                     bCheckComponentValid = Not bCheckComponentValid
-                    tc.WriteINIBool("bCheckComponentValid", "general", bCheckComponentValid)
+                    settingsIni.WriteINIBool("bCheckComponentValid", "general", bCheckComponentValid)
                     mClothesMTMenu.selectedItem.value = CStr(bCheckComponentValid)
                 ElseIf mClothesMTMenu.selectedItem.name = "setTarget" Then
                     getTargetedPedClothesProps()
@@ -1136,17 +1136,17 @@ Public Class LorveTia : Inherits Script
                 End If
 
                 If mClothesMTMenu.selectedItem.name <> "clothes_component" Then
-                    If Not bCheckComponentValid OrElse Native.Function.Call(Of Boolean)(Hash.IS_PED_COMPONENT_VARIATION_VALID, p, clothes_comp_var_data(sClothesValue).component, clothes_comp_var_data(sClothesValue).getVar.ID, clothes_comp_var_data(sClothesValue).getVar.texIndex) Then
+                    If Not bCheckComponentValid OrElse Native.Function.Call(Of Boolean)(Hash.IS_PED_COMPONENT_VARIATION_VALID, targetPed, clothes_comp_var_data(sClothesValue).component, clothes_comp_var_data(sClothesValue).getVar.ID, clothes_comp_var_data(sClothesValue).getVar.texIndex) Then
                         UI.ShowSubtitle("", 5000)
-                        Native.Function.Call(Hash.SET_PED_COMPONENT_VARIATION, p, clothes_comp_var_data(sClothesValue).component, clothes_comp_var_data(sClothesValue).getVar.ID, clothes_comp_var_data(sClothesValue).getVar.texIndex, 0)
+                        Native.Function.Call(Hash.SET_PED_COMPONENT_VARIATION, targetPed, clothes_comp_var_data(sClothesValue).component, clothes_comp_var_data(sClothesValue).getVar.ID, clothes_comp_var_data(sClothesValue).getVar.texIndex, 0)
                     Else
                         UI.ShowSubtitle("Combination invalid (c: " & clothes_comp_var_data(sClothesValue).component & ", v: " & clothes_comp_var_data(sClothesValue).getVar.ID & ", t:" & clothes_comp_var_data(sClothesValue).getVar.texIndex & ")", 5000)
                     End If
                 End If
                 ' The shown values are read back from the game. A rejected combination therefore
                 ' shows what the ped really wears, not the cached value.
-                mClothesMTMenu.menuOnScreen.findItem("clothes_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, sClothesValue))
-                mClothesMTMenu.menuOnScreen.findItem("clothes_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, p, sClothesValue))
+                mClothesMTMenu.menuOnScreen.findItem("clothes_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, targetPed, sClothesValue))
+                mClothesMTMenu.menuOnScreen.findItem("clothes_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, targetPed, sClothesValue))
             End If
 
         ElseIf mDevMTMenu.bMenuOn Then
@@ -1249,14 +1249,14 @@ Public Class LorveTia : Inherits Script
                     mClothesMTMenu.showMenu()
                     ' The shown values are read from the game when the tool opens, not from the
                     ' cached lists.
-                    mClothesMTMenu.menuOnScreen.findItem("clothes_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, p, sClothesValue))
-                    mClothesMTMenu.menuOnScreen.findItem("clothes_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, p, sClothesValue))
+                    mClothesMTMenu.menuOnScreen.findItem("clothes_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_DRAWABLE_VARIATION, targetPed, sClothesValue))
+                    mClothesMTMenu.menuOnScreen.findItem("clothes_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_TEXTURE_VARIATION, targetPed, sClothesValue))
 
                 ElseIf mDevMTMenu.selectedItem.name = "changePedProps" Then
                     mDevMTMenu.closeMenu()
                     mPedPropsMTMenu.showMenu()
-                    mPedPropsMTMenu.menuOnScreen.findItem("prop_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, p, sClothesPropsValue))
-                    mPedPropsMTMenu.menuOnScreen.findItem("prop_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, p, sClothesPropsValue))
+                    mPedPropsMTMenu.menuOnScreen.findItem("prop_var").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_INDEX, targetPed, sClothesPropsValue))
+                    mPedPropsMTMenu.menuOnScreen.findItem("prop_tex").value = CStr(Native.Function.Call(Of Integer)(Hash.GET_PED_PROP_TEXTURE_INDEX, targetPed, sClothesPropsValue))
 
                 ElseIf mDevMTMenu.selectedItem.name = "bGetButtonPressed" Then
                     bGetButtonPressed = Not bGetButtonPressed
@@ -1281,7 +1281,7 @@ Public Class LorveTia : Inherits Script
 
                 ElseIf mDevMTMenu.selectedItem.name = "bCheckSHDotNetLogErrors" Then
                     bCheckForSHDNMonitor = Not bCheckForSHDNMonitor
-                    tc.WriteINIBool("bCheckSHDotNetLogErrors", "general", bCheckForSHDNMonitor)
+                    settingsIni.WriteINIBool("bCheckSHDotNetLogErrors", "general", bCheckForSHDNMonitor)
                     mDevMTMenu.selectedItem.value = CStr(bCheckForSHDNMonitor)
 
                 ElseIf mDevMTMenu.selectedItem.name = "bUseNAudioInsteadOfBASS" Then
@@ -1305,7 +1305,7 @@ Public Class LorveTia : Inherits Script
                 ' effect names. Any item without it is an effect to start.
                 If mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd filter" Then
                     sScreenFXFilter = mScreenFXMenu.getUserInp_Str("", "Set the new filter string...", sScreenFXFilter, 50)
-                    tc.WriteINI("screenFXFilter", "general", sScreenFXFilter)
+                    settingsIni.WriteINI("screenFXFilter", "general", sScreenFXFilter)
                     loadScreenFXMenu()
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd screenFXTime" Then
                     screenFXTime = mScreenFXMenu.getUserInp_Integer(screenFXTime, "Set the new value for screenFXTime...", CStr(screenFXTime), 20)
@@ -1313,7 +1313,7 @@ Public Class LorveTia : Inherits Script
                     UI.ShowSubtitle("Reseting the screen FX with new params", 5000)
                     mScreenFXMenu.selectedItem.value = CStr(screenFXTime)
 
-                    tc.WriteINI("screenFXTime", "general", CStr(screenFXTime))
+                    settingsIni.WriteINI("screenFXTime", "general", CStr(screenFXTime))
                     UpdateHoldTimeScreenFX()
 
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd screenFXLoop" Then
@@ -1322,7 +1322,7 @@ Public Class LorveTia : Inherits Script
                     UI.ShowSubtitle("Reseting the screen FX with new params", 5000)
                     mScreenFXMenu.selectedItem.value = CStr(bScreenFXLoop)
 
-                    tc.WriteINIBool("screenFXLoop", "general", bScreenFXLoop)
+                    settingsIni.WriteINIBool("screenFXLoop", "general", bScreenFXLoop)
                     UpdateHoldTimeScreenFX()
                 ElseIf mScreenFXMenu.selectedItem.name = "4fs6d5ajhcmd stop" Then
                     If sScreenFXActual <> "" Then
@@ -1361,12 +1361,12 @@ Public Class LorveTia : Inherits Script
 
                 ElseIf mTimeFlowMenu.selectedItem.name = "timeCoef" Then
                     timeCoef = mTimeFlowMenu.getUserInp_Integer(timeCoef, "Set the new value in seconds...", CStr(timeCoef), 20)
-                    tc.WriteINI("timeCoef", "timeFlowControl", CStr(timeCoef))
+                    settingsIni.WriteINI("timeCoef", "timeFlowControl", CStr(timeCoef))
 
                     mTimeFlowMenu.selectedItem.value = CStr(timeCoef)
                 ElseIf mTimeFlowMenu.selectedItem.name = "timeFlowInterval" Then
                     timeFlowInterval = mTimeFlowMenu.getUserInp_Integer(timeFlowInterval, "Set the new value in miliseconds...", CStr(timeFlowInterval), 20)
-                    tc.WriteINI("timeFlowInterval", "timeFlowControl", CStr(timeFlowInterval))
+                    settingsIni.WriteINI("timeFlowInterval", "timeFlowControl", CStr(timeFlowInterval))
 
                     mTimeFlowMenu.selectedItem.value = CStr(timeFlowInterval)
                 End If
@@ -1396,7 +1396,7 @@ Public Class LorveTia : Inherits Script
                     closeAllChildMenus()
                     ' Any other item comes from a *.qualanix file. Selecting it closes the menu
                     ' and records the item name under [display] menu in the settings file.
-                    tc.WriteINI("menu", "display", mMenu.selectedItem.name)
+                    settingsIni.WriteINI("menu", "display", mMenu.selectedItem.name)
                 End If
 
             ElseIf mActivationMTMenu.keyDown(pKey) = TMenu.menuResult.selectItem Then
@@ -2383,8 +2383,8 @@ Public Class LorveTia : Inherits Script
             ' write the file every tick.
             If bLatestMenuChanged AndAlso Now.Subtract(dtLatestMenuChanged).TotalMilliseconds > 100 Then
                 bLatestMenuChanged = False
-                tc.WriteINI("latestMenuIndex", "general", CStr(latestMenu))
-                tc.WriteINI("latestMenuItemIndex", "general", CStr(latestMenuItem))
+                settingsIni.WriteINI("latestMenuIndex", "general", CStr(latestMenu))
+                settingsIni.WriteINI("latestMenuItemIndex", "general", CStr(latestMenuItem))
             End If
 
             bUsingController = THelper.usingController()
@@ -2400,15 +2400,15 @@ Public Class LorveTia : Inherits Script
 
             If bGetButtonPressed Then THelper.showButtonPressed()
 
-            ' The player ped handle changes on a model swap or respawn. p follows the new player
-            ' ped only if it was the player before, so a targeted NPC stays the target.
+            ' The player ped handle changes on a model swap or respawn. targetPed follows the new
+            ' player ped only if it was the player before, so a targeted NPC stays the target.
             If lastPlayerHandle <> Game.Player.Character.Handle Then
                 lastPlayerHandle = Game.Player.Character.Handle
-                If bTargetPedIsPlayer Then p = Game.Player.Character
+                If bTargetPedIsPlayer Then targetPed = Game.Player.Character
             Else
                 ' bTargetPedIsPlayer is refreshed only on ticks without a handle change. The
                 ' branch above therefore sees the value from before the swap.
-                bTargetPedIsPlayer = THelper.Exists(p) AndAlso p.Handle = Game.Player.Character.Handle
+                bTargetPedIsPlayer = THelper.Exists(targetPed) AndAlso targetPed.Handle = Game.Player.Character.Handle
             End If
 
             ' mRefCounter is a tick counter, not a clock. It grows by Interval (5) every tick and
