@@ -305,8 +305,8 @@ Public Class LorveTia : Inherits Script
             bCheckPropValid = (settingsIni.settingsGetString("bCheckPropValid", "general", "1", True) = "1")
             mClothesMTMenu = New TMenu("Clothes combination")
             mClothesMTMenu.addItem("clothes_component", "Component: ", THelper.getDrawableName(0), -1)
-            mClothesMTMenu.addItem("clothes_var", "Variation: ", CStr(0), -1)
-            mClothesMTMenu.addItem("clothes_tex", "Texture: ", CStr(0), -1)
+            mClothesMTMenu.addItem("clothes_var", "Variation: ", "0", -1)
+            mClothesMTMenu.addItem("clothes_tex", "Texture: ", "0", -1)
             mClothesMTMenu.addItem("default", "Default clothes comb.", "", -1)
             mClothesMTMenu.addItem("random", "Random clothes comb.", "", -1)
             mClothesMTMenu.addItem("bCheckComponentValid", "Validate component variation: ", CStr(bCheckComponentValid), -1)
@@ -318,9 +318,9 @@ Public Class LorveTia : Inherits Script
 
             'Ped Props
             mPedPropsMTMenu = New TMenu("Ped Props combination")
-            mPedPropsMTMenu.addItem("prop_component", "Component: ", CStr(0), -1)
-            mPedPropsMTMenu.addItem("prop_var", "Variation: ", CStr(0), -1)
-            mPedPropsMTMenu.addItem("prop_tex", "Texture: ", CStr(0), -1)
+            mPedPropsMTMenu.addItem("prop_component", "Component: ", "0", -1)
+            mPedPropsMTMenu.addItem("prop_var", "Variation: ", "0", -1)
+            mPedPropsMTMenu.addItem("prop_tex", "Texture: ", "0", -1)
             mPedPropsMTMenu.addItem("prop_remove", "Remove Prop by ID", "", -1)
             mPedPropsMTMenu.addItem("prop_remove_all", "Remove all Props", "", -1)
             mPedPropsMTMenu.addItem("bCheckPropValid", "Validate prop variation: ", CStr(bCheckPropValid), -1)
@@ -357,22 +357,22 @@ Public Class LorveTia : Inherits Script
             mSelectBoneMenu = New TMenu("Select Bone")
             ' Item names are the bone numbers as text. obj carries the bone value that the attach
             ' uses.
-            mSelectBoneMenu.addItem(CStr(0), THelper.getBoneName(0), "", -1).obj = THelper.bones.root
-            mSelectBoneMenu.addItem(CStr(31086), THelper.getBoneName(31086), "", -1).obj = THelper.bones.head
-            mSelectBoneMenu.addItem(CStr(39317), THelper.getBoneName(39317), "", -1).obj = THelper.bones.neck
-            mSelectBoneMenu.addItem(CStr(11816), THelper.getBoneName(11816), "", -1).obj = THelper.bones.spine
-            mSelectBoneMenu.addItem(CStr(23553), THelper.getBoneName(23553), "", -1).obj = THelper.bones.spine0
-            mSelectBoneMenu.addItem(CStr(24816), THelper.getBoneName(24816), "", -1).obj = THelper.bones.spine1
-            mSelectBoneMenu.addItem(CStr(24817), THelper.getBoneName(24817), "", -1).obj = THelper.bones.spine2
-            mSelectBoneMenu.addItem(CStr(24818), THelper.getBoneName(24818), "", -1).obj = THelper.bones.spine3
-            mSelectBoneMenu.addItem(CStr(28422), THelper.getBoneName(28422), "", -1).obj = THelper.bones.r_hand
-            mSelectBoneMenu.addItem(CStr(18905), THelper.getBoneName(18905), "", -1).obj = THelper.bones.r_foreArm
-            mSelectBoneMenu.addItem(CStr(36864), THelper.getBoneName(36864), "", -1).obj = THelper.bones.r_knee
-            mSelectBoneMenu.addItem(CStr(24806), THelper.getBoneName(24806), "", -1).obj = THelper.bones.r_foot
-            mSelectBoneMenu.addItem(CStr(60309), THelper.getBoneName(60309), "", -1).obj = THelper.bones.l_hand
-            mSelectBoneMenu.addItem(CStr(57005), THelper.getBoneName(57005), "", -1).obj = THelper.bones.l_foreArm
-            mSelectBoneMenu.addItem(CStr(63931), THelper.getBoneName(63931), "", -1).obj = THelper.bones.l_knee
-            mSelectBoneMenu.addItem(CStr(57717), THelper.getBoneName(57717), "", -1).obj = THelper.bones.l_foot
+            mSelectBoneMenu.addItem("0", THelper.getBoneName(0), "", -1).obj = THelper.bones.root
+            mSelectBoneMenu.addItem("31086", THelper.getBoneName(31086), "", -1).obj = THelper.bones.head
+            mSelectBoneMenu.addItem("39317", THelper.getBoneName(39317), "", -1).obj = THelper.bones.neck
+            mSelectBoneMenu.addItem("11816", THelper.getBoneName(11816), "", -1).obj = THelper.bones.spine
+            mSelectBoneMenu.addItem("23553", THelper.getBoneName(23553), "", -1).obj = THelper.bones.spine0
+            mSelectBoneMenu.addItem("24816", THelper.getBoneName(24816), "", -1).obj = THelper.bones.spine1
+            mSelectBoneMenu.addItem("24817", THelper.getBoneName(24817), "", -1).obj = THelper.bones.spine2
+            mSelectBoneMenu.addItem("24818", THelper.getBoneName(24818), "", -1).obj = THelper.bones.spine3
+            mSelectBoneMenu.addItem("28422", THelper.getBoneName(28422), "", -1).obj = THelper.bones.r_hand
+            mSelectBoneMenu.addItem("18905", THelper.getBoneName(18905), "", -1).obj = THelper.bones.r_foreArm
+            mSelectBoneMenu.addItem("36864", THelper.getBoneName(36864), "", -1).obj = THelper.bones.r_knee
+            mSelectBoneMenu.addItem("24806", THelper.getBoneName(24806), "", -1).obj = THelper.bones.r_foot
+            mSelectBoneMenu.addItem("60309", THelper.getBoneName(60309), "", -1).obj = THelper.bones.l_hand
+            mSelectBoneMenu.addItem("57005", THelper.getBoneName(57005), "", -1).obj = THelper.bones.l_foreArm
+            mSelectBoneMenu.addItem("63931", THelper.getBoneName(63931), "", -1).obj = THelper.bones.l_knee
+            mSelectBoneMenu.addItem("57717", THelper.getBoneName(57717), "", -1).obj = THelper.bones.l_foot
             mSelectBoneMenu.addItem("close", "Close", "", -1)
             mSelectBoneMenu.topMenu = mAttachHelper
 
@@ -1269,7 +1269,7 @@ Public Class LorveTia : Inherits Script
                 ElseIf mDevMTMenu.selectedItem.name = "setvehpower" Then
                     'Set Current Veh Engine Power
                     If THelper.Exists(Game.Player.Character.CurrentVehicle) Then
-                        Dim voaInputVal As Double = mDevMTMenu.getUserInp_Float(1, "Type the new engine power multiplier value: ", CStr(1), 10)
+                        Dim voaInputVal As Double = mDevMTMenu.getUserInp_Float(1, "Type the new engine power multiplier value: ", "1", 10)
                         Game.Player.Character.CurrentVehicle.EnginePowerMultiplier = CSng(voaInputVal)
                         UI.ShowSubtitle("Power multi. set to: " & CStr(voaInputVal), 5000)
                     Else
