@@ -417,7 +417,7 @@ Public Class TMenu
     ''' <summary>
     ''' These cover every input the controller path reads as a menu key.
     ''' </summary>
-    Private Sub toggleAutoCloseControls()
+    Private Sub disableMenuControls()
         THelper.toggleControl(THelper.controls.INPUT_CELLPHONE_DOWN, False)
         THelper.toggleControl(THelper.controls.INPUT_CELLPHONE_UP, False)
         THelper.toggleControl(THelper.controls.INPUT_CELLPHONE_RIGHT, False)
@@ -432,12 +432,12 @@ Public Class TMenu
         THelper.toggleControl(THelper.controls.INPUT_VEH_CIN_CAM, False)
     End Sub
 
-    Dim timerAux As Date
+    Dim controllerTimer As Date
     Public Sub menuTick()
-        ' timerAux is set on each controller frame, so these inputs stay blocked for 500 ms after
-        ' the menu stops reading them, including after it closes.
-        If Now.Subtract(timerAux).TotalMilliseconds < 500 Then
-            toggleAutoCloseControls()
+        ' controllerTimer is set on each controller frame, so these inputs stay blocked for 500 ms
+        ' after the menu stops reading them, including after it closes.
+        If Now.Subtract(controllerTimer).TotalMilliseconds < 500 Then
+            disableMenuControls()
         End If
 
         ' Any exception ends this tick silently, so the menu is drawn only up to that point and
@@ -463,8 +463,8 @@ Public Class TMenu
 
                     drawHelp()
 
-                    timerAux = Now
-                    toggleAutoCloseControls()
+                    controllerTimer = Now
+                    disableMenuControls()
 
                     ' ElseIf lets one button through per frame, in this priority order. keyDown's
                     ' result is not used here.
@@ -670,7 +670,7 @@ Public Class TMenu
         Return lastMenuOnScreenCreated.latestItemCreated
     End Function
 
-    Private Sub repositionFixedItens()
+    Private Sub addFixedItems()
         ' The copies carry only name, caption and value. Description, answerMode and obj stay on
         ' the original.
         For Each m As TMenuItem In fixedMenuItens
@@ -692,7 +692,7 @@ Public Class TMenu
             Else
                 pageText = ""
             End If
-            repositionFixedItens()
+            addFixedItems()
             bAddPageItems = True
         End If
 
